@@ -13,7 +13,7 @@ Public Class DocProdRigaDistintaBaseComponenti
     Public IDCompDistintaBase As Integer
     Public NumRigaDistintaBase As Integer
     Public DescrCompDistintaBase As String
-    Public CodTipoCompDistintaBase As Base.Enumerati.ComponentiDiBa_Tipo
+    Public CodTipoCompDistintaBase As Sydadex.Base.Enumerati.ComponentiDiBa_Tipo
     Public IDUnitaMisuraCompDistintaBase As Integer
     Public QuantitaCompDistintaBase As Decimal
     Public PercScartoCompDistintaBase As Decimal
@@ -38,7 +38,7 @@ Public Class DocProdRigaDistintaBaseComponenti
       IDCompDistintaBase = -1
       NumRigaDistintaBase = -1
       DescrCompDistintaBase = String.Empty
-      CodTipoCompDistintaBase = Base.Enumerati.ComponentiDiBa_Tipo.Articolo
+      CodTipoCompDistintaBase = Sydadex.Base.Enumerati.ComponentiDiBa_Tipo.Articolo
       IDUnitaMisuraCompDistintaBase = -1
       QuantitaCompDistintaBase = 0
       PercScartoCompDistintaBase = 0
