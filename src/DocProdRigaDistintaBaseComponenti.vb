@@ -221,7 +221,7 @@ Public Class DocProdRigaDistintaBaseComponenti
     dt.TableName = TableName
 
     'Calcola la colonna Costo Scarto!
-    Dim exp As String = String.Format("IIF({1} = 0, 0, ((({0} * 100) / (100 - {1})) * ({2} * 1000)) - {3})", TableField_CostoUnitarioCompDistintaBase,
+    Dim exp As String = String.Format("IIF({1} = 0, 0, ((({0} * 100) / (100 - {1})) * {2}) - {3})", TableField_CostoUnitarioCompDistintaBase,
                                       TableField_PercScartoCompDistintaBase,
                                       TableField_Quantita,
                                       TableField_Costo)

@@ -375,6 +375,9 @@ Public Class DocProdRighe
       fnRet.CodTipo = dr(TableField_CodTipo)
       fnRet.IDArt = dr(TableField_IDArt)
       fnRet.DescrArt = dr(TableField_DescrArt).ToString.Trim
+      fnRet.CodArt = dr(TableField_CodArt).ToString.Trim
+      fnRet.CodCompDistintaBase = dr(TableField_CodCompDistintaBase).ToString.Trim
+      fnRet.DescrCompDistintaBase = dr(TableField_DescrCompDistintaBase).ToString.Trim
       fnRet.IDUnitaMisuraArt = dr(TableField_IDUnitaMisuraArt)
       fnRet.QuantitaArt = dr(TableField_QuantitaArt)
       fnRet.QtaMisuraArt = dr(TableField_QtaMisuraArt)

@@ -107,18 +107,20 @@ FROM (
 SELECT R.IDDocAcqTestata, R.NumRiga, R.CodTipo, R.IDArt, R.IDLotto, ISNULL(A.CodArt, '') AS CodArt,
   R.IDFornitore, R.IDDeposito, R.CodArtForn, R.CodArtFornCeDi, R.CodVendita, R.CodLetturaTerm,
   R.QtaConf, R.Descrizione, R.DescrArtForn, R.IDUnitaMisura, ISNULL(UM.Sigla, '') AS SiglaUnitaMisura,
-  R.PezziCartone, R.AliquotaIVA, ISNULL(A.CodStato, 0) AS CodStatoArt,
-  ISNULL(A.CodTipoVendita, 1) AS CodTipoVendArt, CAST(0 AS bit) AS FLArtMovMisuraCorpo,
+  R.PezziCartone, R.AliquotaIVA, ISNULL(A.CodStato, 1) AS CodStatoArt,
+  ISNULL(A.CodTipoVendita, 1) AS CodTipoVendArt, ISNULL(A.FLMovMisuraCorpo, CAST(0 AS bit)) AS FLArtMovMisuraCorpo,
   R.FLOrdinabile, R.CodTipoListino, R.CostoNettoSconti,
   ROUND(R.CostoNettoSconti * (100 + R.AliquotaIVA) / 100, 3) AS CostoNettoScontiIvato,
   R.CostoAggVal, R.CostoAggPerc, R.ScontoVal, R.ScontoPerc, R.ScontoMerce, R.Costo,
   R.IDUnitaMisuraAcq, ISNULL(UA.Sigla, '') AS SiglaUnitaMisuraAcq,
   CASE WHEN UA.FLImballo = 1 AND R.PezziCartone <> 0 THEN ROUND(R.CostoNettoSconti / R.PezziCartone, 3) ELSE R.CostoNettoSconti END AS CostoUnitarioNettoSconti,
-  ISNULL(UA.FLImballo, CAST(0 AS bit)) AS UnitaMisuraAcqFLImballo, CAST(0 AS bit) AS FLEvidenziaDocAcq,
+  ISNULL(UA.FLImballo, CAST(0 AS bit)) AS UnitaMisuraAcqFLImballo,
+  ISNULL(A.FLEvidenziaDocAcq, CAST(0 AS bit)) AS FLEvidenziaDocAcq,
   R.Quantita, R.QtaMisura, R.FLEsportato, R.Nota, R.InfoExport, R.FLOrdDeposito, R.CodOmaggio,
-  R.IDDocAcqTestataRif, R.NumRigaRif, '' AS Lotto, CAST(0 AS smallint) AS CodTipoLotto,
-  CAST(0 AS bit) AS FLConservazioneATMLotto, CAST('19000101' AS smalldatetime) AS DataScadenzaLotto,
-  '' AS CodBilanciaLotto,
+  R.IDDocAcqTestataRif, R.NumRigaRif, ISNULL(L.Lotto, '') AS Lotto, ISNULL(L.CodTipo, 0) AS CodTipoLotto,
+  ISNULL(L.FLConservazioneATM, CAST(0 AS bit)) AS FLConservazioneATMLotto,
+  ISNULL(L.DataScadenza, CAST('19000101' AS smalldatetime)) AS DataScadenzaLotto,
+  ISNULL(L.CodBilancia, '') AS CodBilanciaLotto,
   CASE
     WHEN T.CodTipo = 1 AND UA.FLImballo = 1 THEN ROUND(R.Quantita * R.PezziCartone * R.CostoNettoSconti, 2)
     WHEN T.CodTipo = 1 AND ISNULL(A.CodTipoVendita, 1) = 1 THEN ROUND(R.Quantita * R.CostoNettoSconti, 2)
@@ -127,8 +129,11 @@ SELECT R.IDDocAcqTestata, R.NumRiga, R.CodTipo, R.IDArt, R.IDLotto, ISNULL(A.Cod
     WHEN R.QtaMisura = 0 THEN ROUND(R.CostoNettoSconti * R.Quantita, 2)
     ELSE ROUND(R.CostoNettoSconti * R.QtaMisura, 2) * ABS(R.Quantita)
   END AS ImportoRiga,
-  '' AS CodRepartoCassa, '' AS DescrRepartoCassa, '' AS CodCategoria, '' AS DescrCategoria,
-  '' AS CodClasse, '' AS DescrClasse, '' AS CodSottoClasse, '' AS DescrSottoClasse, '' AS DescrProduttore,
+  ISNULL(CAST(RC.Codice AS nvarchar(20)), '') AS CodRepartoCassa, CASE WHEN RC.Codice IS NULL THEN '' ELSE CONCAT(RC.Codice, ' - ', RC.Descrizione) END AS DescrRepartoCassa,
+  ISNULL(CA.Codice, '') AS CodCategoria, CASE WHEN CA.Codice IS NULL THEN '' ELSE CONCAT(CA.Codice, ' - ', CA.Descrizione) END AS DescrCategoria,
+  ISNULL(CL.Codice, '') AS CodClasse, CASE WHEN CL.Codice IS NULL THEN '' ELSE CONCAT(CL.Codice, ' - ', CL.Descrizione) END AS DescrClasse,
+  ISNULL(SC.Codice, '') AS CodSottoClasse, CASE WHEN SC.Codice IS NULL THEN '' ELSE CONCAT(SC.Codice, ' - ', SC.Descrizione) END AS DescrSottoClasse,
+  CASE WHEN PR.Codice IS NULL THEN '' ELSE CONCAT(PR.Codice, ' - ', PR.Descrizione) END AS DescrProduttore,
   0 AS QtaGiacenza, CAST(0 AS decimal(18,3)) AS QtaMisuraGiacenza,
   CAST(0 AS bit) AS FLStampaEtichettaScaffale, CAST(0 AS bit) AS FLStampaEtichettaProdotto,
   CAST(0 AS bit) AS FLStampaEtichettaLotto,
@@ -138,6 +143,12 @@ INNER JOIN dbo.DocAcqTestata T ON T.IDDocAcqTestata = R.IDDocAcqTestata
 LEFT JOIN dbo.Articoli A ON A.IDArt = R.IDArt
 LEFT JOIN dbo.UnitaMisura UM ON UM.IDUnitaMisura = R.IDUnitaMisura
 LEFT JOIN dbo.UnitaMisura UA ON UA.IDUnitaMisura = R.IDUnitaMisuraAcq
+LEFT JOIN dbo.ArtStoricoLotti L ON L.IDLotto = R.IDLotto
+LEFT JOIN dbo.RepartiCassa RC ON RC.IDRepartoCassa = A.IDRepartoCassa
+LEFT JOIN dbo.Categorie CA ON CA.IDCategoria = A.IDCategoria
+LEFT JOIN dbo.Classi CL ON CL.IDClasse = A.IDClasse
+LEFT JOIN dbo.SottoClassi SC ON SC.IDSottoClasse = A.IDSottoClasse
+LEFT JOIN dbo.Produttori PR ON PR.IDProduttore = A.IDProduttore
 ) X
 GO
 

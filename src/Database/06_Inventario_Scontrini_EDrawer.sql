@@ -136,34 +136,49 @@ BEGIN
 END
 GO
 
--- Purchase value of each article: its lowest supplier list price valid at the inventory date.
+-- Purchase price of an article at store @IDPV on @Data: the net price of the supplier price list valid
+-- that day in the store's cluster (latest start first), else the cluster's purchase price, else 0.
+CREATE FUNCTION dbo.ufnGetPrezzoAcqInventario (@IDPV int, @IDArt int, @Data date)
+RETURNS decimal(18,3)
+AS
+BEGIN
+  DECLARE @IDClusterPrezzi int, @Prezzo decimal(18,3)
+  SELECT @IDClusterPrezzi = IDClusterPrezzi FROM dbo.PuntiVendita WHERE IDPV = @IDPV
+  SELECT TOP 1 @Prezzo = L.PrezzoNetto FROM dbo.viewArtFornPrezziListino L
+  WHERE L.IDArt = @IDArt AND L.IDClusterPrezzi = ISNULL(@IDClusterPrezzi, -1) AND L.DataInizioValidita <= @Data
+    AND (L.DataFineValidita = '19000101' OR L.DataFineValidita >= @Data)
+  ORDER BY L.DataInizioValidita DESC, L.CodTipo DESC
+  IF @Prezzo IS NULL
+    SELECT @Prezzo = PrezzoAcq FROM dbo.ArtPrezziVendCluster WHERE IDArt = @IDArt AND IDClusterPrezzi = ISNULL(@IDClusterPrezzi, -1)
+  RETURN ISNULL(@Prezzo, 0)
+END
+GO
+
+-- The purchase price of each article of the inventory's lists at its store and date.
 CREATE PROCEDURE dbo.uspAggiornaValAcqInventario
   @IDInventario bigint
 AS
 BEGIN
   SET NOCOUNT ON
-  DECLARE @Data date
-  SELECT @Data = Data FROM dbo.Inventario WHERE IDInventario = @IDInventario
-  UPDATE dbo.Inventario_Lista_Articoli SET PrezzoAcq = ISNULL((SELECT MIN(P.PrezzoNetto)
-      FROM dbo.ArticoliForn F INNER JOIN dbo.ArtFornPrezziListino P ON P.IDArtForn = F.IDArtForn
-      WHERE F.IDArt = dbo.Inventario_Lista_Articoli.IDArt
-        AND P.DataInizioValidita <= @Data AND (P.DataFineValidita >= @Data OR P.DataFineValidita = '19000101')), PrezzoAcq)
+  DECLARE @IDPV int, @Data date
+  SELECT @IDPV = IDPV, @Data = Data FROM dbo.Inventario WHERE IDInventario = @IDInventario
+  UPDATE dbo.Inventario_Lista_Articoli SET PrezzoAcq = dbo.ufnGetPrezzoAcqInventario(@IDPV, IDArt, @Data)
   WHERE IDListaInv IN (SELECT IDListaInv FROM dbo.Inventario_Liste WHERE IDInventario = @IDInventario)
 END
 GO
 
--- An empty @Codice gets the next free number of the inventory.
+-- An empty @Codice gets the list's ID, so it is unique in the inventory.
 CREATE PROCEDURE dbo.uspInsListaInventario
   @IDInventario bigint, @Codice nvarchar(20), @Descrizione nvarchar(255), @Nota nvarchar(1000),
   @TimeStampCol binary(8) OUTPUT, @IDListaInv bigint OUTPUT
 AS
 BEGIN
   SET NOCOUNT ON
-  IF ISNULL(@Codice, '') = ''
-    SELECT @Codice = CAST(COUNT(*) + 1 AS nvarchar(20)) FROM dbo.Inventario_Liste WHERE IDInventario = @IDInventario
   INSERT INTO dbo.Inventario_Liste (IDInventario, Codice, Descrizione, Nota)
-  VALUES (@IDInventario, @Codice, ISNULL(@Descrizione, ''), ISNULL(@Nota, ''))
+  VALUES (@IDInventario, ISNULL(@Codice, ''), ISNULL(@Descrizione, ''), ISNULL(@Nota, ''))
   SET @IDListaInv = SCOPE_IDENTITY()
+  IF ISNULL(@Codice, '') = ''
+    UPDATE dbo.Inventario_Liste SET Codice = CAST(@IDListaInv AS nvarchar(20)) WHERE IDListaInv = @IDListaInv
   SELECT @TimeStampCol = TimeStampCol FROM dbo.Inventario_Liste WHERE IDListaInv = @IDListaInv
 END
 GO
@@ -198,7 +213,7 @@ END
 GO
 
 -- One line per article of @IDArts (comma list), numbered after the list's last line, with the
--- purchase price valid at the date and the sale price of the price cluster.
+-- purchase price of the store at the date and the sale price of the price cluster.
 CREATE PROCEDURE dbo.uspInsArtsListaInventario
   @IDPV int, @IDClusterPrezzi int, @DataInventario date, @IDListaInv bigint, @IDArts nvarchar(4000)
 AS
@@ -206,18 +221,14 @@ BEGIN
   SET NOCOUNT ON
   DECLARE @UltimaRiga int
   SELECT @UltimaRiga = ISNULL(MAX(NumRiga), 0) FROM dbo.Inventario_Lista_Articoli WHERE IDListaInv = @IDListaInv
-  INSERT INTO dbo.Inventario_Lista_Articoli (IDListaInv, IDArt, NumRiga, CodCassa, Descrizione,
+  INSERT INTO dbo.Inventario_Lista_Articoli (IDListaInv, IDArt, NumRiga, CodCassa, CodLetturaTerm, Descrizione,
     IDUnitaMisuraConf, AliquotaIVA, Quantita, PrezzoAcq, PrezzoVendIvato)
-  SELECT @IDListaInv, A.IDArt, @UltimaRiga + ROW_NUMBER() OVER (ORDER BY A.IDArt), ISNULL(A.CodVendita, ''),
+  SELECT @IDListaInv, A.IDArt, @UltimaRiga + ROW_NUMBER() OVER (ORDER BY A.IDArt), A.CodVendita, A.CodLetturaTerm,
     A.Descrizione, A.IDUnitaMisura, ISNULL(IVA.Aliquota, 0), 0,
-    ISNULL((SELECT MIN(P.PrezzoNetto) FROM dbo.ArticoliForn F
-            INNER JOIN dbo.ArtFornPrezziListino P ON P.IDArtForn = F.IDArtForn
-            WHERE F.IDArt = A.IDArt AND P.DataInizioValidita <= @DataInventario
-              AND (P.DataFineValidita >= @DataInventario OR P.DataFineValidita = '19000101')), 0),
-    ISNULL((SELECT TOP 1 PC.PrezzoVendIvato FROM dbo.ArtPrezziVendCluster PC
-            WHERE PC.IDArt = A.IDArt AND PC.IDClusterPrezzi = @IDClusterPrezzi), 0)
+    dbo.ufnGetPrezzoAcqInventario(@IDPV, A.IDArt, @DataInventario), ISNULL(PC.PrezzoVendIvato, 0)
   FROM dbo.Articoli A
   LEFT JOIN dbo.AliquoteIVA IVA ON IVA.IDAliquotaIVA = A.IDAliquotaIVA
+  LEFT JOIN dbo.ArtPrezziVendCluster PC ON PC.IDArt = A.IDArt AND PC.IDClusterPrezzi = @IDClusterPrezzi
   WHERE A.IDArt IN (SELECT CAST(value AS int) FROM STRING_SPLIT(@IDArts, ',') WHERE value <> '')
 END
 GO

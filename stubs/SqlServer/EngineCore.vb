@@ -562,7 +562,7 @@ Public Class SqlEngine
 			End While
 		End Using
 		For Each O In Objects.Values
-			If O.RvCol IsNot Nothing Then
+			If Not O.IsView AndAlso O.RvCol IsNot Nothing Then
 				Dim B = TryCast(Scalar($"SELECT max({Q(O.RvCol.Name)}) FROM {Q(O.Name)}"), Byte())
 				If B IsNot Nothing Then RvCounter = Math.Max(RvCounter, BitConverter.ToInt64(B.Reverse().ToArray(), 0))
 			End If

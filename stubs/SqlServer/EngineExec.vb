@@ -260,8 +260,9 @@ Partial Public Class SqlEngine
 		Next
 		Dim CF = CallProc(M, Args, F.S)
 		For I = 0 To Args.Count - 1
-			If Args(I).OutVar Is Nothing Then Continue For
-			Dim Pd = If(Args(I).Name Is Nothing, M.Params(I), M.Params.Find(Function(Z) Z.Name.Equals(Args(I).Name, StringComparison.OrdinalIgnoreCase)))
+			Dim A = Args(I)
+			If A.OutVar Is Nothing Then Continue For
+			Dim Pd = If(A.Name Is Nothing, M.Params(I), M.Params.Find(Function(Z) Z.Name.Equals(A.Name, StringComparison.OrdinalIgnoreCase)))
 			If Pd.IsOutput Then SetVar(F, Args(I).OutVar, CF.Vars(Pd.Name).Value)
 		Next
 		If Sp.Variable IsNot Nothing Then SetVar(F, Sp.Variable.Name, CF.ReturnValue)

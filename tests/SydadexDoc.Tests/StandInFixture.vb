@@ -11,13 +11,14 @@ Public Class StandInFixture
 	Public ReadOnly DBParams As MSSqlServer.DBParams
 
 	Public Sub New()
-		Dim Root As New IO.DirectoryInfo(AppContext.BaseDirectory)
-		Do Until IO.Directory.Exists(IO.Path.Combine(Root.FullName, "src", "Database"))
-			Root = Root.Parent
-		Loop
-		Server = SqlServerStandIn.SqlServerStandIn.Start(0, IO.Path.Combine(Root.FullName, "src", "Database"))
+		Server = SqlServerStandIn.SqlServerStandIn.Start(0, SchemaFolder())
 		DBParams = New MSSqlServer.DBParams With {.Server = "127.0.0.1", .Port = Server.Port}
 	End Sub
+
+	''' <summary>src/Database, found from this source file's folder.</summary>
+	Private Shared Function SchemaFolder(<Runtime.CompilerServices.CallerFilePath> Optional Here As String = "") As String
+		Return IO.Path.GetFullPath(IO.Path.Combine(IO.Path.GetDirectoryName(Here), "..", "..", "src", "Database"))
+	End Function
 
 	''' <summary>Runs plain SQL (master data) and returns the first value, or Nothing.</summary>
 	Public Function Exec(Sql As String) As Object
