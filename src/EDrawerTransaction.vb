@@ -91,7 +91,7 @@ Public Class EDrawerTransactions
   End Sub
 
   Public Sub DelItem(ByRef Item As EDrawerTransaction)
-    Dim SP As New MSSqlServer.SqlDBStoredProc("uspUpdEDrawerTrans", Nothing, Nothing)
+    Dim SP As New MSSqlServer.SqlDBStoredProc("uspDelEDrawerTrans", Nothing, Nothing)
     With SP
 
       .ParamNames = {"@IDEDrawerTrans", "@TimeStampCol"}

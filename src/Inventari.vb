@@ -146,6 +146,7 @@ Public Class Inventari
             Item.CodTipo = CType(CShort(Riga("CodTipo")), Inventario_Tipo)
             Item.Numero = CInt(Riga("Numero"))
             Item.Data = CDate(Riga("Data"))
+            Item.IDUtenteAtt = CInt(Riga("IDUtenteAtt"))
             Item.DataAtt = CDate(Riga("DataAtt"))
             Item.Nota = Riga("Nota").ToString
             Item.TimeStamp = Riga("TimeStampCol")
