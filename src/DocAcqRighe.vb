@@ -624,6 +624,7 @@ Public Class DocAcqRighe
         If ItemRow("QtaMisura") IsNot Nothing AndAlso Not IsDBNull(ItemRow("QtaMisura")) Then
             Item.QtaMisura = CDec(ItemRow("QtaMisura"))
         End If
+        Item.Esportato = CBool(ItemRow("FLEsportato"))
         Item.Nota = ItemRow("Nota").ToString.Trim
         Item.InfoExport = ItemRow("InfoExport").ToString.Trim
         If ItemRow("FLOrdDeposito") IsNot Nothing AndAlso Not IsDBNull(ItemRow("FLOrdDeposito")) Then

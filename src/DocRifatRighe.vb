@@ -150,7 +150,7 @@ Public Class DocRifatRighe
         strSQL = "SELECT {0} FROM {1} " &
                  "WHERE IDDocRifatTestata = {2} AND CodArt = '{3}' "
         ' CodArt is put inside quotes with each ' doubled, and Nothing becomes an empty string.
-        strSQL = String.Format(strSQL, TableField_NumRiga, TableName, IDDocRifatTestata, If(CodArt, String.Empty).Replace("'", "''"))
+        strSQL = String.Format(strSQL, TableField_NumRiga, ViewName, IDDocRifatTestata, If(CodArt, String.Empty).Replace("'", "''"))
 
         Dim Riga As Integer = -1
         Dim Result As Object
@@ -203,7 +203,7 @@ Public Class DocRifatRighe
             "@IDUnitaMisura", "@CodAliquotaIVA", "@AliquotaIVA", "@Prezzo", "@ScontoVal",
             "@ScontoPerc", "@CostoAggVal", "@CostoAggPerc", "@PrezzoNetto", "@Quantita",
             "@QtaMisura", "@Imponibile", "@Imposta", "@IDDocRifatTestataRif", "@NumRigaRif",
-            "@Nota", "@CodOmaggio", "@TimeStampCol"}
+            "@Nota", "@CodOmaggio", "@OriginalTimeStampCol", "@TimeStampCol"}
 
         ' Sends the TimeStamp held in the item. The value returned by the call then replaces it.
         SDBSP.ParamValues = {
@@ -440,7 +440,7 @@ Public Class DocRifatRighe
         If ItemRow.Item(TableField_CodOmaggio) IsNot Nothing AndAlso Not IsDBNull(ItemRow.Item(TableField_CodOmaggio)) Then
             RetItem.TipoOmaggio = CType(CShort(ItemRow.Item(TableField_CodOmaggio)), DocRifatRighe.TipoOmaggio)
         End If
-        RetItem.TimeStamp = ItemRow.Item(TableField_IDDocRifatTestata)
+        RetItem.TimeStamp = ItemRow.Item(TableField_TimeStampCol)
 
         RetItem.CodArt = ItemRow.Item(TableField_CodArt).ToString
         RetItem.CodTipoVendArt = CType(CShort(ItemRow.Item(TableField_CodTipoVendArt)), Articolo_TipoVend)

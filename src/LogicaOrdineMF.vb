@@ -350,6 +350,7 @@ Public Class LogicaOrdineMF
 
         Using DocAcqRows As New DocAcqRighe(Me._DBParams)
             '-- Valorizza IDDocAcq e reinserisci le righe dell'ordine
+            DocAcqRows.ClearAllRows(Me.IDDocAcqTestata)
             For rowcounter As Integer = 0 To Me._dtRighe.Rows.Count - 1
                 Dim row As DataRow = Me._dtRighe.Rows(rowcounter)
                 ' Every row is bound to the current header before saving, including rows added for

@@ -13,11 +13,13 @@ Public Module MasterData
 
 #Region " Punti vendita, fornitori, clienti "
 
-	''' <summary>A store with a price cluster of its own when IDClusterPrezzi is 0.</summary>
+	''' <summary>A store with its own VAT number and, when IDClusterPrezzi is 0, its own price cluster.</summary>
 	Public Function NuovoPuntoVendita(F As StandInFixture, Optional IDClusterPrezzi As Integer = 0) As Integer
 		Dim Cod = NuovoCodice("PV")
 		If IDClusterPrezzi = 0 Then IDClusterPrezzi = CInt(F.Insert($"INSERT INTO ClusterPrezzi (Codice, Descrizione) VALUES ('{Cod}', 'Cluster {Cod}')"))
-		Return CInt(F.Insert($"INSERT INTO PuntiVendita (Codice, Descrizione, RagioneSociale, IDClusterPrezzi) VALUES ('{Cod}', 'Negozio {Cod}', 'Negozio {Cod} srl', {IDClusterPrezzi})"))
+		Dim PIVA = Cod.Substring(2).PadLeft(11, "0"c)
+		Return CInt(F.Insert("INSERT INTO PuntiVendita (Codice, Descrizione, RagioneSociale, PartitaIVA, CodiceFiscale, IDClusterPrezzi) " &
+			$"VALUES ('{Cod}', 'Negozio {Cod}', 'Negozio {Cod} srl', '{PIVA}', '{PIVA}', {IDClusterPrezzi})"))
 	End Function
 
 	Public Function NuovoFornitore(F As StandInFixture, Optional CodPriorita As Integer = 0) As Integer
