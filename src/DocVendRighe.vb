@@ -555,7 +555,7 @@ Public Class DocVendRighe
         If Not ItemRow("ValVentilazione") Is Nothing AndAlso Not IsDBNull(ItemRow("ValVentilazione")) Then
             RetItem.ValVentilazione = CDec(ItemRow("ValVentilazione"))
         End If
-        RetItem.TimeStamp = ItemRow("IDDocVendTestata")
+        RetItem.TimeStamp = ItemRow("TimeStampCol")
         RetItem.CodArt = ItemRow("CodArt").ToString
         RetItem.CodTipoVendArt = CType(ItemRow("CodTipoVendArt"), Articolo_TipoVend)
         If Not ItemRow("Lotto") Is Nothing AndAlso Not IsDBNull(ItemRow("Lotto")) Then

@@ -50,7 +50,7 @@ Public Class DocVendTestate
        ''' with CodTipo FatturaDiff, and a positive ID only as an accompanying or immediate
        ''' invoice. Returns 0 when nothing comes back, while the overloads below return -1.
        ''' </summary>
-       Public Function GetItemID(ByVal PartitaIVA As String, ByVal CodiceFiscale As String, ByVal Numero As Long, ByVal Suffisso As String, ByVal Data As Date) As Long
+       Public Overloads Function GetItemID(ByVal PartitaIVA As String, ByVal CodiceFiscale As String, ByVal Numero As Long, ByVal Suffisso As String, ByVal Data As Date) As Long
            Dim sSQL As String = String.Format("SELECT {0} FROM {1} ", "IDDocVendTestata", "viewDocVendTestata") &
                                 String.Format("WHERE (({0} < 0 AND {1} = {2:D}) OR ",
                                               "IDDocVendTestata", "CodTipo", DocRifatTestate.Tipo.FatturaDiff) &
@@ -69,7 +69,7 @@ Public Class DocVendTestate
        ''' <summary>
        ''' Returns -1 when nothing comes back. Suffisso must match exactly.
        ''' </summary>
-       Public Function GetItemID(ByVal IDPV As Integer, ByVal CodTipo As Enumerati.DocVendTestata_Tipo, ByVal Numero As Long, ByVal Suffisso As String, ByVal Data As Date) As Long
+       Public Overloads Function GetItemID(ByVal IDPV As Integer, ByVal CodTipo As Enumerati.DocVendTestata_Tipo, ByVal Numero As Long, ByVal Suffisso As String, ByVal Data As Date) As Long
            Dim sSQL As String = String.Format("SELECT {0} FROM {1} ", "IDDocVendTestata", "DocVendTestata") &
                                 String.Format("WHERE {0} = {1} AND {2} = {3:D} AND ", "IDPV", IDPV, "CodTipo", CodTipo) &
                                 String.Format("{0} = {1} AND {2} = '{3}' AND {4} = '{5:yyyyMMdd}'", "Numero", Numero, "Suffisso", SqlText(Suffisso), "Data", Data)
@@ -86,7 +86,7 @@ Public Class DocVendTestate
        ''' The suffix is not part of the filter. If several suffixes share number and date, the
        ''' query has no ORDER BY, so it does not fix which ID comes back.
        ''' </summary>
-       Public Function GetItemID(ByVal IDPV As Integer, ByVal CodTipo As Enumerati.DocVendTestata_Tipo, ByVal Numero As Long, ByVal Data As Date) As Long
+       Public Overloads Function GetItemID(ByVal IDPV As Integer, ByVal CodTipo As Enumerati.DocVendTestata_Tipo, ByVal Numero As Long, ByVal Data As Date) As Long
            Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5:D} AND {6} = {7} AND {8} = '{9:yyyyMMdd}'",
                                               "IDDocVendTestata", "DocVendTestata", "IDPV", IDPV, "CodTipo", CodTipo, "Numero", Numero, "Data", Data)
 
@@ -746,7 +746,7 @@ Public Class DocVendTestate
                .ClienteDest_IndirizzoEMail = ItemRow.Item("ClienteDest_IndirizzoEMail").ToString.Trim
                .ClienteDest_Telefono = ItemRow.Item("ClienteDest_Telefono").ToString.Trim
                .IDVettore = CInt(ItemRow.Item("IDVettore"))
-               .IDClienteFattDest = CInt(ItemRow.Item("IDClienteFatt"))
+               .IDClienteFattDest = CInt(ItemRow.Item("IDClienteFattDest"))
                .IDSchemaPagClienteFatt = CInt(ItemRow.Item("IDSchemaPagClienteFatt"))
                .CodTipo = CType(CShort(ItemRow.Item("CodTipo")), Enumerati.DocVendTestata_Tipo)
                .CodAspettoBeni = CType(CShort(ItemRow.Item("CodAspettoBeni")), Enumerati.DocVendTestata_AspettoBeni)
