@@ -195,11 +195,6 @@ Namespace DB.SqlServer
         Dim Value As Object = If(SP.ParamValues IsNot Nothing AndAlso i < SP.ParamValues.Length, SP.ParamValues(i), Nothing)
         AddParam(Cmd, SP, Names(i), Value)
       Next
-      For Each Out As String In {SP.TimeStampFieldName, SP.IDFieldName}
-        If Not String.IsNullOrEmpty(Out) AndAlso Not Names.Any(Function(N) SqlDBStoredProc.SameName(N, Out)) Then
-          AddParam(Cmd, SP, Out, Nothing)
-        End If
-      Next
       Return Cmd
     End Function
 
