@@ -48,8 +48,9 @@ Namespace Anag
       Return HT
     End Function
 
+    ''' <summary>The rows of the table (not the view) that match Filter.</summary>
     Public Function Count(Optional Filter As String = Nothing) As Integer
-      Return CInt(_MSSqlServer.ExecuteScalar(SelectSQL({"COUNT(*)"}, Filter, Nothing), _DBConn))
+      Return CInt(_MSSqlServer.ExecuteScalar("SELECT COUNT(*) FROM " & _TableName & If(String.IsNullOrEmpty(Filter), "", " WHERE " & Filter), _DBConn))
     End Function
 #End Region
 
