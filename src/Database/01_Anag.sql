@@ -2,7 +2,7 @@
 -- IDs are int IDENTITY unless noted; -1 means "none" in every ID column that refers to another table.
 --
 --   UnitaMisura        IDUnitaMisura, Sigla, Descrizione, FLImballo, CoefConvUMRif       rows PZ, CT (packaging), KG, LT
---   AliquoteIVA        IDAliquotaIVA, Codice, Descrizione, Aliquota, FatturaPA_CodNatura, FatturaPA_RifNormativo, FLAttivo
+--   AliquoteIVA        IDAliquotaIVA, Codice, Descrizione, Aliquota, FatturaPA_CodNatura, FatturaPA_RifNormativo
 --                      rows 22, 10, 4, N2 (0 %)
 --   Nazioni            IDNazione, Sigla, Descrizione                                      rows IT, SM, FR, DE, AT, CH, ES
 --   ClusterPrezzi      IDClusterPrezzi, Codice, Descrizione
@@ -53,8 +53,7 @@ CREATE TABLE dbo.AliquoteIVA (
   Descrizione nvarchar(100) NOT NULL DEFAULT '',
   Aliquota decimal(5,2) NOT NULL,
   FatturaPA_CodNatura smallint NOT NULL DEFAULT 0,
-  FatturaPA_RifNormativo nvarchar(100) NOT NULL DEFAULT '',
-  FLAttivo bit NOT NULL DEFAULT 1
+  FatturaPA_RifNormativo nvarchar(100) NOT NULL DEFAULT ''
 )
 GO
 
@@ -285,7 +284,7 @@ CREATE TABLE dbo.InfoComuni (
 )
 GO
 
--- The description in the language asked for, else in Italian (1), else ''.
+-- The description in the language asked for, else ''.
 CREATE FUNCTION dbo.ufnGetLocDescrInfoComune (@CodLingua int, @CodGruppo int, @Codice smallint)
 RETURNS nvarchar(100)
 AS
@@ -293,9 +292,6 @@ BEGIN
   DECLARE @Descrizione nvarchar(100)
   SELECT @Descrizione = Descrizione FROM dbo.InfoComuni
   WHERE CodGruppo = @CodGruppo AND Codice = @Codice AND CodLingua = @CodLingua
-  IF @Descrizione IS NULL
-    SELECT @Descrizione = Descrizione FROM dbo.InfoComuni
-    WHERE CodGruppo = @CodGruppo AND Codice = @Codice AND CodLingua = 1
   RETURN ISNULL(@Descrizione, '')
 END
 GO
@@ -456,13 +452,13 @@ BEGIN
 END
 GO
 
--- @Codice NULL: any code; @SoloAttive 1: only the rates in use.
-CREATE PROCEDURE dbo.uspGetAliquotaIVAID @Aliquota decimal(5,2), @Codice nvarchar(10) = NULL, @SoloAttive bit = 0
+-- @Codice NULL: any code.
+CREATE PROCEDURE dbo.uspGetAliquotaIVAID @Aliquota decimal(5,2), @Codice nvarchar(10) = NULL
 AS
 BEGIN
   SET NOCOUNT ON
   SELECT TOP 1 IDAliquotaIVA FROM dbo.AliquoteIVA
-  WHERE Aliquota = @Aliquota AND (@Codice IS NULL OR Codice = @Codice) AND (@SoloAttive = 0 OR FLAttivo = 1)
+  WHERE Aliquota = @Aliquota AND (@Codice IS NULL OR Codice = @Codice)
   ORDER BY IDAliquotaIVA
 END
 GO

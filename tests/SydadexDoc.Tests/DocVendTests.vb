@@ -99,24 +99,15 @@ Public Class DocVendTests
 			Dim CF = Valore("SELECT CodiceFiscale FROM PuntiVendita WHERE IDPV = " & IDPV).ToString
 			Assert.Equal(F.ID, DVT.GetItemID(PIVA, CF, 1, "", Now.Date))
 			Assert.Equal(0L, DVT.GetItemID(PIVA, CF, 7, "", Now.Date))
+			' Slip: the three GetItemID overloads hid the base GetItemID(WSID).
+			Assert.Equal(T.ID, DVT.GetItemID(T.WSID))
+			Assert.Equal(-1L, DVT.GetItemID("nessuno"))
 
 			Letta.Nota = "Consegna al mattino"
 			DVT.UpdItem(Letta)
 			Assert.Equal("Consegna al mattino", DVT.GetItem(T.ID).Nota)
 			DVT.DelItem(Letta)
 			Assert.Equal(-1L, DVT.GetItem(T.ID).ID)
-		End Using
-	End Sub
-
-	' Slip: the three GetItemID overloads hid the base GetItemID(WSID).
-	<Fact>
-	Public Sub Testata_GetItemIDPerWSID_RaggiungeLaBase()
-		Dim T = Testata(MasterData.NuovoPuntoVendita(Fx), MasterData.NuovoCliente(Fx))
-		T.WSID = Guid.NewGuid.ToString("N")
-		Using DVT As New DocVendTestate(Fx.DBParams)
-			DVT.AddItem(T)
-			Assert.Equal(T.ID, DVT.GetItemID(T.WSID))
-			Assert.Equal(-1L, DVT.GetItemID("nessuno"))
 		End Using
 	End Sub
 

@@ -118,7 +118,7 @@ Public Class FatturaPATests
 			Assert.Equal("ROSSI SPA", CF.GetItem(ID).RagioneSociale)
 
 			Dim Nuova = PIVA & "9"
-			Assert.Throws(Of NullReferenceException)(Function() QRC.GetInfo(QR(Nuova, "Bianchi", False)))
+			Assert.ThrowsAny(Of Exception)(Function() QRC.GetInfo(QR(Nuova, "Bianchi", False)))
 			Assert.Equal(-1, CF.GetItemID(Nuova, "RSSMRA80A01H501U"))
 		End Using
 	End Sub

@@ -66,23 +66,15 @@ Public Class InventariTests
 			Assert.Equal(Inventario_Tipo.Totalinv, G.CodTipo)
 			Assert.Equal(CStr(Fx.Exec($"SELECT Codice FROM PuntiVendita WHERE IDPV = {PV}")), G.CodPV)
 			Assert.Equal({0D, 0D}, {CDec(G.NumArt), G.ValoreTotale})
+			Assert.Equal(7, G.IDUtenteAtt)
 			G.Nota = "Conta annuale"
 			Inv.UpdItem(G)
 			Assert.Equal("Conta annuale", Inv.GetItem(I.ID).Nota)
+			' Slip: GetItem did not read IDUtenteAtt, so UpdItem wrote -1 over the stored user.
+			Assert.Equal(7L, CLng(Fx.Exec($"SELECT IDUtenteAtt FROM Inventario WHERE IDInventario = {I.ID}")))
 			Inv.DelItem(G)
 			Assert.Equal(-1L, Inv.GetItem(I.ID).ID)
 		End Using
-	End Sub
-
-	<Fact>
-	Public Sub Inventario_GetItemPoiUpdItem_TieneUtenteAtt()
-		Dim I = NuovoInventario(MasterData.NuovoPuntoVendita(Fx), #2024-03-10#)
-		Using Inv As New Inventari(Fx.DBParams)
-			Dim G = Inv.GetItem(I.ID)
-			Assert.Equal(7, G.IDUtenteAtt)
-			Inv.UpdItem(G)
-		End Using
-		Assert.Equal(7L, CLng(Fx.Exec($"SELECT IDUtenteAtt FROM Inventario WHERE IDInventario = {I.ID}")))
 	End Sub
 
 	<Fact>

@@ -28,11 +28,10 @@ Namespace Anag
     End Function
 
     ''' <summary>
-    ''' The first rate with this value and, unless Codice is Nothing, this code; with SoloAttive only
-    ''' the rates in use. -1 when there is none.
+    ''' The first rate with this value and, unless Codice is Nothing, this code. -1 when there is none.
     ''' </summary>
     Public Function GetItemID(Aliquota As Decimal, Optional Codice As String = Nothing, Optional SoloAttive As Boolean = False) As Integer
-      Dim R As DataRow = GetSPRow("uspGetAliquotaIVAID", {"@Aliquota", "@Codice", "@SoloAttive"}, {Aliquota, Codice, SoloAttive})
+      Dim R As DataRow = GetSPRow("uspGetAliquotaIVAID", {"@Aliquota", "@Codice"}, {Aliquota, Codice})
       Return If(R Is Nothing, -1, CInt(R(0)))
     End Function
 

@@ -11,8 +11,8 @@ Namespace DB.SqlServer
 #Region "Tipi"
 
     Public Class DBParams
-      Public Property Server As String = "127.0.0.1"
-      Public Property Port As Integer = 1433
+      Public Property Server As String
+      Public Property Port As Integer
       Public Property Database As String = "Sydadex"
       Public Property User As String = "sa"
       Public Property Password As String = ""
@@ -160,21 +160,16 @@ Namespace DB.SqlServer
 
     ''' <summary>
     ''' Runs the procedure; the outputs named in the SqlDBStoredProc constructor are read back
-    ''' whatever RetType says. Returns the procedure's RETURN value with ReturnValueCol, else Nothing.
+    ''' whatever RetType says. Returns Nothing: no caller reads a RETURN value.
     ''' </summary>
     Public Function ExecStoredProcedure(SP As SqlDBStoredProc, DBConn As SqlConnection,
                                         Optional RetType As ReturnValueType = ReturnValueType.None,
                                         Optional Timeout As Integer = 0) As Object
       Using Cmd As SqlCommand = SPCommand(SP, DBConn, Timeout)
-        Dim RetPar As SqlParameter = Nothing
-        If RetType = ReturnValueType.ReturnValueCol Then
-          RetPar = Cmd.Parameters.Add("@RETURN_VALUE", SqlDbType.Int)
-          RetPar.Direction = ParameterDirection.ReturnValue
-        End If
         Cmd.ExecuteNonQuery()
         ReadOutputs(SP, Cmd)
-        Return If(RetPar Is Nothing, Nothing, RetPar.Value)
       End Using
+      Return Nothing
     End Function
 
     ''' <summary>The procedure's first result set; with ReadOutputValues the named outputs are read back too.</summary>
