@@ -34,7 +34,7 @@ Public Class EngineResult
 End Class
 
 ''' <summary>A parameter of an RPC call. Value is DBNull.Value for NULL, else a Long, Integer,
-''' Short, Byte, Boolean, Decimal, Double, String, DateTime or Byte().</summary>
+''' Short, Byte, Boolean, Decimal, String, DateTime or Byte().</summary>
 Public Class EngineParam
 	Public Name As String
 	Public Value As Object

@@ -84,15 +84,13 @@ Friend Class TType
 			Case "tinyint" : Return New TType(SqlColType.TinyInt)
 			Case "bit" : Return New TType(SqlColType.Bit)
 			Case "decimal", "numeric" : Return New TType(SqlColType.Decimal, If(Ps.Count > 0, Ps(0), 18), If(Ps.Count > 1, Ps(1), 0))
-			Case "money" : Return New TType(SqlColType.Decimal, 19, 4)
-			Case "smallmoney" : Return New TType(SqlColType.Decimal, 10, 4)
-			Case "float", "real" : Return New TType(SqlColType.Float)
-			Case "datetime", "datetime2", "datetimeoffset" : Return New TType(SqlColType.DateTime)
+			Case "datetime" : Return New TType(SqlColType.DateTime)
 			Case "smalldatetime" : Return New TType(SqlColType.SmallDateTime)
 			Case "date" : Return New TType(SqlColType.Date)
 			Case "timestamp", "rowversion" : Return New TType(SqlColType.RowVersion)
 			Case "binary", "varbinary", "image" : Return New TType(SqlColType.VarBinary)
-			Case Else : Return New TType(SqlColType.NVarChar) With {.Len = If(Ps.Count > 0, Ps(0), If(N.Contains("char"), 30, -1))}
+			Case "nvarchar", "varchar", "nchar", "char" : Return New TType(SqlColType.NVarChar) With {.Len = If(Ps.Count > 0, Ps(0), 30)}
+			Case Else : Throw New EngineException($"The type {N} is not supported by the SQL Server stand-in.", 40000)
 		End Select
 	End Function
 End Class
@@ -296,23 +294,6 @@ Friend Module EngineValues
 		Next
 		Return If(Not Seen OrElse AllInt, TType.Int, TType.Big)
 	End Function
-
-	Public Function DatePart(Part As String) As String
-		Select Case Part.ToLowerInvariant()
-			Case "year", "yy", "yyyy" : Return "year"
-			Case "quarter", "qq", "q" : Return "quarter"
-			Case "month", "mm", "m" : Return "month"
-			Case "dayofyear", "dy", "y" : Return "dayofyear"
-			Case "day", "dd", "d" : Return "day"
-			Case "week", "wk", "ww" : Return "week"
-			Case "weekday", "dw" : Return "weekday"
-			Case "hour", "hh" : Return "hour"
-			Case "minute", "mi", "n" : Return "minute"
-			Case "second", "ss", "s" : Return "second"
-			Case "millisecond", "ms" : Return "millisecond"
-			Case Else : Throw New EngineException($"'{Part}' is not a recognized datepart option.", 155)
-		End Select
-	End Function
 End Module
 
 #End Region
@@ -461,89 +442,10 @@ Public Class SqlEngine
 					   End Function, False)
 		Fn("__cvdate", Function(A) ToStore(A(0), New TType(CType(CInt(A(1)), SqlColType))))
 		Fn("__dateadd", Function(A)
-							If IsDBNull(A(1)) OrElse IsDBNull(A(2)) Then Return DBNull.Value
-							Dim D = ArgDate(A(2)), N = CInt(Math.Truncate(Convert.ToDouble(A(1), Inv)))
-							Select Case CStr(A(0))
-								Case "year" : D = D.AddYears(N)
-								Case "quarter" : D = D.AddMonths(3 * N)
-								Case "month" : D = D.AddMonths(N)
-								Case "week" : D = D.AddDays(7 * N)
-								Case "hour" : D = D.AddHours(N)
-								Case "minute" : D = D.AddMinutes(N)
-								Case "second" : D = D.AddSeconds(N)
-								Case "millisecond" : D = D.AddMilliseconds(N)
-								Case Else : D = D.AddDays(N)
-							End Select
-							Return D.ToString(DFmt, Inv)
+							If IsDBNull(A(0)) OrElse IsDBNull(A(1)) Then Return DBNull.Value
+							Return ArgDate(A(1)).AddDays(Math.Truncate(Convert.ToDouble(A(0), Inv))).ToString(DFmt, Inv)
 						End Function)
-		Fn("__datediff", Function(A)
-							 If IsDBNull(A(1)) OrElse IsDBNull(A(2)) Then Return DBNull.Value
-							 Dim D1 = ArgDate(A(1)), D2 = ArgDate(A(2))
-							 Select Case CStr(A(0))
-								 Case "year" : Return CLng(D2.Year - D1.Year)
-								 Case "quarter" : Return CLng((D2.Year - D1.Year) * 4 + (D2.Month - 1) \ 3 - (D1.Month - 1) \ 3)
-								 Case "month" : Return CLng((D2.Year - D1.Year) * 12 + D2.Month - D1.Month)
-								 Case "week" : Return CLng((D2.Date.AddDays(-D2.DayOfWeek) - D1.Date.AddDays(-D1.DayOfWeek)).TotalDays / 7)
-								 Case "hour" : Return CLng(Math.Floor((D2 - D1.Date.AddHours(D1.Hour)).TotalHours))
-								 Case "minute" : Return CLng(Math.Floor((D2 - D1.Date.AddHours(D1.Hour).AddMinutes(D1.Minute)).TotalMinutes))
-								 Case "second" : Return CLng(Math.Floor((D2 - D1.AddMilliseconds(-D1.Millisecond)).TotalSeconds))
-								 Case "millisecond" : Return CLng((D2 - D1).TotalMilliseconds)
-								 Case Else : Return CLng((D2.Date - D1.Date).TotalDays)
-							 End Select
-						 End Function)
-		Fn("__datepart", Function(A)
-							 If IsDBNull(A(1)) Then Return DBNull.Value
-							 Dim D = ArgDate(A(1))
-							 Select Case CStr(A(0))
-								 Case "year" : Return CLng(D.Year)
-								 Case "quarter" : Return CLng((D.Month + 2) \ 3)
-								 Case "month" : Return CLng(D.Month)
-								 Case "dayofyear" : Return CLng(D.DayOfYear)
-								 Case "week" : Return CLng(Inv.Calendar.GetWeekOfYear(D, CalendarWeekRule.FirstDay, DayOfWeek.Sunday))
-								 Case "weekday" : Return CLng(D.DayOfWeek) + 1
-								 Case "hour" : Return CLng(D.Hour)
-								 Case "minute" : Return CLng(D.Minute)
-								 Case "second" : Return CLng(D.Second)
-								 Case "millisecond" : Return CLng(D.Millisecond)
-								 Case Else : Return CLng(D.Day)
-							 End Select
-						 End Function)
-		Fn("__fmtdate", Function(A)
-							If IsDBNull(A(0)) Then Return DBNull.Value
-							Dim D = ArgDate(A(0))
-							Select Case CInt(A(1))
-								Case 112 : Return D.ToString("yyyyMMdd", Inv)
-								Case 103 : Return D.ToString("dd/MM/yyyy", Inv)
-								Case 104 : Return D.ToString("dd.MM.yyyy", Inv)
-								Case 105 : Return D.ToString("dd-MM-yyyy", Inv)
-								Case 108, 8 : Return D.ToString("HH:mm:ss", Inv)
-								Case 111 : Return D.ToString("yyyy/MM/dd", Inv)
-								Case 120, 20 : Return D.ToString("yyyy-MM-dd HH:mm:ss", Inv)
-								Case 121, 21 : Return D.ToString(DFmt, Inv)
-								Case 23 : Return D.ToString("yyyy-MM-dd", Inv)
-								Case 126 : Return D.ToString("yyyy-MM-ddTHH:mm:ss.fff", Inv)
-								Case Else : Return D.ToString("MMM dd yyyy h:mmtt", Inv)
-							End Select
-						End Function)
-		Fn("__charindex", Function(A)
-							  If IsDBNull(A(0)) OrElse IsDBNull(A(1)) Then Return DBNull.Value
-							  Dim Start = If(A.Length > 2 AndAlso Not IsDBNull(A(2)), Math.Max(1, CInt(A(2))), 1)
-							  Dim S = Convert.ToString(A(1), Inv)
-							  If Start > S.Length Then Return 0L
-							  Return CLng(S.IndexOf(Convert.ToString(A(0), Inv), Start - 1, StringComparison.OrdinalIgnoreCase) + 1)
-						  End Function)
-		Fn("__replicate", Function(A)
-							  If IsDBNull(A(0)) OrElse IsDBNull(A(1)) Then Return DBNull.Value
-							  Return String.Concat(Enumerable.Repeat(Convert.ToString(A(0), Inv), Math.Max(0, CInt(A(1)))))
-						  End Function)
-		Fn("__floor", Function(A) If(IsDBNull(A(0)), DBNull.Value, CObj(Math.Floor(Convert.ToDouble(A(0), Inv)))))
-		Fn("__ceiling", Function(A) If(IsDBNull(A(0)), DBNull.Value, CObj(Math.Ceiling(Convert.ToDouble(A(0), Inv)))))
-		Fn("__objectid", Function(A)
-							 If IsDBNull(A(0)) Then Return DBNull.Value
-							 Dim N = CStr(A(0)).Split("."c).Last().Trim("["c, "]"c)
-							 If Objects.ContainsKey(N) OrElse Modules.ContainsKey(N) Then Return CLng(Math.Abs(N.ToLowerInvariant().GetHashCode()) Mod 1000000000 + 1)
-							 Return DBNull.Value
-						 End Function, False)
+		Fn("__fmtdate", Function(A) If(IsDBNull(A(0)), DBNull.Value, CObj(ArgDate(A(0)).ToString("yyyyMMdd", Inv))))
 	End Sub
 
 #End Region
@@ -622,16 +524,14 @@ Public Class SqlEngine
 
 End Class
 
-''' <summary>One client connection: its SET NOCOUNT, @@IDENTITY and @@ROWCOUNT.</summary>
+''' <summary>One client connection: its SET NOCOUNT and @@ROWCOUNT.</summary>
 Public Class EngineSession
 	Implements IDisposable
 
 	Friend ReadOnly Eng As SqlEngine
 	Friend NoCount As Boolean
-	Friend Identity As Object = DBNull.Value
 	Friend RowCount As Long
 	Friend Results As New List(Of EngineResult)
-	Friend LastError As EngineException
 
 	Friend Sub New(Eng As SqlEngine)
 		Me.Eng = Eng

@@ -6,8 +6,6 @@ Imports Microsoft.SqlServer.TransactSql.ScriptDom
 
 Friend Enum Flow
 	Normal
-	Break
-	[Continue]
 	[Return]
 End Enum
 
@@ -31,21 +29,9 @@ Partial Public Class SqlEngine
 	End Function
 
 	Private Shared Function BindValue(Name As String, F As Frame) As Object
-		Dim Er = F.S.LastError
 		Select Case Name.ToUpperInvariant()
 			Case "@@ROWCOUNT" : Return F.S.RowCount
-			Case "@@IDENTITY" : Return F.S.Identity
 			Case "SCOPE_IDENTITY" : Return F.ScopeIdentity
-			Case "@@TRANCOUNT", "@@ERROR", "@@NESTLEVEL" : Return 0L
-			Case "@@FETCH_STATUS" : Return -1L
-			Case "@@SPID" : Return 51L
-			Case "@@VERSION" : Return "SQL Server stand-in over SQLite"
-			Case "ERROR_MESSAGE" : Return If(Er Is Nothing, DBNull.Value, CObj(Er.Message))
-			Case "ERROR_NUMBER" : Return If(Er Is Nothing, DBNull.Value, CObj(CLng(Er.Number)))
-			Case "ERROR_SEVERITY" : Return If(Er Is Nothing, DBNull.Value, CObj(CLng(Er.Severity)))
-			Case "ERROR_STATE" : Return If(Er Is Nothing, DBNull.Value, CObj(CLng(Er.State)))
-			Case "ERROR_LINE" : Return If(Er Is Nothing, DBNull.Value, CObj(1L))
-			Case "ERROR_PROCEDURE" : Return DBNull.Value
 			Case Else
 				If Name.StartsWith("@@") Then Throw New EngineException($"Global variable {Name} is not supported by the SQL Server stand-in.", 40000)
 				Return F.Vars(Name).Value
@@ -126,34 +112,13 @@ Partial Public Class SqlEngine
 				Dim I = DirectCast(St, IfStatement)
 				If EvalBool(I.Predicate, F) Then Return ExecStmt(I.ThenStatement, F, Sql)
 				If I.ElseStatement IsNot Nothing Then Return ExecStmt(I.ElseStatement, F, Sql)
-			Case TypeOf St Is WhileStatement
-				Dim W = DirectCast(St, WhileStatement)
-				While EvalBool(W.Predicate, F)
-					Dim R = ExecStmt(W.Statement, F, Sql)
-					If R = Flow.Break Then Exit While
-					If R = Flow.Return Then Return R
-				End While
 			Case TypeOf St Is BeginEndBlockStatement
 				Return ExecList(DirectCast(St, BeginEndBlockStatement).StatementList.Statements, F, Sql)
-			Case TypeOf St Is BreakStatement : Return Flow.Break
-			Case TypeOf St Is ContinueStatement : Return Flow.Continue
 			Case TypeOf St Is ReturnStatement
 				Dim R = DirectCast(St, ReturnStatement)
 				F.ReturnValue = If(R.Expression Is Nothing, 0L, Eval(R.Expression, F))
 				Return Flow.Return
 			Case TypeOf St Is RaiseErrorStatement : RaiseError(DirectCast(St, RaiseErrorStatement), F)
-			Case TypeOf St Is ThrowStatement
-				Dim T = DirectCast(St, ThrowStatement)
-				If T.ErrorNumber Is Nothing Then Throw If(F.S.LastError, New EngineException("THROW without parameters outside a CATCH block.", 10704))
-				Throw New EngineException(Convert.ToString(Eval(T.Message, F), Inv), CInt(Eval(T.ErrorNumber, F)), 16, CByte(CInt(Eval(T.State, F)) And 255))
-			Case TypeOf St Is TryCatchStatement
-				Dim T = DirectCast(St, TryCatchStatement)
-				Try
-					Return ExecList(T.TryStatements.Statements, F, Sql)
-				Catch ex As Exception
-					F.S.LastError = ToEngineEx(ex)
-					Return ExecList(T.CatchStatements.Statements, F, Sql)
-				End Try
 			Case TypeOf St Is PredicateSetStatement
 				Dim P = DirectCast(St, PredicateSetStatement)
 				If (P.Options And SetOptions.NoCount) <> 0 Then F.S.NoCount = P.IsOn
@@ -165,12 +130,6 @@ Partial Public Class SqlEngine
 			Case TypeOf St Is ViewStatementBody : CreateView(DirectCast(St, ViewStatementBody))
 			Case TypeOf St Is ProcedureStatementBody, TypeOf St Is FunctionStatementBody
 				DefineModule(St, Sql.Substring(St.StartOffset, St.FragmentLength), True)
-			Case TypeOf St Is DropObjectsStatement : Drop(DirectCast(St, DropObjectsStatement))
-			Case TypeOf St Is CreateIndexStatement
-				Dim Ci = DirectCast(St, CreateIndexStatement)
-				Dim T = GetObj(Ci.OnName.BaseIdentifier.Value)
-				Exec($"CREATE {If(Ci.Unique, "UNIQUE ", "")}INDEX IF NOT EXISTS {Q(T.Name & "_" & Ci.Name.Value)} ON {Q(T.Name)} (" &
-					 String.Join(", ", Ci.Columns.Select(Function(C) Q(C.Column.MultiPartIdentifier.Identifiers.Last().Value))) & ")")
 			Case Else
 				Throw New EngineException($"The statement {St.GetType().Name} is not supported by the SQL Server stand-in.", 40000)
 		End Select
@@ -225,7 +184,6 @@ Partial Public Class SqlEngine
 		End Using
 		If Obj IsNot Nothing AndAlso Obj.IdentCol IsNot Nothing AndAlso N > 0 Then
 			F.ScopeIdentity = Scalar("SELECT last_insert_rowid()")
-			F.S.Identity = F.ScopeIdentity
 		End If
 		F.S.RowCount = N
 		If Not F.S.NoCount Then F.S.Results.Add(New EngineResult With {.RowCount = N})
@@ -443,25 +401,6 @@ Partial Public Class SqlEngine
 			Conn.CreateFunction(Of Object)(M.Name, Function(A As Object()) CallFunction(Fm, A), False)
 		End If
 		If Persist Then Exec("INSERT OR REPLACE INTO __code(name, body) VALUES (@n, @v1)", {M.Name, Text})
-	End Sub
-
-	Private Sub Drop(St As DropObjectsStatement)
-		For Each N In St.Objects
-			Dim Name = N.BaseIdentifier.Value
-			If TypeOf St Is DropProcedureStatement OrElse TypeOf St Is DropFunctionStatement Then
-				If Modules.Remove(Name) Then
-					Exec("DELETE FROM __code WHERE name = @n", {Name})
-				ElseIf Not St.IsIfExists Then
-					Throw New EngineException($"Cannot drop the object '{Name}', because it does not exist or you do not have permission.", 3701, 11)
-				End If
-			ElseIf Objects.ContainsKey(Name) Then
-				Exec($"DROP {If(Objects(Name).IsView, "VIEW", "TABLE")} {Q(Name)}")
-				Objects.Remove(Name)
-				Exec("DELETE FROM __cols WHERE obj = @n", {Name})
-			ElseIf Not St.IsIfExists Then
-				Throw New EngineException($"Cannot drop the object '{Name}', because it does not exist or you do not have permission.", 3701, 11)
-			End If
-		Next
 	End Sub
 
 #End Region

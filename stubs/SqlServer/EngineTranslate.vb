@@ -92,11 +92,6 @@ Friend Class Translator
 		Return X.Sql
 	End Function
 
-	Private Function AsDate(X As TExpr) As String
-		If X.Type IsNot Nothing AndAlso X.Type.IsDate Then Return X.Sql
-		Return Coerce(X, TType.DT)
-	End Function
-
 	Private Shared Function Wider(A As TType, B As TType) As TType
 		If A Is Nothing Then Return B
 		If B Is Nothing Then Return A
@@ -126,7 +121,8 @@ Friend Class Translator
 		If X.Type Is Nothing OrElse X.Type.IsText Then
 			S = X.Sql
 		ElseIf X.Type.IsDate Then
-			S = $"__fmtdate({X.Sql}, {If(Style, "0")})"
+			If Style <> "112" Then Throw NotSup("This date style")
+			S = $"__fmtdate({X.Sql})"
 		ElseIf X.Type.Kind = SqlColType.Decimal Then
 			S = $"printf('%.{X.Type.Scale}f', {X.Sql})"
 		Else
@@ -196,8 +192,7 @@ Friend Class Translator
 				If Not F.Vars.TryGetValue(N, Slot) Then Throw New EngineException($"Must declare the scalar variable ""{N}"".", 137, 15)
 				Return New TExpr(Bind(N), Slot.Type)
 			Case TypeOf Ex Is GlobalVariableExpression
-				Dim N = DirectCast(Ex, GlobalVariableExpression).Name.ToUpperInvariant()
-				Return New TExpr(Bind(N), If(N = "@@IDENTITY", TType.Ident, If(N = "@@VERSION", TType.Text, TType.Int)))
+				Return New TExpr(Bind(DirectCast(Ex, GlobalVariableExpression).Name.ToUpperInvariant()), TType.Int)
 			Case TypeOf Ex Is ParenthesisExpression
 				Dim I = X(DirectCast(Ex, ParenthesisExpression).Expression, S)
 				Return New TExpr("(" & I.Sql & ")", I.Type) With {.Lit = I.Lit, .IsNull = I.IsNull}
@@ -312,11 +307,11 @@ Friend Class Translator
 				If IsTextish(L) AndAlso IsTextish(R) AndAlso (L.Type IsNot Nothing OrElse R.Type IsNot Nothing) Then
 					Return New TExpr($"({L.Sql} || {R.Sql})", TType.Text)
 				End If
-				If LDate AndAlso Not RDate Then Return New TExpr($"__dateadd('day', {R.Sql}, {L.Sql})", L.Type)
-				If RDate AndAlso Not LDate Then Return New TExpr($"__dateadd('day', {L.Sql}, {R.Sql})", R.Type)
+				If LDate AndAlso Not RDate Then Return New TExpr($"__dateadd({R.Sql}, {L.Sql})", L.Type)
+				If RDate AndAlso Not LDate Then Return New TExpr($"__dateadd({L.Sql}, {R.Sql})", R.Type)
 				Return New TExpr($"({L.Sql} + {R.Sql})", ArithType(L.Type, R.Type, Op))
 			Case BinaryExpressionType.Subtract
-				If LDate AndAlso Not RDate Then Return New TExpr($"__dateadd('day', -({R.Sql}), {L.Sql})", L.Type)
+				If LDate AndAlso Not RDate Then Return New TExpr($"__dateadd(-({R.Sql}), {L.Sql})", L.Type)
 				Return New TExpr($"({L.Sql} - {R.Sql})", ArithType(L.Type, R.Type, Op))
 			Case BinaryExpressionType.Multiply : Return New TExpr($"({L.Sql} * {R.Sql})", ArithType(L.Type, R.Type, Op))
 			Case BinaryExpressionType.Divide
@@ -352,8 +347,7 @@ Friend Class Translator
 		Dim A As Func(Of Integer, TExpr) = Function(I) X(P(I), S)
 		Dim Dist = If(Fc.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "")
 		Select Case U
-			Case "COUNT", "COUNT_BIG"
-				Return New TExpr($"COUNT({Dist}{A(0).Sql}){Over(Fc, S)}", If(U = "COUNT", TType.Int, TType.Big))
+			Case "COUNT" : Return New TExpr($"COUNT({Dist}{A(0).Sql}){Over(Fc, S)}", TType.Int)
 			Case "SUM", "AVG", "MIN", "MAX"
 				Dim V = A(0), T = V.Type
 				If T IsNot Nothing AndAlso (U = "SUM" OrElse U = "AVG") Then
@@ -368,58 +362,21 @@ Friend Class Translator
 				Return New TExpr(Sql, T)
 			Case "STRING_AGG"
 				Return New TExpr($"group_concat({A(0).Sql}, {A(1).Sql})", TType.Text)
-			Case "ROW_NUMBER", "RANK", "DENSE_RANK"
-				Return New TExpr(U & "()" & Over(Fc, S), TType.Big)
+			Case "ROW_NUMBER" : Return New TExpr("ROW_NUMBER()" & Over(Fc, S), TType.Big)
 			Case "ISNULL"
 				Dim L = A(0), R = A(1)
 				Return New TExpr($"IFNULL({L.Sql}, {Coerce(R, L.Type)})", If(L.Type, R.Type))
-			Case "GETDATE", "SYSDATETIME", "GETUTCDATE"
-				Return New TExpr(If(U = "GETUTCDATE", "strftime('%Y-%m-%d %H:%M:%f', 'now')", "__now()"), TType.DT)
-			Case "LEN" : Return New TExpr($"length(rtrim({A(0).Sql}))", TType.Int)
-			Case "DATALENGTH" : Return New TExpr($"length({A(0).Sql})", TType.Int)
-			Case "LTRIM", "RTRIM", "TRIM", "UPPER", "LOWER"
-				Return New TExpr($"{U.ToLowerInvariant()}({A(0).Sql})", TType.Text)
-			Case "SUBSTRING" : Return New TExpr($"substr({A(0).Sql}, {A(1).Sql}, {A(2).Sql})", TType.Text)
-			Case "REPLACE" : Return New TExpr($"replace({A(0).Sql}, {A(1).Sql}, {A(2).Sql})", TType.Text)
-			Case "REPLICATE" : Return New TExpr($"__replicate({A(0).Sql}, {A(1).Sql})", TType.Text)
-			Case "SPACE" : Return New TExpr($"__replicate(' ', {A(0).Sql})", TType.Text)
-			Case "CHARINDEX"
-				Return New TExpr("__charindex(" & String.Join(", ", P.Select(Function(Z) X(Z, S).Sql)) & ")", TType.Int)
+			Case "GETDATE" : Return New TExpr("__now()", TType.DT)
 			Case "CONCAT"
 				Return New TExpr("(" & String.Join(" || ", P.Select(Function(Z) $"IFNULL({ToText(X(Z, S), Nothing, 0)}, '')")) & ")", TType.Text)
-			Case "YEAR", "MONTH", "DAY"
-				Return New TExpr($"CAST(strftime('{If(U = "YEAR", "%Y", If(U = "MONTH", "%m", "%d"))}', {AsDate(A(0))}) AS INTEGER)", TType.Int)
-			Case "DATEADD"
-				Dim D = A(2)
-				Return New TExpr($"__dateadd('{DatePart(PartName(P(0)))}', {A(1).Sql}, {AsDate(D)})", If(D.Type IsNot Nothing AndAlso D.Type.IsDate, D.Type, TType.DT))
-			Case "DATEDIFF"
-				Return New TExpr($"__datediff('{DatePart(PartName(P(0)))}', {AsDate(A(1))}, {AsDate(A(2))})", TType.Int)
-			Case "DATEPART"
-				Return New TExpr($"__datepart('{DatePart(PartName(P(0)))}', {AsDate(A(1))})", TType.Int)
 			Case "ABS" : Dim V = A(0) : Return New TExpr($"abs({V.Sql})", V.Type)
 			Case "ROUND"
 				Dim V = A(0)
 				If V.Type IsNot Nothing AndAlso V.Type.IsInt Then Return New TExpr($"CAST(round({V.Sql}, {A(1).Sql}) AS INTEGER)", V.Type)
 				Return New TExpr($"round({V.Sql}, {A(1).Sql})", V.Type)
-			Case "FLOOR", "CEILING"
-				Dim V = A(0)
-				Dim T = If(V.Type IsNot Nothing AndAlso V.Type.Kind = SqlColType.Decimal, New TType(SqlColType.Decimal, V.Type.Prec, 0), V.Type)
-				Return New TExpr($"__{U.ToLowerInvariant()}({V.Sql})", T)
-			Case "OBJECT_ID" : Return New TExpr($"__objectid({A(0).Sql})", TType.Int)
 			Case "SCOPE_IDENTITY" : Return New TExpr(Bind("SCOPE_IDENTITY"), TType.Ident)
-			Case "ERROR_MESSAGE", "ERROR_PROCEDURE" : Return New TExpr(Bind(U), TType.Text)
-			Case "ERROR_NUMBER", "ERROR_SEVERITY", "ERROR_STATE", "ERROR_LINE" : Return New TExpr(Bind(U), TType.Int)
-			Case Else
-				Throw New EngineException($"'{Name}' is not a recognized built-in function name.", 195, 15)
+			Case Else : Throw NotSup("The function " & Name)
 		End Select
-	End Function
-
-	Private Shared Function PartName(Ex As ScalarExpression) As String
-		Dim C = TryCast(Ex, ColumnReferenceExpression)
-		If C IsNot Nothing Then Return C.MultiPartIdentifier.Identifiers.Last().Value
-		Dim L = TryCast(Ex, Literal)
-		If L IsNot Nothing Then Return L.Value
-		Throw NotSup("This datepart")
 	End Function
 
 #End Region

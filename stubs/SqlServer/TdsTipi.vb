@@ -21,9 +21,8 @@ Friend Module TdsTipi
 	Public ReadOnly Collazione As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 	Private ReadOnly Base1900 As New DateTime(1900, 1, 1)
 	Private ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
-	Private Const INTN As Byte = &H26, BITN As Byte = &H68, FLTN As Byte = &H6D, MONEYN As Byte = &H6E
-	Private Const DATETIMN As Byte = &H6F, DECIMALN As Byte = &H6A, NUMERICN As Byte = &H6C, GUIDN As Byte = &H24
-	Private Const DATEN As Byte = &H28, DATETIME2N As Byte = &H2A
+	Private Const INTN As Byte = &H26, BITN As Byte = &H68, FLTN As Byte = &H6D, DATETIMN As Byte = &H6F
+	Private Const DECIMALN As Byte = &H6A, NUMERICN As Byte = &H6C, DATEN As Byte = &H28
 	Private Const BIGVARBIN As Byte = &HA5, BIGBINARY As Byte = &HAD, BIGVARCHR As Byte = &HA7, BIGCHAR As Byte = &HAF
 	Private Const NVARCHAR As Byte = &HE7, NCHAR As Byte = &HEF
 #End Region
@@ -66,11 +65,10 @@ Friend Module TdsTipi
 		Dim t As New TdsTipo With {.Id = r.ReadByte()}
 		Select Case t.Id
 			Case DATEN
-			Case DATETIME2N : t.Scala = r.ReadByte()
 			Case DECIMALN, NUMERICN : t.Lunghezza = r.ReadByte() : t.Precisione = r.ReadByte() : t.Scala = r.ReadByte()
 			Case BIGVARBIN, BIGBINARY : t.Lunghezza = r.ReadUInt16()
 			Case BIGVARCHR, BIGCHAR, NVARCHAR, NCHAR : t.Lunghezza = r.ReadUInt16() : t.Collazione = r.ReadBytes(5)
-			Case INTN, BITN, FLTN, MONEYN, DATETIMN, GUIDN : t.Lunghezza = r.ReadByte()
+			Case INTN, BITN, DATETIMN : t.Lunghezza = r.ReadByte()
 			Case Else : Throw New NotSupportedException("TDS type 0x" & t.Id.ToString("X2") & " is not supported by the SQL Server stand-in")
 		End Select
 		Return t
@@ -80,7 +78,6 @@ Friend Module TdsTipi
 		w.Write(t.Id)
 		Select Case t.Id
 			Case DATEN
-			Case DATETIME2N : w.Write(t.Scala)
 			Case DECIMALN, NUMERICN : w.Write(CByte(t.Lunghezza)) : w.Write(t.Precisione) : w.Write(t.Scala)
 			Case BIGVARBIN, BIGBINARY : w.Write(CUShort(t.Lunghezza))
 			Case BIGVARCHR, BIGCHAR, NVARCHAR, NCHAR : w.Write(CUShort(t.Lunghezza)) : w.Write(If(t.Collazione, Collazione))
@@ -90,7 +87,7 @@ Friend Module TdsTipi
 #End Region
 
 #Region "Valori"
-	''' <summary>A value as the engine takes it: DBNull, Long/Integer/Short/Byte, Boolean, Decimal, Double, String, DateTime or Byte().</summary>
+	''' <summary>A value as the engine takes it: DBNull, Long/Integer/Short/Byte, Boolean, Decimal, String, DateTime or Byte().</summary>
 	Public Function LeggiValore(r As BinaryReader, t As TdsTipo) As Object
 		If IsVar(t.Id) Then
 			Dim b As Byte()
@@ -118,11 +115,6 @@ Friend Module TdsTipi
 				End Select
 				Return r.ReadInt64()
 			Case BITN : Return r.ReadByte() <> 0
-			Case FLTN : Return If(l = 4, CDbl(r.ReadSingle()), r.ReadDouble())
-			Case MONEYN
-				If l = 4 Then Return r.ReadInt32() / 10000D
-				Dim alto As Long = r.ReadInt32()
-				Return ((alto << 32) Or r.ReadUInt32()) / 10000D
 			Case DATETIMN
 				If l = 4 Then Return Base1900.AddDays(r.ReadUInt16()).AddMinutes(r.ReadUInt16())
 				Dim giorni = r.ReadInt32()
@@ -133,12 +125,6 @@ Friend Module TdsTipi
 				Array.Copy(r.ReadBytes(l - 1), m, l - 1)
 				Return New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), Not positivo, t.Scala)
 			Case DATEN : Return LeggiData(r)
-			Case DATETIME2N
-				Dim tb(7) As Byte
-				Array.Copy(r.ReadBytes(l - 3), tb, l - 3)
-				Dim tempo = BitConverter.ToInt64(tb, 0) * CLng(10 ^ (7 - t.Scala))
-				Return LeggiData(r).AddTicks(tempo)
-			Case GUIDN : Return New Guid(r.ReadBytes(16)).ToString()
 		End Select
 		Throw New NotSupportedException("TDS type 0x" & t.Id.ToString("X2"))
 	End Function
@@ -191,17 +177,8 @@ Friend Module TdsTipi
 				w.Write(CByte(1))
 				w.Write(CByte(If(InBool(v), 1, 0)))
 			Case FLTN
-				w.Write(CByte(t.Lunghezza))
-				If t.Lunghezza = 4 Then w.Write(Convert.ToSingle(v, Inv)) Else w.Write(Convert.ToDouble(v, Inv))
-			Case MONEYN
-				Dim m = CLng(Math.Round(InDecimale(v) * 10000D))
-				w.Write(CByte(t.Lunghezza))
-				If t.Lunghezza = 4 Then
-					w.Write(CInt(m))
-				Else
-					w.Write(CInt(m >> 32))
-					w.Write(CUInt(m And &HFFFFFFFFL))
-				End If
+				w.Write(CByte(8))
+				w.Write(Convert.ToDouble(v, Inv))
 			Case DATETIMN
 				Dim d = InData(v)
 				Dim giorni = (d.Date - Base1900).Days
@@ -232,15 +209,6 @@ Friend Module TdsTipi
 			Case DATEN
 				w.Write(CByte(3))
 				ScriviData(w, InData(v))
-			Case DATETIME2N
-				Dim d = InData(v)
-				Dim n = If(t.Scala <= 2, 3, If(t.Scala <= 4, 4, 5))
-				w.Write(CByte(n + 3))
-				w.Write(BitConverter.GetBytes(d.TimeOfDay.Ticks \ CLng(10 ^ (7 - t.Scala))), 0, n)
-				ScriviData(w, d)
-			Case GUIDN
-				w.Write(CByte(16))
-				w.Write(Guid.Parse(Convert.ToString(v, Inv)).ToByteArray())
 			Case Else
 				Throw New NotSupportedException("TDS type 0x" & t.Id.ToString("X2"))
 		End Select
