@@ -79,6 +79,14 @@ Public Class LogicaOrdini
 	Private Sub CheckArtNonAttivi(ByRef Items As DataTable)
 		_ArtNonAttivi = New DataTable
 		_ArtNonAttivi = Items.Clone()
+
+		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} <> {1}", "CodStatoArt", CShort(Sydadex.Base.Enumerati.Articolo_CodStato.Attivo)))
+
+		If WorkRows.Length Then
+			For ii As Integer = 0 To WorkRows.GetUpperBound(0)
+				_ArtNonAttivi.ImportRow(WorkRows(ii))
+			Next
+		End If
 	End Sub
 	Private Sub CheckArtQtaOrdZero(ByRef Items As DataTable)
 		_ArtQtaOrdZero = New DataTable

@@ -133,29 +133,7 @@ CREATE TABLE dbo.DocVendRiepilogoIVA (
 )
 GO
 
--- IDsDocRif: the sales documents that the header's lines refer to, joined with '|'.
--- FLIsDocEComm: the header came from an e-commerce order.
-CREATE VIEW dbo.viewDocVendTestata AS
-SELECT T.*,
-  ISNULL(PV.Codice, '') AS CodPV, ISNULL(PV.PartitaIVA, '') AS PartitaIVAPV, ISNULL(PV.CodiceFiscale, '') AS CodiceFiscalePV,
-  ISNULL(PR.Codice, '') AS CodPVRitiro, ISNULL(PR.Descrizione, '') AS DescrPVRitiro,
-  ISNULL(C.Codice, '') AS CodClienteFatt, ISNULL(C.RagioneSociale, '') AS DescrClienteFatt,
-  ISNULL(C.FLPrezziNettoIVA, CAST(0 AS bit)) AS Cliente_FLPrezziNettoIVA, '' AS CodClienteFattModPag,
-  '' AS ClienteDest_Descrizione, '' AS CodVettore,
-  ISNULL(N.Sigla, '') AS Cliente_SiglaNazione, ISNULL(NF.Sigla, '') AS Cliente_FatturaPA_SiglaNazione,
-  dbo.ufnGetLocDescrInfoComune(1, 56, T.CodTipo) AS DescrTipo,
-  dbo.ufnGetLocDescrInfoComune(1, 57, T.FatturaPA_CodStatoTrasm) AS FatturaPA_DescrStatoTrasm,
-  CAST(CASE WHEN T.ECommIDOrdine <> '' THEN 1 ELSE 0 END AS bit) AS FLIsDocEComm,
-  ISNULL((SELECT STRING_AGG(CAST(R.IDDocVendTestataRif AS nvarchar(20)), '|')
-          FROM (SELECT DISTINCT IDDocVendTestataRif FROM dbo.DocVendRighe
-                WHERE IDDocVendTestata = T.IDDocVendTestata AND IDDocVendTestataRif <> -1) R), '') AS IDsDocRif
-FROM dbo.DocVendTestata T
-LEFT JOIN dbo.PuntiVendita PV ON PV.IDPV = T.IDPV
-LEFT JOIN dbo.PuntiVendita PR ON PR.IDPV = T.IDPVRitiro
-LEFT JOIN dbo.ClientiFatt C ON C.IDClienteFatt = T.IDClienteFatt
-LEFT JOIN dbo.Nazioni N ON N.IDNazione = T.Cliente_IDNazione
-LEFT JOIN dbo.Nazioni NF ON NF.IDNazione = T.Cliente_FatturaPA_IDNazione
-GO
+-- viewDocVendTestata is in 04_DocRifat_FatturaPA.sql: it also lists the deferred invoices.
 
 CREATE VIEW dbo.viewDocVendRighe AS
 SELECT R.*,

@@ -112,6 +112,41 @@ FROM dbo.DocRifatRiepilogoIVA R
 LEFT JOIN dbo.AliquoteIVA I ON I.IDAliquotaIVA = R.IDAliquotaIVA
 GO
 
+-- IDsDocRif: the sales documents that the header's lines refer to, joined with '|'.
+-- FLIsDocEComm: the header came from an e-commerce order.
+CREATE VIEW dbo.viewDocVendTestata AS
+SELECT T.*,
+  ISNULL(PV.Codice, '') AS CodPV, ISNULL(PV.PartitaIVA, '') AS PartitaIVAPV, ISNULL(PV.CodiceFiscale, '') AS CodiceFiscalePV,
+  ISNULL(PR.Codice, '') AS CodPVRitiro, ISNULL(PR.Descrizione, '') AS DescrPVRitiro,
+  ISNULL(C.Codice, '') AS CodClienteFatt, ISNULL(C.RagioneSociale, '') AS DescrClienteFatt,
+  ISNULL(C.FLPrezziNettoIVA, CAST(0 AS bit)) AS Cliente_FLPrezziNettoIVA, '' AS CodClienteFattModPag,
+  '' AS ClienteDest_Descrizione, '' AS CodVettore,
+  ISNULL(N.Sigla, '') AS Cliente_SiglaNazione, ISNULL(NF.Sigla, '') AS Cliente_FatturaPA_SiglaNazione,
+  dbo.ufnGetLocDescrInfoComune(1, 56, T.CodTipo) AS DescrTipo,
+  dbo.ufnGetLocDescrInfoComune(1, 57, T.FatturaPA_CodStatoTrasm) AS FatturaPA_DescrStatoTrasm,
+  CAST(CASE WHEN T.ECommIDOrdine <> '' THEN 1 ELSE 0 END AS bit) AS FLIsDocEComm,
+  ISNULL((SELECT STRING_AGG(CAST(R.IDDocVendTestataRif AS nvarchar(20)), '|')
+          FROM (SELECT DISTINCT IDDocVendTestataRif FROM dbo.DocVendRighe
+                WHERE IDDocVendTestata = T.IDDocVendTestata AND IDDocVendTestataRif <> -1) R), '') AS IDsDocRif
+-- Deferred invoices (DocRifatTestata, CodTipo 2) come with their ID negated, the other columns at their defaults.
+FROM (SELECT * FROM dbo.DocVendTestata
+      UNION ALL
+      SELECT -D.IDDocRifatTestata, D.IDPV, D.IDClienteFatt, CAST(0 AS smallint), '', '', '', '', '', '', '',
+        '', '', '', '', '', '', -1, '', '', '', '', CAST(0 AS smallint), -1, '', CAST(0 AS smallint), '', '',
+        '', '', '', '', -1, '', '', -1, -1, -1, -1, D.CodTipo, CAST(0 AS smallint), CAST(0 AS smallint),
+        CAST(0 AS smallint), CAST(0 AS smallint), CAST('19000101' AS smalldatetime), '', D.Numero, D.Suffisso,
+        CAST(D.Data AS smalldatetime), CAST('19000101' AS smalldatetime), 0, 0, 0, 0, 0, 0, 0, 0, '',
+        D.Imponibile, D.Imposta, 0, 0, 1, CAST(0 AS bit), CAST(0 AS bit), CAST(0 AS bit), CAST(0 AS bit),
+        CAST(0 AS bit), '', '', '', -1, CAST(0 AS smallint), CAST(0 AS bit), CAST(0 AS smallint), -1, '', '',
+        D.TimeStampCol
+      FROM dbo.DocRifatTestata D WHERE D.CodTipo = 2) T
+LEFT JOIN dbo.PuntiVendita PV ON PV.IDPV = T.IDPV
+LEFT JOIN dbo.PuntiVendita PR ON PR.IDPV = T.IDPVRitiro
+LEFT JOIN dbo.ClientiFatt C ON C.IDClienteFatt = T.IDClienteFatt
+LEFT JOIN dbo.Nazioni N ON N.IDNazione = T.Cliente_IDNazione
+LEFT JOIN dbo.Nazioni NF ON NF.IDNazione = T.Cliente_FatturaPA_IDNazione
+GO
+
 -- A deferred invoice (CodTipo 2) takes the next number of its store and year, whatever @Numero holds.
 CREATE PROCEDURE dbo.uspInsDocRifatTestata
   @IDPV int, @IDFornitore int, @IDClienteFatt int, @IDSchemaPagClienteFatt int, @CodTipo smallint,
@@ -179,7 +214,12 @@ BEGIN
   SET NOCOUNT ON
   DELETE FROM dbo.DocRifatTestata WHERE IDDocRifatTestata = @IDDocRifatTestata AND TimeStampCol = @TimeStampCol
   IF @@ROWCOUNT = 0
+  BEGIN
     RAISERROR('DocRifatTestata: modificata o cancellata da un altro utente.', 16, 1)
+    RETURN
+  END
+  DELETE FROM dbo.DocRifatRighe WHERE IDDocRifatTestata = @IDDocRifatTestata
+  DELETE FROM dbo.DocRifatRiepilogoIVA WHERE IDDocRifatTestata = @IDDocRifatTestata
 END
 GO
 

@@ -151,7 +151,7 @@ Public Class DocRifatTests
 	End Sub
 
 	<Fact>
-	Public Sub Testata_CheckDocRifEConsistenzaDeiRiferimenti()
+	Public Sub Testata_DelItemECheckDocRifConsistence_LiberanoIlDDT()
 		Dim DDT = NuovaTestata()
 		Dim Fatt = NuovaTestata(DocRifatTestate.Tipo.FatturaDiff)
 		Dim IDAcq = Fx.Insert("INSERT INTO DocAcqTestata (IDPV, CodTipo, Numero, Data, DataMov, FLIsDocRif) VALUES (" & DDT.IDPV & ", 3, '1', '20240501', '20240501', 1)")
@@ -160,12 +160,14 @@ Public Class DocRifatTests
 			R.IDDocRifatTestataRif = DDT.ID
 			R.NumRigaRif = 1
 			DRR.AddItem(R)
+			Fx.Exec("INSERT INTO DocRifatRiepilogoIVA (IDDocRifatTestata, IDAliquotaIVA) SELECT " & Fatt.ID & ", IDAliquotaIVA FROM AliquoteIVA WHERE Codice = '22'")
 			Assert.True(DRT.CheckDocRif(DDT.ID))
 			Assert.False(DRT.CheckDocRif(DDT.ID))
 			Dim Rif = DRT.GetItem(Fatt.ID).IDsDocRif
 			Assert.Equal({DDT.ID.ToString}, Rif)
 
-			DRR.ClearAllRows(Fatt.ID)
+			DRT.DelItem(DRT.GetItem(Fatt.ID))
+			Assert.Equal(0, CInt(Fx.Exec("SELECT (SELECT COUNT(*) FROM DocRifatRighe WHERE IDDocRifatTestata = " & Fatt.ID & ") + (SELECT COUNT(*) FROM DocRifatRiepilogoIVA WHERE IDDocRifatTestata = " & Fatt.ID & ")")))
 			DRT.CheckDocRifConsistence(Rif.Concat({(999000000000000000L + IDAcq).ToString}).ToArray)
 			Assert.True(DRT.CheckDocRif(DDT.ID))
 			Assert.False(CBool(Fx.Exec("SELECT FLIsDocRif FROM DocAcqTestata WHERE IDDocAcqTestata = " & IDAcq)))

@@ -99,6 +99,17 @@ Public Class DocVendTests
 			Dim CF = Valore("SELECT CodiceFiscale FROM PuntiVendita WHERE IDPV = " & IDPV).ToString
 			Assert.Equal(F.ID, DVT.GetItemID(PIVA, CF, 1, "", Now.Date))
 			Assert.Equal(0L, DVT.GetItemID(PIVA, CF, 7, "", Now.Date))
+			Dim Diff As New DocRifatTestate.DocRifatTestata
+			Diff.SetDefault()
+			Diff.IDPV = IDPV
+			Diff.IDClienteFatt = IDCliente
+			Diff.CodTipo = DocRifatTestate.Tipo.FatturaDiff
+			Diff.Suffisso = "D"
+			Diff.Data = Now.Date
+			Using DRT As New DocRifatTestate(Fx.DBParams)
+				DRT.AddItem(Diff)
+			End Using
+			Assert.Equal(-Diff.ID, DVT.GetItemID(PIVA, CF, 1, "D", Now.Date))
 			' Slip: the three GetItemID overloads hid the base GetItemID(WSID).
 			Assert.Equal(T.ID, DVT.GetItemID(T.WSID))
 			Assert.Equal(-1L, DVT.GetItemID("nessuno"))

@@ -1,3 +1,5 @@
+Imports Sydadex.Base.Enumerati
+
 Public Class LogicaOrdiniTests
 
 	Private Shared Function RigheOrdine() As DataTable
@@ -11,6 +13,7 @@ Public Class LogicaOrdiniTests
 		dt.Columns.Add("PezziCartone", GetType(Integer))
 		dt.Columns.Add("CodTipoVendArt", GetType(Short))
 		dt.Columns.Add("UnitaMisuraAcqFLImballo", GetType(Boolean))
+		dt.Columns.Add("CodStatoArt", GetType(Short)).DefaultValue = Articolo_CodStato.Attivo
 		dt.Rows.Add("A1", 1, 2D, True, 1D, 1D, 1, 1, False)
 		dt.Rows.Add("B2", 2, 2D, True, 1D, 1D, 1, 1, False)
 		dt.Rows.Add("B2", 2, 2D, True, 2D, 2D, 1, 1, False)
@@ -20,6 +23,7 @@ Public Class LogicaOrdiniTests
 		dt.Rows.Add("E5", 6, 2D, True, 0D, 0D, 1, 1, False)
 		dt.Rows.Add("F6", 7, 2D, True, 3D, 3D, 12, 1, True)
 		dt.Rows.Add("G7", -1, 2D, True, 1D, 1D, 1, 1, False)
+		dt.Rows.Add("H8", 8, 2D, True, 1D, 1D, 1, 1, False, Articolo_CodStato.Proposto)
 		Return dt
 	End Function
 
@@ -36,7 +40,7 @@ Public Class LogicaOrdiniTests
 			Assert.Equal(1, Logica.ArtNonTrovati.Rows.Count)
 			Assert.Equal("C3", Codici(Logica.ArtSenzaCosto))
 			Assert.Equal("D4", Codici(Logica.ArtNonOrdinabili))
-			Assert.Equal(0, Logica.ArtNonAttivi.Rows.Count)
+			Assert.Equal("H8", Codici(Logica.ArtNonAttivi))
 			Assert.Equal("E5", Codici(Logica.ArtQtaOrdZero))
 			Assert.Equal("F6", Codici(Logica.ArtQtaOrdMax))
 			Assert.Equal("G7", Codici(Logica.ArtNonInArchivio))
