@@ -165,7 +165,7 @@ AS
 BEGIN
   SET NOCOUNT ON
   IF @Numero = '-1'
-    SELECT @Numero = CAST(ISNULL(MAX(CAST(Numero AS int)), 0) + 1 AS nvarchar(20))
+    SELECT @Numero = CAST(ISNULL(MAX(TRY_CAST(Numero AS int)), 0) + 1 AS nvarchar(20))
     FROM dbo.DocAcqTestata WHERE IDPV = @IDPV AND CodTipo = @CodTipo
   INSERT INTO dbo.DocAcqTestata (IDPV, IDFornitore, IDFornitoreCeDi, CodStato, CodTipo, Numero, Data, DataMov,
     SubTotCostoAggPerc, SubTotCostoAggVal, SubTotScontoPerc, SubTotScontoVal, SpeseTrasportoVal,

@@ -196,7 +196,7 @@ Friend Module EngineValues
 
 	Public Function ConvErr(V As Object, T As TType) As EngineException
 		If T.IsDate Then Return New EngineException("Conversion failed when converting date and/or time from character string.", 241)
-		Return New EngineException($"Conversion failed when converting the value '{Convert.ToString(V, Inv)}' to data type {T.Kind.ToString().ToLowerInvariant()}.", 245)
+		Return New EngineException($"Conversion failed when converting the {If(TypeOf V Is String, "nvarchar ", "")}value '{Convert.ToString(V, Inv)}' to data type {T.Kind.ToString().ToLowerInvariant()}.", 245)
 	End Function
 
 	Public Function ToDec(V As Object, T As TType) As Decimal
@@ -239,6 +239,13 @@ Friend Module EngineValues
 		End If
 		If T.IsInt Then
 			If TypeOf V Is Long Then Return V
+			If TypeOf V Is String Then
+				' Text converts only when it is a whole number; blank text is 0.
+				Dim L As Long
+				If CStr(V).Trim() = "" Then Return 0L
+				If Long.TryParse(CStr(V).Trim(), NumberStyles.AllowLeadingSign, Inv, L) Then Return L
+				Throw ConvErr(V, T)
+			End If
 			Return CLng(Decimal.Truncate(ToDec(V, T)))
 		End If
 		If T.Kind = SqlColType.Decimal Then Return CDbl(Math.Round(ToDec(V, T), T.Scale, MidpointRounding.AwayFromZero))
@@ -411,6 +418,7 @@ Public Class SqlEngine
 			If G.Success Then Return New EngineException($"Violation of PRIMARY KEY constraint 'PK_{G.Groups(2).Value}'. Cannot insert duplicate key in object 'dbo.{G.Groups(2).Value}'.", 2627, 14)
 			G = Regex.Match(Msg, "^NOT NULL constraint failed: (\w+)\.(\w+)")
 			If G.Success Then Return New EngineException($"Cannot insert the value NULL into column '{G.Groups(2).Value}', table 'dbo.{G.Groups(1).Value}'; column does not allow nulls. INSERT fails.", 515)
+			If Msg.StartsWith("Conversion failed") Then Return New EngineException(Msg, If(Msg.Contains("date and/or time"), 241, 245))
 			If Msg.StartsWith("FOREIGN KEY constraint failed") Then Return New EngineException("The statement conflicted with a FOREIGN KEY constraint.", 547)
 			G = Regex.Match(Msg, "^no such table: (?:\w+\.)?(\w+)")
 			If G.Success Then Return New EngineException($"Invalid object name '{G.Groups(1).Value}'.", 208)
@@ -440,7 +448,16 @@ Public Class SqlEngine
 						   RvCounter += 1
 						   Return BitConverter.GetBytes(RvCounter).Reverse().ToArray()
 					   End Function, False)
-		Fn("__cvdate", Function(A) ToStore(A(0), New TType(CType(CInt(A(1)), SqlColType))))
+		' __cv(value, kind[, scale]): a value converted to a type as SQL Server converts it (decimals
+		' rounded half away from zero in System.Decimal); __trycv gives NULL where __cv fails.
+		Fn("__cv", Function(A) ToStore(A(0), New TType(CType(CInt(A(1)), SqlColType), 38, If(A.Length > 2, CInt(A(2)), 0))))
+		Fn("__trycv", Function(A)
+						  Try
+							  Return ToStore(A(0), New TType(CType(CInt(A(1)), SqlColType), 38, CInt(A(2))))
+						  Catch ex As EngineException
+							  Return DBNull.Value
+						  End Try
+					  End Function)
 		Fn("__dateadd", Function(A)
 							If IsDBNull(A(0)) OrElse IsDBNull(A(1)) Then Return DBNull.Value
 							Return ArgDate(A(1)).AddDays(Math.Truncate(Convert.ToDouble(A(0), Inv))).ToString(DFmt, Inv)

@@ -72,7 +72,7 @@ Friend Class Translator
 			Return SqlLit(N)
 		End If
 		If X.Type Is Nothing OrElse X.Type.IsText OrElse (X.Type.IsDate AndAlso X.Type.Kind <> T.Kind AndAlso T.Kind <> SqlColType.DateTime) Then
-			Return $"__cvdate({X.Sql}, {CInt(T.Kind)})"
+			Return $"__cv({X.Sql}, {CInt(T.Kind)})"
 		End If
 		Return X.Sql
 	End Function
@@ -81,11 +81,11 @@ Friend Class Translator
 	Public Shared Function CoerceStore(X As TExpr, T As TType) As String
 		If T Is Nothing OrElse X.IsNull Then Return X.Sql
 		If T.IsDate Then
-			If X.Type IsNot Nothing AndAlso X.Type.IsDate AndAlso X.Type.Kind <> T.Kind Then Return $"__cvdate({X.Sql}, {CInt(T.Kind)})"
+			If X.Type IsNot Nothing AndAlso X.Type.IsDate AndAlso X.Type.Kind <> T.Kind Then Return $"__cv({X.Sql}, {CInt(T.Kind)})"
 			Return Coerce(X, T)
 		End If
 		If T.Kind = SqlColType.Decimal AndAlso X.Type IsNot Nothing AndAlso Not (X.Type.Kind = SqlColType.Decimal AndAlso X.Type.Scale <= T.Scale) AndAlso Not X.Type.IsInt Then
-			Return $"round({X.Sql}, {T.Scale})"
+			Return $"__cv({X.Sql}, {CInt(SqlColType.Decimal)}, {T.Scale})"
 		End If
 		If T.IsInt AndAlso T.Kind <> SqlColType.Bit AndAlso X.Type IsNot Nothing AndAlso (X.Type.Kind = SqlColType.Decimal OrElse X.Type.Kind = SqlColType.Float) Then Return $"CAST({X.Sql} AS INTEGER)"
 		If T.Kind = SqlColType.Bit AndAlso X.Type IsNot Nothing AndAlso X.Type.Kind <> SqlColType.Bit Then Return $"(CASE WHEN {X.Sql} IS NULL THEN NULL WHEN {X.Sql} <> 0 THEN 1 ELSE 0 END)"
@@ -137,18 +137,18 @@ Friend Class Translator
 			S = ToText(X, Style, T.Len)
 		ElseIf T.IsDate Then
 			If X.Lit Is Nothing AndAlso X.Type IsNot Nothing AndAlso Not X.Type.IsText AndAlso Not X.Type.IsDate Then
-				S = $"__cvdate({X.Sql}, {CInt(T.Kind)})"
+				S = $"__cv({X.Sql}, {CInt(T.Kind)})"
 			ElseIf X.Type IsNot Nothing AndAlso X.Type.IsDate AndAlso X.Type.Kind <> T.Kind Then
-				S = $"__cvdate({X.Sql}, {CInt(T.Kind)})"
+				S = $"__cv({X.Sql}, {CInt(T.Kind)})"
 			Else
 				S = Coerce(X, T)
 			End If
 		ElseIf T.Kind = SqlColType.Bit Then
 			S = $"(CASE WHEN {X.Sql} IS NULL THEN NULL WHEN {X.Sql} <> 0 THEN 1 ELSE 0 END)"
 		ElseIf T.IsInt Then
-			S = $"CAST({X.Sql} AS INTEGER)"
+			S = If(IsTextish(X), $"__cv({X.Sql}, {CInt(T.Kind)})", $"CAST({X.Sql} AS INTEGER)")
 		ElseIf T.Kind = SqlColType.Decimal Then
-			S = $"round(CAST({X.Sql} AS REAL), {T.Scale})"
+			S = $"__cv({X.Sql}, {CInt(T.Kind)}, {T.Scale})"
 		ElseIf T.Kind = SqlColType.Float Then
 			S = $"CAST({X.Sql} AS REAL)"
 		Else
@@ -210,6 +210,10 @@ Friend Class Translator
 			Case TypeOf Ex Is CastCall
 				Dim C = DirectCast(Ex, CastCall)
 				Return CastTo(X(C.Parameter, S), TType.FromRef(C.DataType), Nothing)
+			Case TypeOf Ex Is TryCastCall
+				Dim C = DirectCast(Ex, TryCastCall), T = TType.FromRef(C.DataType)
+				If Not (T.IsInt OrElse T.Kind = SqlColType.Decimal) Then Throw NotSup("TRY_CAST to this type")
+				Return New TExpr($"__trycv({X(C.Parameter, S).Sql}, {CInt(T.Kind)}, {T.Scale})", T)
 			Case TypeOf Ex Is ConvertCall
 				Dim C = DirectCast(Ex, ConvertCall)
 				Return CastTo(X(C.Parameter, S), TType.FromRef(C.DataType), If(C.Style Is Nothing, Nothing, X(C.Style, S).Sql))
@@ -373,6 +377,7 @@ Friend Class Translator
 			Case "ROUND"
 				Dim V = A(0)
 				If V.Type IsNot Nothing AndAlso V.Type.IsInt Then Return New TExpr($"CAST(round({V.Sql}, {A(1).Sql}) AS INTEGER)", V.Type)
+				If V.Type IsNot Nothing AndAlso V.Type.Kind = SqlColType.Decimal Then Return New TExpr($"__cv({V.Sql}, {CInt(SqlColType.Decimal)}, {A(1).Sql})", V.Type)
 				Return New TExpr($"round({V.Sql}, {A(1).Sql})", V.Type)
 			Case "SCOPE_IDENTITY" : Return New TExpr(Bind("SCOPE_IDENTITY"), TType.Ident)
 			Case Else : Throw NotSup("The function " & Name)

@@ -113,6 +113,10 @@ Public Class DocAcqTests
 			T2.Data = Data.AddDays(-1)
 			T2.DataMov = Data
 			Assert.Equal(DocAcqTestata_CheckItemResult.OK, D.CheckItem(T2))
+			' The typed number F/12 is left out when the next number is taken
+			Dim T3 = Testata(PV, Forn, DocAcqTestata_Tipo.Fattura)
+			D.AddItem(T3)
+			Assert.Equal("1", T3.Numero)
 		End Using
 	End Sub
 
@@ -221,7 +225,7 @@ Public Class DocAcqTests
 		Dim Art = MasterData.NuovoArticolo(F), Art2 = MasterData.NuovoArticolo(F)
 		Dim IDTestata = Documento(PV, Forn, DocAcqTestata_Tipo.DDT)
 		Using R As New DocAcqRighe(F.DBParams)
-			Dim R1 = Riga(IDTestata, 1, Art, 2.345D, 3), R2 = Riga(IDTestata, 2, Art2, 1D, 1)
+			Dim R1 = Riga(IDTestata, 1, Art, 2.345D, 3), R2 = Riga(IDTestata, 2, Art2, 16.415D, 1)
 			R1.CodArtForn = "XF1" : R1.ScontoPerc = "10+5" : R1.IDsPrzListinoOrdineMF.Add(7)
 			R.AddItem(R1)
 			R.AddItem(R2)
@@ -243,6 +247,8 @@ Public Class DocAcqTests
 			Dim Lista = R.ItemList(Nothing, "IDDocAcqTestata = " & IDTestata, "NumRiga")
 			Assert.Equal(5, CInt(Lista.Rows.Find({IDTestata, 1})("Quantita")))
 			Assert.Equal(11.73D, CDec(Lista.Rows(0)("ImportoRiga")))
+			' Half a cent rounds away from zero, as SQL Server rounds decimals
+			Assert.Equal(16.42D, CDec(Lista.Rows(1)("ImportoRiga")))
 
 			R.DelItem(R.GetItem(IDTestata, 2))
 			Assert.Equal(1, R.Count("IDDocAcqTestata = " & IDTestata))
