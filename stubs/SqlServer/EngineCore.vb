@@ -450,10 +450,11 @@ Public Class SqlEngine
 					   End Function, False)
 		' __cv(value, kind[, scale]): a value converted to a type as SQL Server converts it (decimals
 		' rounded half away from zero in System.Decimal); __trycv gives NULL where __cv fails.
-		Fn("__cv", Function(A) ToStore(A(0), New TType(CType(CInt(A(1)), SqlColType), 38, If(A.Length > 2, CInt(A(2)), 0))))
+		Dim Cv As Func(Of Object(), Object) = Function(A) ToStore(A(0), New TType(CType(CInt(A(1)), SqlColType), 38, If(A.Length > 2, CInt(A(2)), 0)))
+		Fn("__cv", Cv)
 		Fn("__trycv", Function(A)
 						  Try
-							  Return ToStore(A(0), New TType(CType(CInt(A(1)), SqlColType), 38, CInt(A(2))))
+							  Return Cv(A)
 						  Catch ex As EngineException
 							  Return DBNull.Value
 						  End Try
