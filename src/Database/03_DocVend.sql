@@ -371,7 +371,8 @@ BEGIN
   SELECT IDDocVendTestata, CodTipo, DescrTipo, Numero, Suffisso, Data, IDClienteFatt, Cliente_Nominativo,
     Imponibile, Imposta
   FROM dbo.viewDocVendTestata
-  WHERE IDDocVendTestata IN (SELECT IDDocVendTestataRif FROM dbo.DocVendRighe WHERE IDDocVendTestata = @IDDocVendTestata)
+  WHERE IDDocVendTestata IN (SELECT IDDocVendTestataRif FROM dbo.DocVendRighe
+                             WHERE IDDocVendTestata = @IDDocVendTestata AND IDDocVendTestataRif <> -1)
   ORDER BY Data, Numero
 END
 GO

@@ -212,6 +212,9 @@ Public Class DocVendTests
 			Dim Iva22 = Cast.Select("CodAliquotaIVA = '22'")(0)
 			Assert.Equal({150D, 33D}, {CDec(Iva22("Imponibile")), CDec(Iva22("Imposta"))})
 
+			' Deferred invoice 1 stands in the view as -1, the reference of lines 1 and 2 that refer to nothing.
+			Fx.Exec("SET IDENTITY_INSERT DocRifatTestata ON; DELETE FROM DocRifatTestata WHERE IDDocRifatTestata = 1; " &
+				"INSERT INTO DocRifatTestata (IDDocRifatTestata, IDPV, CodTipo, Data) VALUES (1, " & T.IDPV & ", 2, GETDATE()); SET IDENTITY_INSERT DocRifatTestata OFF")
 			Dim DocRif = DVT.ItemListDocRif(T.ID)
 			Assert.Equal(Rif.ID, CLng(DocRif.Rows.Cast(Of DataRow).Single()("IDDocVendTestata")))
 		End Using
