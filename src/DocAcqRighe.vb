@@ -293,60 +293,62 @@ Public Class DocAcqRighe
         Dim Item As New DocAcqRiga
         Item.SetDefault()
 
-        If rd.Read Then
+        Try
+            If rd.Read Then
 
-            Item.IDDocAcqTestata = IDDocAcqTestata
-            Item.NumRiga = NumRiga
-            Item.CodTipo = CShort(rd("CodTipo"))
-            Item.IDArt = CInt(rd("IDArt"))
-            Item.IDLotto = CLng(rd("IDLotto"))
-            Item.CodArt = rd("CodArt").ToString.Trim
-            Item.IDFornitore = CInt(rd("IDFornitore"))
-            Item.IDDeposito = CInt(rd("IDDeposito"))
-            Item.CodArtForn = rd("CodArtForn").ToString.Trim
-            Item.CodArtFornCeDi = rd("CodArtFornCeDi").ToString.Trim
-            Item.CodVendita = rd("CodVendita").ToString.Trim
-            Item.CodLetturaTerm = rd("CodLetturaTerm").ToString.Trim
-            Item.QtaConf = CDec(rd("QtaConf"))
-            Item.Descrizione = rd("Descrizione").ToString.Trim
-            Item.DescrArtForn = rd("DescrArtForn").ToString.Trim
-            Item.IDUnitaMisura = CInt(rd("IDUnitaMisura"))
-            Item.PezziCartone = CInt(rd("PezziCartone"))
-            Item.AliquotaIVA = CDec(rd("AliquotaIVA"))
-            Item.Ordinabile = CBool(rd("FLOrdinabile"))
-            Item.CodTipoPrezzo = CShort(rd("CodTipoListino"))
-            Item.CostoNettoSconti = CDec(rd("CostoNettoSconti"))
-            Item.CostoAggVal = CDec(rd("CostoAggVal"))
-            Item.CostoAggPerc = CDec(rd("CostoAggPerc"))
-            Item.ScontoVal = CDec(rd("ScontoVal"))
-            ' The discount strings keep their stored text with commas turned into dots and,
-            ' unlike the other text fields, are not trimmed.
-            Item.ScontoPerc = rd("ScontoPerc").ToString.Replace(",", ".")
-            Item.ScontoMerce = rd("ScontoMerce").ToString.Replace(",", ".")
-            Item.Costo = CDec(rd("Costo"))
-            Item.IDUnitaMisuraAcq = CInt(rd("IDUnitaMisuraAcq"))
-            Item.Quantita = CInt(rd("Quantita"))
-            Item.QtaMisura = CDec(rd("QtaMisura"))
-            Item.Esportato = CBool(rd("FLEsportato"))
-            Item.Nota = rd("Nota").ToString.Trim
-            Item.InfoExport = rd("InfoExport").ToString.Trim
-            Item.OrdDeposito = CBool(rd("FLOrdDeposito"))
-            Item.TipoOmaggio = CShort(rd("CodOmaggio"))
-            Item.IDDocAcqTestataRif = CLng(rd("IDDocAcqTestataRif"))
-            Item.NumRigaRif = CInt(rd("NumRigaRif"))
-            Item.IDsPrzListinoOrdineMF = eStringhe.ToInt64Collection(rd("IDsPrzListinoOrdineMF").ToString.Split("|"c))
-            Item.TimeStamp = rd("TimeStampCol")
+                Item.IDDocAcqTestata = IDDocAcqTestata
+                Item.NumRiga = NumRiga
+                Item.CodTipo = CShort(rd("CodTipo"))
+                Item.IDArt = CInt(rd("IDArt"))
+                Item.IDLotto = CLng(rd("IDLotto"))
+                Item.CodArt = rd("CodArt").ToString.Trim
+                Item.IDFornitore = CInt(rd("IDFornitore"))
+                Item.IDDeposito = CInt(rd("IDDeposito"))
+                Item.CodArtForn = rd("CodArtForn").ToString.Trim
+                Item.CodArtFornCeDi = rd("CodArtFornCeDi").ToString.Trim
+                Item.CodVendita = rd("CodVendita").ToString.Trim
+                Item.CodLetturaTerm = rd("CodLetturaTerm").ToString.Trim
+                Item.QtaConf = CDec(rd("QtaConf"))
+                Item.Descrizione = rd("Descrizione").ToString.Trim
+                Item.DescrArtForn = rd("DescrArtForn").ToString.Trim
+                Item.IDUnitaMisura = CInt(rd("IDUnitaMisura"))
+                Item.PezziCartone = CInt(rd("PezziCartone"))
+                Item.AliquotaIVA = CDec(rd("AliquotaIVA"))
+                Item.Ordinabile = CBool(rd("FLOrdinabile"))
+                Item.CodTipoPrezzo = CShort(rd("CodTipoListino"))
+                Item.CostoNettoSconti = CDec(rd("CostoNettoSconti"))
+                Item.CostoAggVal = CDec(rd("CostoAggVal"))
+                Item.CostoAggPerc = CDec(rd("CostoAggPerc"))
+                Item.ScontoVal = CDec(rd("ScontoVal"))
+                ' The discount strings keep their stored text with commas turned into dots and,
+                ' unlike the other text fields, are not trimmed.
+                Item.ScontoPerc = rd("ScontoPerc").ToString.Replace(",", ".")
+                Item.ScontoMerce = rd("ScontoMerce").ToString.Replace(",", ".")
+                Item.Costo = CDec(rd("Costo"))
+                Item.IDUnitaMisuraAcq = CInt(rd("IDUnitaMisuraAcq"))
+                Item.Quantita = CInt(rd("Quantita"))
+                Item.QtaMisura = CDec(rd("QtaMisura"))
+                Item.Esportato = CBool(rd("FLEsportato"))
+                Item.Nota = rd("Nota").ToString.Trim
+                Item.InfoExport = rd("InfoExport").ToString.Trim
+                Item.OrdDeposito = CBool(rd("FLOrdDeposito"))
+                Item.TipoOmaggio = CShort(rd("CodOmaggio"))
+                Item.IDDocAcqTestataRif = CLng(rd("IDDocAcqTestataRif"))
+                Item.NumRigaRif = CInt(rd("NumRigaRif"))
+                Item.IDsPrzListinoOrdineMF = eStringhe.ToInt64Collection(rd("IDsPrzListinoOrdineMF").ToString.Split("|"c))
+                Item.TimeStamp = rd("TimeStampCol")
 
-            ' Lot code, ATM flag and expiry date come from the view. CodTipoLotto,
-            ' CodBilanciaLotto, CodStatoArt, the classification ids and the stock quantities
-            ' are not read and stay at their defaults.
-            Item.Lotto = rd("Lotto").ToString.Trim
-            Item.ConservazioneATM = CBool(rd("FLConservazioneATMLotto"))
-            Item.DataScadenzaLotto = CDate(rd("DataScadenzaLotto"))
+                ' Lot code, ATM flag and expiry date come from the view. CodTipoLotto,
+                ' CodBilanciaLotto, CodStatoArt, the classification ids and the stock quantities
+                ' are not read and stay at their defaults.
+                Item.Lotto = rd("Lotto").ToString.Trim
+                Item.ConservazioneATM = CBool(rd("FLConservazioneATMLotto"))
+                Item.DataScadenzaLotto = CDate(rd("DataScadenzaLotto"))
 
-        End If
-
-        rd.Close()
+            End If
+        Finally
+            rd.Close()
+        End Try
 
         Return Item
 

@@ -275,7 +275,7 @@ Public Class DocAcqTestate : Implements IDisposable
                               Nothing, -1}
     Dim MSSQLServer As New MSSqlServer
     MSSQLServer.ExecStoredProcedure(StoredProc, _DBConn)
-    Item.ID = CInt(StoredProc.IDFieldValue)
+    Item.ID = CLng(StoredProc.IDFieldValue)
     Item.TimeStamp = StoredProc.TimeStampFieldValue
     Sydadex.Shared.Log.WriteSPLog([Shared].Log.LevelType.Info, _
                                 [Shared].Log.LoggerType.DB, _
@@ -437,7 +437,6 @@ Public Class DocAcqTestate : Implements IDisposable
       Return Enumerati.DocAcqTestata_CheckItemResult.DataMovNonValida
     ElseIf Item.CodTipo <> Enumerati.DocAcqTestata_Tipo.Ordine _
             AndAlso Item.CodTipo <> Enumerati.DocAcqTestata_Tipo.OrdineManuale _
-            AndAlso Item.CodTipo = Enumerati.DocAcqTestata_Tipo.DDT _
             AndAlso Not Item.MultiForn _
             AndAlso Item.IDFornitore = -1 Then
       Return Enumerati.DocAcqTestata_CheckItemResult.FornitoreMancante

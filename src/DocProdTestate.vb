@@ -140,23 +140,26 @@ Public Class DocProdTestate
     Dim Reader As SqlClient.SqlDataReader = New MSSqlServer().ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult Or CommandBehavior.SingleRow, 360)
     Dim ret As New DocProdTestata
     ret.SetDefault()
-    If Reader.Read() Then
-      'legge i dati 
-      ret.ID = CLng(Reader.Item(TableField_ID))
-      ret.IDPV = CInt(Reader.Item(TableField_IDPV))
-      ret.IDRepProd = CInt(Reader.Item(TableField_IDRepProd))
-      ret.IDMagProd = CInt(Reader.Item(TableField_IDMagProd))
-      ret.IDOperatoreProd = CInt(Reader.Item(TableField_IDOperatoreProd))
-      ret.CodTipo = CInt(Reader.Item(TableField_CodTipo))
-      ret.CodStato = CShort(Reader.Item(TableField_CodStato))
-      ret.Numero = Reader.Item(TableField_Numero).ToString
-      ret.Data = CDate(Reader.Item(TableField_Data))
-      ret.Imponibile = CDec(Reader.Item(TableField_Imponibile))
-      ret.Imposta = CDec(Reader.Item(TableField_Imposta))
-      ret.Nota = Reader.Item(TableField_Nota).ToString.Trim
-      ret.TimeStamp = Reader.Item(TableField_TimeStampCol)
-    End If
-    Reader.Close()
+    Try
+      If Reader.Read() Then
+        'legge i dati 
+        ret.ID = CLng(Reader.Item(TableField_ID))
+        ret.IDPV = CInt(Reader.Item(TableField_IDPV))
+        ret.IDRepProd = CInt(Reader.Item(TableField_IDRepProd))
+        ret.IDMagProd = CInt(Reader.Item(TableField_IDMagProd))
+        ret.IDOperatoreProd = CInt(Reader.Item(TableField_IDOperatoreProd))
+        ret.CodTipo = CInt(Reader.Item(TableField_CodTipo))
+        ret.CodStato = CShort(Reader.Item(TableField_CodStato))
+        ret.Numero = Reader.Item(TableField_Numero).ToString
+        ret.Data = CDate(Reader.Item(TableField_Data))
+        ret.Imponibile = CDec(Reader.Item(TableField_Imponibile))
+        ret.Imposta = CDec(Reader.Item(TableField_Imposta))
+        ret.Nota = Reader.Item(TableField_Nota).ToString.Trim
+        ret.TimeStamp = Reader.Item(TableField_TimeStampCol)
+      End If
+    Finally
+      Reader.Close()
+    End Try
     GetItem = ret
   End Function
 
@@ -354,9 +357,9 @@ Public Class DocProdTestate
       If disposing Then
         If _DBConn.State = ConnectionState.Open Then
           _DBConn.Close()
-          _DBConn.Dispose()
-          _DBConn = Nothing
         End If
+        _DBConn.Dispose()
+        _DBConn = Nothing
       End If
     End If
     Me.disposedValue = True

@@ -121,12 +121,12 @@ Public Class DocRifatRiepiloghiIVA
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                ' The connection is closed and released only if it is still open.
+                ' The connection is closed if it is still open, and released in any state.
                 If _DBConn.State = ConnectionState.Open Then
                     _DBConn.Close()
-                    _DBConn.Dispose()
-                    _DBConn = Nothing
                 End If
+                _DBConn.Dispose()
+                _DBConn = Nothing
             End If
         End If
         Me.disposedValue = True

@@ -363,7 +363,7 @@ Public Class DocRifatTestate
                               Nothing, -1}
         Dim MSSqlServer As New MSSqlServer()
         MSSqlServer.ExecStoredProcedure(Params, Me._DBConn, ReturnValueType.None, 360)
-        Item.ID = CInt(Params.IDFieldValue)
+        Item.ID = CLng(Params.IDFieldValue)
         Item.TimeStamp = Params.TimeStampFieldValue
         Log.WriteLog(Log.LevelType.Info, Log.LoggerType.DBDatasync, String.Format("Insert testata DocRifat ID:{0} IDFornitore:{1} IDCliente:{2} IDPV:{3} Numero:{4} Data:{5:dd/MM/yyyy} CodTipo:{6}", Item.ID, Item.IDFornitore, Item.IDClienteFatt, Item.IDPV, Item.Numero, Item.Data, Item.CodTipo.ToString("D")), Nothing, Nothing)
         If Item.CodTipo = Tipo.FatturaDiff Then

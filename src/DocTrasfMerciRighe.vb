@@ -107,26 +107,29 @@ Public Class DocTrasfMerciRighe
 
         Dim ItemData As New DocTrasfMerciRiga
         ItemData.SetDefault()
-        If ItemReader.Read Then
-            ItemData.IDDocTrasfMerciTestata = IDDocTrasfMerciTestata
-            ItemData.NumRiga = NumRiga
-            ItemData.CodTipo = CType(CShort(ItemReader("CodTipo")), DocTrasfMerciRighe_Tipo)
-            ItemData.IDArt = CInt(ItemReader("IDArt"))
-            ItemData.IDLotto = CLng(ItemReader("IDLotto"))
-            ItemData.CodArt = ItemReader("CodArt").ToString.Trim
-            ItemData.Descrizione = ItemReader("Descrizione").ToString.Trim
-            ItemData.AliquotaIVA = CDec(ItemReader("AliquotaIVA"))
-            ItemData.Costo = CDec(ItemReader("Costo"))
-            ItemData.IDUnitaMisura = CInt(ItemReader("IDUnitaMisura"))
-            ItemData.Quantita = CInt(ItemReader("Quantita"))
-            ItemData.QtaMisura = CDec(ItemReader("QtaMisura"))
-            ItemData.IDDocVendTestataRif = CLng(ItemReader("IDDocVendTestataRif"))
-            ItemData.NumRigaRif = CInt(ItemReader("NumRigaRif"))
-            ItemData.Nota = ItemReader("Nota").ToString.Trim
-            ItemData.TimeStamp = ItemReader("TimeStampCol")
-        End If
-        ' The reader must be closed before the connection runs another command.
-        ItemReader.Close()
+        Try
+            If ItemReader.Read Then
+                ItemData.IDDocTrasfMerciTestata = IDDocTrasfMerciTestata
+                ItemData.NumRiga = NumRiga
+                ItemData.CodTipo = CType(CShort(ItemReader("CodTipo")), DocTrasfMerciRighe_Tipo)
+                ItemData.IDArt = CInt(ItemReader("IDArt"))
+                If Not IsDBNull(ItemReader("IDLotto")) Then ItemData.IDLotto = CLng(ItemReader("IDLotto"))
+                ItemData.CodArt = ItemReader("CodArt").ToString.Trim
+                ItemData.Descrizione = ItemReader("Descrizione").ToString.Trim
+                ItemData.AliquotaIVA = CDec(ItemReader("AliquotaIVA"))
+                ItemData.Costo = CDec(ItemReader("Costo"))
+                ItemData.IDUnitaMisura = CInt(ItemReader("IDUnitaMisura"))
+                ItemData.Quantita = CInt(ItemReader("Quantita"))
+                ItemData.QtaMisura = CDec(ItemReader("QtaMisura"))
+                ItemData.IDDocVendTestataRif = CLng(ItemReader("IDDocVendTestataRif"))
+                ItemData.NumRigaRif = CInt(ItemReader("NumRigaRif"))
+                ItemData.Nota = ItemReader("Nota").ToString.Trim
+                ItemData.TimeStamp = ItemReader("TimeStampCol")
+            End If
+        Finally
+            ' The reader must be closed before the connection runs another command.
+            ItemReader.Close()
+        End Try
 
         Return ItemData
     End Function

@@ -347,46 +347,48 @@ Public Class DocVendRighe
 
         RetItem.SetDefault()
 
-        If DBR.Read Then
-            ' These columns go through CLng, CInt, CDec and CBool directly, so a NULL in any
-            ' of them throws. Only the string columns use ToString and tolerate NULL.
-            RetItem.IDDocVendTestata = CLng(DBR("IDDocVendTestata"))
-            RetItem.NumRiga = CInt(DBR("NumRiga"))
-            RetItem.CodTipo = CType(DBR("CodTipo"), DocVendRiga_Tipo)
-            RetItem.IDArt = CInt(DBR("IDArt"))
-            RetItem.IDLotto = CLng(DBR("IDLotto"))
-            RetItem.Descrizione = DBR("Descrizione").ToString
-            RetItem.CodAliquotaIVA = DBR("CodAliquotaIVA").ToString
-            RetItem.AliquotaIVA = CDec(DBR("AliquotaIVA"))
-            RetItem.Prezzo = CDec(DBR("Prezzo"))
-            RetItem.ScontoVal = CDec(DBR("ScontoVal"))
-            RetItem.ScontoPerc = DBR("ScontoPerc").ToString
-            RetItem.CostoAggVal = CDec(DBR("CostoAggVal"))
-            RetItem.CostoAggPerc = CDec(DBR("CostoAggPerc"))
-            RetItem.PrezzoNetto = CDec(DBR("PrezzoNetto"))
-            RetItem.PezziImballo = CInt(DBR("PezziImballo"))
-            RetItem.IDUnitaMisura = CInt(DBR("IDUnitaMisura"))
-            RetItem.Quantita = CInt(DBR("Quantita"))
-            RetItem.QtaMisura = CDec(DBR("QtaMisura"))
-            RetItem.Imponibile = CDec(DBR("Imponibile"))
-            RetItem.Imposta = CDec(DBR("Imposta"))
-            RetItem.IDScontrino = CLng(DBR("IDScontrino"))
-            RetItem.IDDocVendTestataRif = CLng(DBR("IDDocVendTestataRif"))
-            RetItem.NumRigaRif = CInt(DBR("NumRigaRif"))
-            RetItem.ArtCompostoNumRigaRif = CInt(DBR("ArtCompostoNumRigaRif"))
-            RetItem.Nota = DBR("Nota").ToString
-            RetItem.QuantitaEvasa = CInt(DBR("QuantitaEvasa"))
-            RetItem.QtaMisuraEvasa = CDec(DBR("QtaMisuraEvasa"))
-            RetItem.Evaso = CBool(DBR("FLEvaso"))
-            RetItem.TipoOmaggio = CType(DBR("CodOmaggio"), DocVendRiga_TipoOmaggio)
-            ' The raw value is kept as Object so it can be sent back unchanged as
-            ' @OriginalTimeStampCol or @TimeStampCol.
-            RetItem.TimeStamp = DBR("TimeStampCol")
-            RetItem.CodArt = DBR("CodArt").ToString
-            RetItem.ArtCompostoRigaRifCodTipo = CType(DBR("ArtCompostoRigaRifCodTipo"), DocVendRiga_Tipo)
-        End If
-
-        DBR.Close()
+        Try
+            If DBR.Read Then
+                ' These columns go through CLng, CInt, CDec and CBool directly, so a NULL in any
+                ' of them throws. Only the string columns use ToString and tolerate NULL.
+                RetItem.IDDocVendTestata = CLng(DBR("IDDocVendTestata"))
+                RetItem.NumRiga = CInt(DBR("NumRiga"))
+                RetItem.CodTipo = CType(DBR("CodTipo"), DocVendRiga_Tipo)
+                RetItem.IDArt = CInt(DBR("IDArt"))
+                RetItem.IDLotto = CLng(DBR("IDLotto"))
+                RetItem.Descrizione = DBR("Descrizione").ToString
+                RetItem.CodAliquotaIVA = DBR("CodAliquotaIVA").ToString
+                RetItem.AliquotaIVA = CDec(DBR("AliquotaIVA"))
+                RetItem.Prezzo = CDec(DBR("Prezzo"))
+                RetItem.ScontoVal = CDec(DBR("ScontoVal"))
+                RetItem.ScontoPerc = DBR("ScontoPerc").ToString
+                RetItem.CostoAggVal = CDec(DBR("CostoAggVal"))
+                RetItem.CostoAggPerc = CDec(DBR("CostoAggPerc"))
+                RetItem.PrezzoNetto = CDec(DBR("PrezzoNetto"))
+                RetItem.PezziImballo = CInt(DBR("PezziImballo"))
+                RetItem.IDUnitaMisura = CInt(DBR("IDUnitaMisura"))
+                RetItem.Quantita = CInt(DBR("Quantita"))
+                RetItem.QtaMisura = CDec(DBR("QtaMisura"))
+                RetItem.Imponibile = CDec(DBR("Imponibile"))
+                RetItem.Imposta = CDec(DBR("Imposta"))
+                RetItem.IDScontrino = CLng(DBR("IDScontrino"))
+                RetItem.IDDocVendTestataRif = CLng(DBR("IDDocVendTestataRif"))
+                RetItem.NumRigaRif = CInt(DBR("NumRigaRif"))
+                RetItem.ArtCompostoNumRigaRif = CInt(DBR("ArtCompostoNumRigaRif"))
+                RetItem.Nota = DBR("Nota").ToString
+                RetItem.QuantitaEvasa = CInt(DBR("QuantitaEvasa"))
+                RetItem.QtaMisuraEvasa = CDec(DBR("QtaMisuraEvasa"))
+                RetItem.Evaso = CBool(DBR("FLEvaso"))
+                RetItem.TipoOmaggio = CType(DBR("CodOmaggio"), DocVendRiga_TipoOmaggio)
+                ' The raw value is kept as Object so it can be sent back unchanged as
+                ' @OriginalTimeStampCol or @TimeStampCol.
+                RetItem.TimeStamp = DBR("TimeStampCol")
+                RetItem.CodArt = DBR("CodArt").ToString
+                RetItem.ArtCompostoRigaRifCodTipo = CType(DBR("ArtCompostoRigaRifCodTipo"), DocVendRiga_Tipo)
+            End If
+        Finally
+            DBR.Close()
+        End Try
 
         Return RetItem
 
@@ -449,9 +451,7 @@ Public Class DocVendRighe
         ItemRow("CostoAggVal") = Item.CostoAggVal
         ItemRow("CostoAggPerc") = Item.CostoAggPerc
         ItemRow("PrezzoNetto") = Item.PrezzoNetto
-        ' If the row's current PezziImballo is still null, 1 is written instead of the item's
-        ' value. Once the row holds a value, the item's value is copied.
-        ItemRow("PezziImballo") = If(ItemRow("PezziImballo") Is Nothing OrElse IsDBNull(ItemRow("PezziImballo")), 1, Item.PezziImballo)
+        ItemRow("PezziImballo") = Item.PezziImballo
         ItemRow("IDUnitaMisura") = Item.IDUnitaMisura
         ItemRow("Quantita") = Item.Quantita
         ItemRow("QtaMisura") = Item.QtaMisura
@@ -531,9 +531,7 @@ Public Class DocVendRighe
         RetItem.QtaMisura = CDec(ItemRow("QtaMisura"))
         RetItem.Imponibile = CDec(ItemRow("Imponibile"))
         RetItem.Imposta = CDec(ItemRow("Imposta"))
-        ' IDScontrino passes through CInt before being stored in a Long field, so the row
-        ' value must fit in an Integer.
-        RetItem.IDScontrino = CInt(ItemRow("IDScontrino"))
+        RetItem.IDScontrino = CLng(ItemRow("IDScontrino"))
         RetItem.IDDocVendTestataRif = CLng(ItemRow("IDDocVendTestataRif"))
         RetItem.NumRigaRif = CInt(ItemRow("NumRigaRif"))
         If Not ItemRow("ArtCompostoNumRigaRif") Is Nothing AndAlso Not IsDBNull(ItemRow("ArtCompostoNumRigaRif")) Then

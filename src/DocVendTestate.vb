@@ -26,9 +26,10 @@ Public Class DocVendTestate
            Dim sSQL As String = Nothing
            With Me
                Select Case CodTipo
-                   ' Pre-bills, delivery notes and quotes are numbered per type. Only rows with
-                   ' the same CodTipo count.
-                   Case Enumerati.DocVendTestata_Tipo.PreConto, Enumerati.DocVendTestata_Tipo.DDT, Enumerati.DocVendTestata_Tipo.Preventivo
+                   ' Pre-bills, delivery notes, quotes, credit notes and return notes are numbered
+                   ' per type. Only rows with the same CodTipo count.
+                   Case Enumerati.DocVendTestata_Tipo.PreConto, Enumerati.DocVendTestata_Tipo.DDT, Enumerati.DocVendTestata_Tipo.Preventivo,
+                        Enumerati.DocVendTestata_Tipo.NoteCredito, Enumerati.DocVendTestata_Tipo.NoteDiReso
                        sSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE {1} = {2} AND {3} = {4:D} AND {5} = {6} AND {7} >= '{8:yyyy}0101'", "DocVendTestata",
                                             "IDPV", IDPV, "CodTipo", CodTipo, "Numero", Numero, "Data", Now)
                    ' The two invoice types share one numbering. A number used by either type
@@ -363,7 +364,7 @@ Public Class DocVendTestate
                _MSSqlServer.ExecStoredProcedure(oSP, _DBConn, , 360)
                ' The key and the row version come back from the output parameters named in the
                ' constructor.
-               Item.ID = CInt(oSP.IDFieldValue)
+               Item.ID = CLng(oSP.IDFieldValue)
                Item.TimeStamp = oSP.TimeStampFieldValue
 
                Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.DB, "DocVendTestate AddItem", oSP.ParamNames, oSP.ParamValues, Nothing)
@@ -724,7 +725,7 @@ Public Class DocVendTestate
            With oItem
 
                .SetDefault()
-               .ID = CInt(ItemRow.Item("IDDocVendTestata"))
+               .ID = CLng(ItemRow.Item("IDDocVendTestata"))
                ' Any negative key becomes -1, the single "not saved" value used by SetDefault.
                If .ID < 0 Then .ID = -1
                .IDPV = CInt(ItemRow.Item("IDPV"))

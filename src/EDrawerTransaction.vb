@@ -56,7 +56,7 @@ Public Class EDrawerTransactions
     _MSSqlServer.ExecStoredProcedure(SP, _DBConn, MSSqlServer.ReturnValueType.None, 360)
 
     ' This must run after the call, because the ID is produced by the insert.
-    Item.ID = CInt(SP.IDFieldValue)
+    Item.ID = CLng(SP.IDFieldValue)
     Item.TimeStamp = SP.TimeStampFieldValue
 
     [Shared].Log.WriteSPLog([Shared].Log.LevelType.Debug, [Shared].Log.LoggerType.Db, _

@@ -67,7 +67,7 @@ Public Class FatturaPA_InfoPagamento
 
         ' Item is ByRef, so the caller's copy gets the new key and timestamp. The log line is
         ' reached only if the procedure did not throw.
-        Item.ID = CInt(StoredProc.IDFieldValue)
+        Item.ID = CLng(StoredProc.IDFieldValue)
         Item.TimeStamp = StoredProc.TimeStampFieldValue
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.NLog, "FatturaPA_InfoPagamento AddItem", StoredProc.ParamNames, StoredProc.ParamValues, Nothing)

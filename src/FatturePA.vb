@@ -228,7 +228,7 @@ Public Class FatturePA
 
         ' ByRef lets the caller keep the new key and timestamp. The log line is reached only if
         ' the insert did not throw.
-        Item.ID = CInt(StoredProc.IDFieldValue)
+        Item.ID = CLng(StoredProc.IDFieldValue)
         Item.TimeStamp = StoredProc.TimeStampFieldValue
 
         Log.WriteSPLog(Log.LevelType.Info, Log.LoggerType.NLog, "FatturePA AddItem", StoredProc.ParamNames, StoredProc.ParamValues, Nothing)

@@ -178,7 +178,7 @@ Public Class Inventari
 
         _MSSqlServer.ExecStoredProcedure(SP, _DBConn)
 
-        Item.ID = CInt(SP.IDFieldValue)
+        Item.ID = CLng(SP.IDFieldValue)
         Item.TimeStamp = SP.TimeStampFieldValue
 
         ' -1 leaves the numbering to the procedure, and the number it assigned is read back here.
@@ -304,12 +304,12 @@ Public Class Inventari
 
             'Se esiste un inventario Totale "attualizzato" con data + o - 14 gg rispetto a quello in oggetto, emetto warning
 
-            Condizione = String.Format("{0} = {1} AND {2} = {3:D} AND {4} = {5:D} AND {6} >= '{7:yyyyMMdd}'",
+            Condizione = String.Format("{0} = {1} AND {2} = {3:D} AND {4} = {5:D} AND {6} >= '{7:yyyyMMdd}' AND {6} <= '{8:yyyyMMdd}'",
                                        "IDPV", IDPV, "CodTipo", Inventario_Tipo.Totalinv,
-                                       "CodStato", Inventario_Stato.Elaborazione, "Data", Data.AddDays(-14))
+                                       "CodStato", Inventario_Stato.Elaborazione, "Data", Data.AddDays(-14), Data.AddDays(14))
 
-            ' The filter matches any total in Elaborazione state dated 14 days before Data or
-            ' later. With Data on the 20th, dates from the 6th onward count.
+            ' The filter matches any total in Elaborazione state dated from 14 days before Data
+            ' to 14 days after. With Data on 20 March, dates from 6 March to 3 April count.
             If Me.Count(Condizione) > 0 Then
 
                 Return CheckDataInvResult.InvTotSimile

@@ -172,7 +172,7 @@ Public Class InventarioListaArticoli
 
         _MSSqlServer.ExecStoredProcedure(SP, _DBConn)
 
-        Item.ID = CInt(SP.IDFieldValue)
+        Item.ID = CLng(SP.IDFieldValue)
         Item.TimeStamp = SP.TimeStampFieldValue
 
         Log.WriteSPLog(LevelType.DEBUG, LoggerType.File, "ArticoliListaInventario AddItem", SP.ParamNames, SP.ParamValues)

@@ -61,7 +61,7 @@ Public Class InventarioListe
 
         Me._MSSqlServer.ExecStoredProcedure(spc, Me._DBConn, MSSqlServer.ReturnValueType.None, 360)
 
-        Item.ID = CType(spc.IDFieldValue, Integer)
+        Item.ID = CType(spc.IDFieldValue, Long)
         Item.TimeStamp = spc.TimeStampFieldValue
 
 

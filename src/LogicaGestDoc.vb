@@ -1238,6 +1238,8 @@ Public Class LogicaGestDoc
 
             If CShort(DRigaDoc(MSSqlServer.FieldName_CodTipoVendArt)) = 1 Then
                 Quantita = CInt(DRigaDoc(MSSqlServer.FieldName_Quantita))
+                ' A zero quantity is taken as 1, so the unit division below has a divisor.
+                If Quantita = 0 Then Quantita = 1
 
                 If CBool(DRigaDoc("UnitaMisuraFLImballo")) Then Quantita *= CInt(DRigaDoc("PezziImballo"))
 

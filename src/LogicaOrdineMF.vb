@@ -205,7 +205,7 @@ Public Class LogicaOrdineMF
                         ' prices keep the first one found, in the order of _IDsForn and then
                         ' newest insertion first. A 0 price never beats a non-zero one, and any
                         ' priced row replaces a fallback that has no price.
-                        If ArtFornInf.IDArtForn = -1 OrElse ArtFornInf.PrezzoListinoNetto = 0 OrElse PrezzoNetto < ArtFornInf.PrezzoListinoNetto Then
+                        If ArtFornInf.IDArtForn = -1 OrElse ArtFornInf.PrezzoListinoNetto = 0 OrElse (PrezzoNetto <> 0 AndAlso PrezzoNetto < ArtFornInf.PrezzoListinoNetto) Then
                             '-- Carica prezzo listino più conveniente
                             ArtFornInf.IDArtForn = IDArtForn
                             ArtFornInf.IDArtFornPrezzoListino = .ID

@@ -29,7 +29,7 @@ Public Class LogicaOrdini
 		Dim CurrentRow, NextRow, PreviousRow As String
 
 		For ii As Integer = 0 To WorkRows.GetUpperBound(0)
-			CurrentRow = WorkRows(ii).Item("CodArt").ToString()
+			CurrentRow = WorkRows(ii).Item("CodArt").ToString().Trim()
 			' The first and last rows have only one neighbour, so the missing one is compared as
 			' an empty string.
 			NextRow = If(ii < WorkRows.GetUpperBound(0), WorkRows(ii + 1).Item("CodArt").ToString().Trim(), String.Empty)

@@ -28,14 +28,12 @@ Public Class OrdiniClienteEvasioneArt
                            "QtaMisuraEvasa", "QtaMisura")
     _MSSqlServer.ExecuteNonQuery(strSQL, _DBConn, 30)
 
-    If FLEvaso Then
-      'Se la riga appena evasa è l'ultima non evasa => la testata diventa evasa completa
-      strSQL = String.Format("UPDATE DocVendTestata SET CodStato = 2 WHERE IDDocVendTestata = {0} AND " & _
-                             "(SELECT COUNT(*) FROM DocVendRighe WHERE IDDocVendTestata = {1} AND CodTipo = 1 AND FLEvaso = 0) = 0",
-                             IDDocVendTestata,
-                             IDDocVendTestata)
-      _MSSqlServer.ExecuteNonQuery(strSQL, _DBConn, 30)
-    End If
+    'Se la riga appena evasa è l'ultima non evasa => la testata diventa evasa completa
+    strSQL = String.Format("UPDATE DocVendTestata SET CodStato = 2 WHERE IDDocVendTestata = {0} AND " & _
+                           "(SELECT COUNT(*) FROM DocVendRighe WHERE IDDocVendTestata = {1} AND CodTipo = 1 AND FLEvaso = 0) = 0",
+                           IDDocVendTestata,
+                           IDDocVendTestata)
+    _MSSqlServer.ExecuteNonQuery(strSQL, _DBConn, 30)
   End Sub
 
   Public Sub ResetInfo(ByVal IDDocVendTestata As Long, ByVal NumRiga As Integer)

@@ -34,38 +34,40 @@ Public Class Scontrini
         Dim Item As Scontrino = Nothing
         Item.SetDefault()
 
-        If objReader.Read Then
+        Try
+            If objReader.Read Then
 
-            Item.ID = objReader("IDScontrino")
-            Item.CodTipo = objReader("CodTipo")
-            Item.CodStato = objReader("CodStato")
-            Item.IDPV = objReader("IDPV")
-            Item.IDRegCassa = objReader("IDRegCassa")
-            Item.IDOperatoreRegCassa = objReader("IDOperatoreRegCassa")
-            Item.CodTessera = objReader("CodTessera").ToString
-            Item.CodClienteFatt = objReader("CodClienteFatt").ToString
-            Item.Inizio = objReader("Inizio")
-            Item.Fine = objReader("Fine")
-            Item.NumTransazione = objReader("NumTransazione")
-            Item.NumFiscale = objReader("NumFiscale")
-            Item.Totale = objReader("Totale")
-            Item.Resto = objReader("Resto")
-            Item.NumPezzi = objReader("NumPezzi")
-            Item.Elaborato = objReader("Elaborato")
-            Item.TimeStamp = objReader("TimeStampCol")
-            Item.CodPV = objReader("CodPV").ToString
-            Item.CodRegCassa = objReader("CodRegCassa").ToString
-            Item.CodOperatoreRegCassa = objReader("CodOperatoreRegCassa").ToString
+                Item.ID = objReader("IDScontrino")
+                Item.CodTipo = objReader("CodTipo")
+                Item.CodStato = objReader("CodStato")
+                Item.IDPV = objReader("IDPV")
+                Item.IDRegCassa = objReader("IDRegCassa")
+                Item.IDOperatoreRegCassa = objReader("IDOperatoreRegCassa")
+                Item.CodTessera = objReader("CodTessera").ToString
+                Item.CodClienteFatt = objReader("CodClienteFatt").ToString
+                Item.Inizio = objReader("Inizio")
+                Item.Fine = objReader("Fine")
+                Item.NumTransazione = objReader("NumTransazione")
+                Item.NumFiscale = objReader("NumFiscale")
+                Item.Totale = objReader("Totale")
+                Item.Resto = objReader("Resto")
+                Item.NumPezzi = objReader("NumPezzi")
+                Item.Elaborato = objReader("Elaborato")
+                Item.TimeStamp = objReader("TimeStampCol")
+                Item.CodPV = objReader("CodPV").ToString
+                Item.CodRegCassa = objReader("CodRegCassa").ToString
+                Item.CodOperatoreRegCassa = objReader("CodOperatoreRegCassa").ToString
 
-        End If
-
-        objReader.Close()
+            End If
+        Finally
+            objReader.Close()
+        End Try
 
         Return Item
     End Function
 
     Public Function TPTouch_GetItemID(ByVal IDPV As Integer, ByVal IDRegCassa As Integer, ByVal NumTransazione As Integer, ByVal Data As DateTime) As Long
-        Dim SQLText As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = {7} AND {8} BETWEEN '{9:yyyyMMdd}' AND '{10:yyyyMMdd} 23:59'", "IDScontrino", "Scontrino", "IDPV", IDPV, "IDRegCassa", IDRegCassa, "NumTransazione", NumTransazione, "Inizio", Data, Data)
+        Dim SQLText As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = {7} AND {8} BETWEEN '{9:yyyyMMdd}' AND '{10:yyyyMMdd} 23:59:59.997'", "IDScontrino", "Scontrino", "IDPV", IDPV, "IDRegCassa", IDRegCassa, "NumTransazione", NumTransazione, "Inizio", Data, Data)
         Dim lastValue As Object = _MSSqlServer.ExecuteScalar(SQLText, _DBConn)
         Return If(lastValue Is Nothing OrElse IsDBNull(lastValue), -1, CLng(lastValue))
     End Function

@@ -121,28 +121,31 @@ Public Class DocTrasfMerciTestate
 
         Res = New DocTrasfMerciTestata
         Res.SetDefault()
-        If DR.Read Then
-            ' The CLng, CInt, CShort, CDate, CDec and CBool casts throw if the view returns NULL
-            ' for that column. Only the ToString fields turn NULL into an empty string.
-            Res.ID = CLng(DR("IDDocTrasfMerciTestata"))
-            Res.IDPVSorg = CInt(DR("IDPVSorg"))
-            Res.IDPVDest = CInt(DR("IDPVDest"))
-            Res.CodStato = CShort(DR("CodStato"))
-            Res.Numero = CInt(DR("Numero"))
-            Res.Suffisso = DR("Suffisso").ToString
-            Res.Data = CDate(DR("Data"))
-            Res.Imponibile = CDec(DR("Imponibile"))
-            Res.Imposta = CDec(DR("Imposta"))
-            Res.NumColli = CInt(DR("NumColli"))
-            Res.IsDocRif = CBool(DR("FLIsDocRif"))
-            Res.WSID = DR("WSID").ToString
-            Res.Nota = DR("Nota").ToString
-            Res.TimeStamp = DR("TimeStampCol")
-            Res.CodPVSorg = DR("CodPVSorg").ToString
-            Res.CodPVDest = DR("CodPVDest").ToString
-            Res.IDDocVendTestataImport = CLng(DR("IDDocVendTestataImport"))
-        End If
-        DR.Close()
+        Try
+            If DR.Read Then
+                ' The CLng, CInt, CShort, CDate, CDec and CBool casts throw if the view returns NULL
+                ' for that column. Only the ToString fields turn NULL into an empty string.
+                Res.ID = CLng(DR("IDDocTrasfMerciTestata"))
+                Res.IDPVSorg = CInt(DR("IDPVSorg"))
+                Res.IDPVDest = CInt(DR("IDPVDest"))
+                Res.CodStato = CShort(DR("CodStato"))
+                Res.Numero = CInt(DR("Numero"))
+                Res.Suffisso = DR("Suffisso").ToString
+                Res.Data = CDate(DR("Data"))
+                Res.Imponibile = CDec(DR("Imponibile"))
+                Res.Imposta = CDec(DR("Imposta"))
+                Res.NumColli = CInt(DR("NumColli"))
+                Res.IsDocRif = CBool(DR("FLIsDocRif"))
+                Res.WSID = DR("WSID").ToString
+                Res.Nota = DR("Nota").ToString
+                Res.TimeStamp = DR("TimeStampCol")
+                Res.CodPVSorg = DR("CodPVSorg").ToString
+                Res.CodPVDest = DR("CodPVDest").ToString
+                Res.IDDocVendTestataImport = CLng(DR("IDDocVendTestataImport"))
+            End If
+        Finally
+            DR.Close()
+        End Try
 
         Return Res
     End Function

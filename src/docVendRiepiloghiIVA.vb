@@ -111,9 +111,9 @@ Public Class DocVendRiepiloghiIVA
             If disposing Then
                 If _DBConn.State = ConnectionState.Open Then
                     _DBConn.Close()
-                    _DBConn.Dispose()
-                    _DBConn = Nothing
                 End If
+                _DBConn.Dispose()
+                _DBConn = Nothing
             End If
         End If
         ' The flag is set even when disposing is False, so any later call does nothing.

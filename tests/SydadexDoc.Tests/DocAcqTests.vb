@@ -138,6 +138,8 @@ Public Class DocAcqTests
 			Assert.Equal(DocAcqTestata_CheckItemResult.DataMovNonValida, D.CheckItem(T))
 			T = Nuova() : T.IDFornitore = -1
 			Assert.Equal(DocAcqTestata_CheckItemResult.FornitoreMancante, D.CheckItem(T))
+			T.CodTipo = DocAcqTestata_Tipo.Fattura
+			Assert.Equal(DocAcqTestata_CheckItemResult.FornitoreMancante, D.CheckItem(T))
 			' A multi-supplier document, or an order, needs no supplier
 			T.MultiForn = True
 			Assert.Equal(DocAcqTestata_CheckItemResult.OK, D.CheckItem(T))
@@ -390,6 +392,12 @@ Public Class DocAcqTests
 			Assert.Equal(9.9D, Info.PrezzoListinoNetto)
 			Assert.Equal(2, Info.IDsArtFornPrezzoListino.Count)
 			Assert.Equal(-1L, MF.GetUsefulValidArtFornInfo(MasterData.NuovoArticolo(F)).IDArtForn)
+			' A zero price found after a priced supplier does not take its place
+			Dim Z = MasterData.NuovoArticolo(F), AFZA = MasterData.NuovoArticoloForn(F, Z, FornA, PV)
+			MasterData.NuovoPrezzoListino(F, AFZA, PV, #2024-01-01#, 10D)
+			MasterData.NuovoPrezzoListino(F, MasterData.NuovoArticoloForn(F, Z, FornB, PV), PV, #2024-01-01#, 0D)
+			MF.IDsForn = {FornA, FornB}
+			Assert.Equal(AFZA, MF.GetUsefulValidArtFornInfo(Z).IDArtForn)
 
 			For Each A In {(X, 2), (Y, 1)}
 				Dim Item = Riga(T.ID, -1, A.Item1, 0D, A.Item2)

@@ -148,6 +148,8 @@ Public Class DocVendTests
 			Assert.Equal(DocVendTestata_CheckItemResult.IDSchemaPagClienteFattNonImpostato, DVT.CheckItem(Nuova, False, False))
 			Nuova.CodTipo = DocVendTestata_Tipo.NonValido
 			Assert.Equal(DocVendTestata_CheckItemResult.CodTipoNonValido, DVT.CheckItem(Nuova, False, False))
+			' Credit notes are numbered per type, as delivery notes are
+			Assert.Equal(DocVendTestata_CheckItemResult.DocDuplicato, DVT.CheckItem(NuovaTestata(DocVendTestata_Tipo.NoteCredito), True, False))
 		End Using
 	End Sub
 
@@ -351,8 +353,9 @@ Public Class DocVendTests
 			Dim Nuova = DT.NewRow
 			Dim R3 = Riga(T.ID, 3, 5D, 0.5D, "10", 10D)
 			R3.IDUnitaMisura = R2.IDUnitaMisura
+			R3.PezziImballo = 6
 			DocVendRighe.Item2DataRow(R3, Nuova, UM.ItemList())
-			Assert.Equal({"PZ", "5.5"}, {Nuova("SiglaUnitaMisura").ToString, CDec(Nuova("Totale")).ToString(Globalization.CultureInfo.InvariantCulture)})
+			Assert.Equal({"PZ", "5.5", "6"}, {Nuova("SiglaUnitaMisura").ToString, CDec(Nuova("Totale")).ToString(Globalization.CultureInfo.InvariantCulture), Nuova("PezziImballo").ToString})
 			Assert.Equal(R3.Descrizione, DocVendRighe.DataRow2Item(Nuova, T.ID).Descrizione)
 
 			DVR.DelItem(DVR.GetItem(T.ID, 1))
@@ -415,7 +418,8 @@ Public Class DocVendTests
 			Assert.Equal(DocVendTestata_Stato.PreOrdine, DVT.GetItemStato(T.ID))
 			OC.UpdItem(T.ID, 2, 1, 0, False)
 			Assert.False(DVR.GetItem(T.ID, 2).Evaso)
-			OC.UpdItem(T.ID, 2, 2, 0, True)
+			' The last row becomes shipped by its quantity, without the flag
+			OC.UpdItem(T.ID, 2, 2, 0, False)
 			Assert.Equal(3, DVR.GetItem(T.ID, 2).QuantitaEvasa)
 			Assert.Equal(DocVendTestata_Stato.OrdineEvaso, DVT.GetItemStato(T.ID))
 			Assert.Equal(2, OC.ItemList(Nothing, "IDDocVendTestata = " & T.ID).Rows.Count)
