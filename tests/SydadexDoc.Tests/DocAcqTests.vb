@@ -2,7 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Data.SqlClient
 Imports Sydadex.Base.Enumerati
 
-''' <summary>Purchase documents (issue 7): headers, lines, the multi-supplier order and the purchase jobs of LogicaGestDoc.</summary>
+''' <summary>Purchase documents: headers, lines, the multi-supplier order and the purchase jobs of LogicaGestDoc.</summary>
 <Collection("StandIn")>
 Public Class DocAcqTests
 
@@ -323,7 +323,7 @@ Public Class DocAcqTests
 			Assert.Equal(0D, CDec(Riga0("ImportoRiga")))
 			Assert.Equal(0D, CDec(Riga0("ImpostaRiga")))
 
-			' Back from the grid row, the export flag included (slip F2.4-1 mended)
+			' Back from the grid row, the export flag included
 			Dim Letto = DocAcqRighe.DataRow2Item(Riga0)
 			Assert.Equal(IDTestata, Letto.IDDocAcqTestata)
 			Assert.Equal(12, Letto.PezziCartone)
@@ -428,7 +428,7 @@ Public Class DocAcqTests
 		Assert.Equal(FornA, CInt(Salvate.Rows(0)("IDFornitore")))
 		Assert.Equal(2, Salvate.Rows(0)("IDsPrzListinoOrdineMF").ToString.Split("|"c).Length)
 
-		' Saved again after reloading (slip F5.4-2 mended: the lines are cleared first)
+		' Saved again after reloading (the lines are cleared first)
 		Using MF As New LogicaOrdineMF(F.DBParams), PVs As New Anag.PuntiVendita(F.DBParams)
 			MF.DataRiferimento = Data
 			MF.Init(PVs.GetItem(PV))

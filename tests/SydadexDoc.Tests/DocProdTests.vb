@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports Sydadex.Anag
 
-''' <summary>Production documents: headers, lines and bill-of-materials components (issue 10, jobs 1-3).</summary>
+''' <summary>Production documents: headers, lines and bill-of-materials components.</summary>
 <Collection("StandIn")>
 Public Class DocProdTests
 
@@ -47,7 +47,7 @@ Public Class DocProdTests
 		End Using
 	End Function
 
-#Region " Job 1: testate "
+#Region " Testate "
 
 	<Fact>
 	Public Sub Testate_AddGetUpdListDel()
@@ -128,7 +128,7 @@ Public Class DocProdTests
 
 #End Region
 
-#Region " Job 2: righe "
+#Region " Righe "
 
 	<Fact>
 	Public Sub Righe_AddGetUpdListCopiaDel()
@@ -205,7 +205,7 @@ Public Class DocProdTests
 
 #End Region
 
-#Region " Job 3: componenti distinta base "
+#Region " Componenti distinta base "
 
 	<Fact>
 	Public Sub Componenti_AddListCostiCopia()
@@ -229,7 +229,7 @@ Public Class DocProdTests
 			Dim Lista = C.ItemList(Nothing, "IDDocProdTestata = " & T.ID)
 			Dim Row = Lista.Rows.Find({T.ID, 1, Comp, 1})
 			Assert.Equal("PZ", Row("SiglaUM").ToString)
-			' 20 % scrap on 2 units: 0.5 units more, at 1.5 each (slip §4-8 mended)
+			' 20 % scrap on 2 units: 0.5 units more, at 1.5 each
 			Assert.Equal(0.5D, CDec(Row("QtaScartoCompDistintaBase")))
 			Assert.Equal(0.75D, CDec(Row("CostoScartoCompDistintaBase")))
 			Dim Letto = DocProdRigaDistintaBaseComponenti.DataRow2Item(Row)

@@ -226,7 +226,7 @@ Public Class DocRifatTests
 			Assert.Equal(DocRifatRighe.TipoOmaggio.OmaggioRivalsaIVA, L.TipoOmaggio)
 			Assert.Equal(-1, DRR.GetItem(T.ID, 9).NumRiga)
 
-			' Slip: GetNumRiga read CodArt from the table, which has no such column.
+			' GetNumRiga reads CodArt from the view, as the table has no such column.
 			Assert.Equal(1, DRR.GetNumRiga(T.ID, CodArt))
 			Assert.Equal(-1, DRR.GetNumRiga(T.ID, "NESSUNO"))
 
@@ -236,7 +236,7 @@ Public Class DocRifatTests
 			Assert.Equal(24.4D, CDec(DT.Rows(1)("Totale")))
 			Assert.Equal(0S, CShort(DT.Rows(1)("CodTipoVendArt")))
 
-			' Slip: UpdItem sent one value more than its names, without @OriginalTimeStampCol.
+			' UpdItem sends a value for each of its names, @OriginalTimeStampCol included.
 			L.Descrizione = "Cambiata"
 			DRR.UpdItem(L)
 			Assert.Equal("Cambiata", DRR.GetItem(T.ID, 1).Descrizione)
@@ -260,7 +260,7 @@ Public Class DocRifatTests
 			DRR.AddItem(R)
 			Dim DT = DRR.ItemList(Nothing, "IDDocRifatTestata = " & T.ID)
 
-			' Slip: DataRow2Item took the timestamp from the IDDocRifatTestata column.
+			' DataRow2Item takes the timestamp from the TimeStampCol column.
 			Dim Item = DocRifatRighe.DataRow2Item(DT.Rows(0), T.ID)
 			Assert.Equal(CType(R.TimeStamp, Byte()), CType(Item.TimeStamp, Byte()))
 			Item.Quantita = 3D

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports Sydadex.Anag
 Imports Sydadex.Base
 
-''' <summary>Stock transfers: headers and lines (issue 10, jobs 4-5).</summary>
+''' <summary>Stock transfers: headers and lines.</summary>
 <Collection("StandIn")>
 Public Class DocTrasfMerciTests
 
@@ -37,7 +37,7 @@ Public Class DocTrasfMerciTests
 		End Using
 	End Function
 
-#Region " Job 4: testate "
+#Region " Testate "
 
 	<Fact>
 	Public Sub Testate_AddCercaUpdFlagTemplateDel()
@@ -51,7 +51,7 @@ Public Class DocTrasfMerciTests
 			Assert.True(T.ID > 0)
 			Assert.Equal(1, T.Numero)
 
-			' SetDefault keeps the time of Now(): the date column keeps the day only (slip §4-13)
+			' SetDefault keeps the time of Now(): the date column keeps the day only
 			Assert.Equal(T.ID, Db.GetItemID(Sorg, 1, "", Now))
 			Assert.Equal(T.ID, Db.GetItemID(Sorg, 1, Today))
 			Assert.Equal(-1L, Db.GetItemID(Sorg, 1, "B", Today))
@@ -137,7 +137,7 @@ Public Class DocTrasfMerciTests
 
 #End Region
 
-#Region " Job 5: righe "
+#Region " Righe "
 
 	<Fact>
 	Public Sub Righe_AddGetUpdListCopiaDel()

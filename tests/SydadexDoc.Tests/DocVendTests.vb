@@ -110,7 +110,7 @@ Public Class DocVendTests
 				DRT.AddItem(Diff)
 			End Using
 			Assert.Equal(-Diff.ID, DVT.GetItemID(PIVA, CF, 1, "D", Now.Date))
-			' Slip: the three GetItemID overloads hid the base GetItemID(WSID).
+			' The three GetItemID overloads leave the base GetItemID(WSID) in reach.
 			Assert.Equal(T.ID, DVT.GetItemID(T.WSID))
 			Assert.Equal(-1L, DVT.GetItemID("nessuno"))
 
@@ -205,7 +205,7 @@ Public Class DocVendTests
 			Assert.Equal(1, DT.Rows.Count)
 			Assert.Equal(194D, CDec(DT.Rows(0)("Totale")))
 			Assert.Equal("Preordine", DT.Rows(0)("DescrStato").ToString)
-			' Slip: DataRow2Item took IDClienteFattDest from the IDClienteFatt column.
+			' DataRow2Item takes IDClienteFattDest from its own column.
 			Assert.Equal(77, DVT.DataRow2Item(DT.Rows(0)).IDClienteFattDest)
 			Assert.Equal({Rif.ID}, DVT.GetItem(T.ID).IDsDocRif.ToArray)
 
@@ -345,7 +345,7 @@ Public Class DocVendTests
 			Assert.Equal(2, DT.Rows.Count)
 			Dim DaRiga = DocVendRighe.DataRow2Item(DT.Rows(1))
 			Assert.Equal("PZ", DaRiga.SiglaUM)
-			' Slip: DataRow2Item put the header ID into TimeStamp, so the update failed its check.
+			' DataRow2Item keeps the row's TimeStamp, so the update passes its check.
 			DaRiga.Nota = "da griglia"
 			DVR.UpdItem(DaRiga)
 			Assert.Equal("da griglia", DVR.GetItem(T.ID, 2).Nota)

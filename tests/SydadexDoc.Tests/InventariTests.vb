@@ -70,7 +70,7 @@ Public Class InventariTests
 			G.Nota = "Conta annuale"
 			Inv.UpdItem(G)
 			Assert.Equal("Conta annuale", Inv.GetItem(I.ID).Nota)
-			' Slip: GetItem did not read IDUtenteAtt, so UpdItem wrote -1 over the stored user.
+			' GetItem reads IDUtenteAtt, so UpdItem keeps the stored user.
 			Assert.Equal(7L, CLng(Fx.Exec($"SELECT IDUtenteAtt FROM Inventario WHERE IDInventario = {I.ID}")))
 			Inv.DelItem(G)
 			Assert.Equal(-1L, Inv.GetItem(I.ID).ID)
