@@ -284,8 +284,7 @@ Public Class DocAcqRighe
         ' Both keys are numeric types, so the query text holds only numbers. When no row
         ' matches, the returned item keeps its SetDefault values, with IDDocAcqTestata and
         ' NumRiga at -1.
-        Dim sqlQuery As String = String.Format("SELECT * FROM {0} WHERE {1} = {2} AND {3} = {4}",
-            "viewDocAcqRighe", "IDDocAcqTestata", IDDocAcqTestata, "NumRiga", NumRiga)
+        Dim sqlQuery As String = String.Format("SELECT * FROM viewDocAcqRighe WHERE IDDocAcqTestata = {0} AND NumRiga = {1}", IDDocAcqTestata, NumRiga)
 
         Dim rd As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(sqlQuery, _DBConn, CommandBehavior.SingleResult)
 
@@ -362,7 +361,7 @@ Public Class DocAcqRighe
 
         ' Removes every line of the header straight from the table, without uspDelDocAcqRiga,
         ' a timestamp or an SP log entry. The id is a Long, so the text holds only a number.
-        Dim sqlQuery As String = $"DELETE FROM {"DocAcqRighe"} WHERE {"IDDocAcqTestata"} = {IDDocAcqTestata}"
+        Dim sqlQuery As String = $"DELETE FROM DocAcqRighe WHERE IDDocAcqTestata = {IDDocAcqTestata}"
         _MSSqlServer.ExecuteNonQuery(sqlQuery, _DBConn)
 
     End Sub

@@ -102,11 +102,9 @@ Public Class DocAcqTestate : Implements IDisposable
 
     Dim sSQL As String
     If ItemID = -1 Then
-      sSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDFornitore = {1} AND CodTipo = {2} AND Numero = '{3}' AND Data = '{4:yyyyMMdd}'",
-                           "DocAcqTestata", IDFornitore, CodTipo.ToString("D"), Replace(Numero, "'", "''"), Data)
+      sSQL = String.Format("SELECT COUNT(*) FROM DocAcqTestata WHERE IDFornitore = {0} AND CodTipo = {1} AND Numero = '{2}' AND Data = '{3:yyyyMMdd}'", IDFornitore, CodTipo.ToString("D"), Replace(Numero, "'", "''"), Data)
     Else
-      sSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE IDDocAcqTestata <> {1} AND IDFornitore = {2} AND CodTipo = {3} AND Numero = '{4}' AND Data = '{5:yyyyMMdd}'",
-                           "DocAcqTestata", ItemID, IDFornitore, CodTipo.ToString("D"), Replace(Numero, "'", "''"), Data)
+      sSQL = String.Format("SELECT COUNT(*) FROM DocAcqTestata WHERE IDDocAcqTestata <> {0} AND IDFornitore = {1} AND CodTipo = {2} AND Numero = '{3}' AND Data = '{4:yyyyMMdd}'", ItemID, IDFornitore, CodTipo.ToString("D"), Replace(Numero, "'", "''"), Data)
     End If
     Dim MSSQLServer As New MSSqlServer
     Dim Rows As Integer = MSSQLServer.ExecuteScalar(sSQL, _DBConn)
@@ -118,8 +116,7 @@ Public Class DocAcqTestate : Implements IDisposable
 
   Public Function GetItemIDs(Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing) As Long()
 
-    Dim sSQL As String = String.Format("SELECT {0} FROM {1}",
-                                       "IDDocAcqTestata", "viewDocAcqTestata")
+    Dim sSQL As String = "SELECT IDDocAcqTestata FROM viewDocAcqTestata"
     If Not String.IsNullOrEmpty(Filter) Then
       sSQL &= " WHERE " & Filter
     End If
@@ -144,9 +141,7 @@ Public Class DocAcqTestate : Implements IDisposable
                             ByVal Numero As String, ByVal Data As Date) As Long
 
     Dim sSQL As String = String.Format(
-      "SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5:D} AND {6} = '{7}' AND {8} = '{9:yyyyMMdd}'",
-      "IDDocAcqTestata", "DocAcqTestata", "IDFornitore", IDFornitore,
-      "CodTipo", CodTipo, "Numero", Replace(Numero, "'", "''"), "Data", Data)
+      "SELECT IDDocAcqTestata FROM DocAcqTestata WHERE IDFornitore = {0} AND CodTipo = {1:D} AND Numero = '{2}' AND Data = '{3:yyyyMMdd}'", IDFornitore, CodTipo, Replace(Numero, "'", "''"), Data)
     Dim MSSQLServer As New MSSqlServer
     Dim ID As Object = MSSQLServer.ExecuteScalar(sSQL, _DBConn)
     If ID IsNot Nothing AndAlso Not IsDBNull(ID) Then
@@ -158,16 +153,14 @@ Public Class DocAcqTestate : Implements IDisposable
   End Function
   Public Function GetNumeroDoc(ByVal IDDocAcqTestata As Long) As String
     Dim sSQL As String = String.Format(
-                                   "SELECT {0} FROM {1} WHERE {2} = {3}",
-                                   "Numero", "DocAcqTestata", "IDDocAcqTestata", IDDocAcqTestata)
+                                   "SELECT Numero FROM DocAcqTestata WHERE IDDocAcqTestata = {0}", IDDocAcqTestata)
     Dim MSSQLServer As New MSSqlServer
     Dim res As Object = (MSSQLServer.ExecuteScalar(sSQL, _DBConn))
     Return res.ToString
   End Function
   Public Function GetStatoDoc(ByVal IDDocAcqTestata As Long) As Enumerati.DocAcqTestata_Stato
     Dim sSQL As String = String.Format(
-                                   "SELECT {0} FROM {1} WHERE {2} = {3}",
-                                   "CodStato", "DocAcqTestata", "IDDocAcqTestata", IDDocAcqTestata)
+                                   "SELECT CodStato FROM DocAcqTestata WHERE IDDocAcqTestata = {0}", IDDocAcqTestata)
     Dim MSSQLServer As New MSSqlServer
     Dim res As Object = (MSSQLServer.ExecuteScalar(sSQL, _DBConn))
     Return CShort(res)
@@ -179,8 +172,7 @@ Public Class DocAcqTestate : Implements IDisposable
   Public Function CheckDocRif(ByVal IDDocAcqTestata As Long) As Boolean
     Const Fields As String = "FLIsDocRif"
     Dim sSQL As String = String.Format(
-      "UPDATE {0} SET {1} = 1 WHERE {2} = {3} AND {4} = 0",
-      "DocAcqTestata", Fields, "IDDocAcqTestata", IDDocAcqTestata, "FLIsDocRif")
+      "UPDATE DocAcqTestata SET {0} = 1 WHERE IDDocAcqTestata = {1} AND FLIsDocRif = 0", Fields, IDDocAcqTestata)
     Dim MSSQLServer As New MSSqlServer
     Dim Rows As Long = MSSQLServer.ExecuteNonQuery(sSQL, _DBConn)
     Return (Rows > 0)
@@ -202,8 +194,7 @@ Public Class DocAcqTestate : Implements IDisposable
 
   Public Function GetItem(ByVal IDDocAcqTestata As Long) As DocAcqTestata
     Dim sSQL As String = String.Format(
-      "SELECT * FROM {0} WHERE {1} = {2}",
-      "viewDocAcqTestata", "IDDocAcqTestata", IDDocAcqTestata)
+      "SELECT * FROM viewDocAcqTestata WHERE IDDocAcqTestata = {0}", IDDocAcqTestata)
     Dim MSSQLServer As New MSSqlServer
     Dim DR As SqlDataReader = MSSQLServer.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult Or CommandBehavior.SingleRow, 360)
     Dim Item As New DocAcqTestata
@@ -355,7 +346,7 @@ Public Class DocAcqTestate : Implements IDisposable
     If dt.Columns.Contains("Imponibile") AndAlso dt.Columns.Contains("Imposta") Then
       dt.Columns.Add(New DataColumn(
                      "Totale", GetType(Decimal),
-                     String.Format("{0} + {1}", "Imponibile", "Imposta")))
+                     "Imponibile + Imposta"))
     End If
 
     Return dt
@@ -450,7 +441,7 @@ Public Class DocAcqTestate : Implements IDisposable
   End Function
   Public Function Count(Optional ByVal Filter As String = Nothing) As Integer
 
-    Dim sSQL As String = String.Format("SELECT COUNT(*) FROM {0}", "DocAcqTestata")
+    Dim sSQL As String = "SELECT COUNT(*) FROM DocAcqTestata"
     If Not String.IsNullOrEmpty(Filter) Then
       sSQL &= " WHERE " & Filter
     End If
@@ -464,16 +455,14 @@ Public Class DocAcqTestate : Implements IDisposable
 
     Dim MSSQLServer As New MSSqlServer
     MSSQLServer.ExecuteNonQuery(
-      String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}",
-                    "DocAcqTestata", "FLEsportato", "IDDocAcqTestata", IDDocAcqTestata), _DBConn)
+      String.Format("UPDATE DocAcqTestata SET FLEsportato = 1 WHERE IDDocAcqTestata = {0}", IDDocAcqTestata), _DBConn)
 
   End Sub
   Public Sub SetFlagEmessaFattura(ByVal IDDocAcqTestata As Long)
 
     Dim MSSQLServer As New MSSqlServer
     MSSQLServer.ExecuteNonQuery(
-      String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}",
-                    "DocAcqTestata", "FLEmessaFattVend", "IDDocAcqTestata", IDDocAcqTestata), _DBConn)
+      String.Format("UPDATE DocAcqTestata SET FLEmessaFattVend = 1 WHERE IDDocAcqTestata = {0}", IDDocAcqTestata), _DBConn)
   End Sub
   Public Function DataRow2Item(ByVal ItemRow As DataRow,
                                ByVal Righe As DataTable) As DocAcqTestata

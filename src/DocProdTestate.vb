@@ -315,9 +315,8 @@ Public Class DocProdTestate
     If Not String.IsNullOrEmpty(Filter) Then strSQL &= " WHERE " & Filter
     Dim RowStart As Integer = MaxPageRows * (PageNumber - 1) + 1
     Dim RowEnd As Integer = RowStart + MaxPageRows - 1
-    strSQL = String.Format("WITH tmp AS ({0}) SELECT {1} FROM tmp {2}",
+    strSQL = String.Format("WITH tmp AS ({0}) SELECT IDDocProdTestata FROM tmp {1}",
                            strSQL,
-                           "IDDocProdTestata",
                            String.Format("WHERE RowNum BETWEEN {0} AND {1}", RowStart, RowEnd))
     strSQL &= " ORDER BY RowNum"
     Sydadex.Shared.Log.WriteLog(Sydadex.Shared.Log.LevelType.Debug, Sydadex.Shared.Log.LoggerType.None, "DocProdTestate.GetPageIDs: '" & strSQL & "'", Nothing, Nothing)

@@ -365,7 +365,7 @@ Public Class DocRifatRighe
             ' Aliquota equals the rate. The rate is written with the invariant culture so the
             ' filter always has a "." decimal point, e.g. 22.5 gives "Aliquota = 22.5". If no row
             ' matches, the (0) index throws IndexOutOfRangeException.
-            ItemRow.Item(TableField_CodAliquotaIVA) = AliquoteIVA.Select("Aliquota" & " = " & Item.AliquotaIVA.ToString(CultureInfo.InvariantCulture))(0).Item("Codice").ToString
+            ItemRow.Item(TableField_CodAliquotaIVA) = AliquoteIVA.Select("Aliquota = " & Item.AliquotaIVA.ToString(CultureInfo.InvariantCulture))(0).Item("Codice").ToString
         Else
             ItemRow.Item(TableField_CodAliquotaIVA) = Item.CodAliquotaIVA
         End If

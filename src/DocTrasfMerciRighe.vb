@@ -102,7 +102,7 @@ Public Class DocTrasfMerciRighe
     ''' and the header id are -1. Lot fields are never filled here.
     ''' </summary>
     Public Function GetItem(IDDocTrasfMerciTestata As Long, NumRiga As Integer) As DocTrasfMerciRiga
-        Dim SQLQuery As String = String.Format("SELECT * FROM {0} WHERE {1} = {2} AND {3} = {4}", "viewDocTrasfMerciRighe", "IDDocTrasfMerciTestata", IDDocTrasfMerciTestata, "NumRiga", NumRiga)
+        Dim SQLQuery As String = String.Format("SELECT * FROM viewDocTrasfMerciRighe WHERE IDDocTrasfMerciTestata = {0} AND NumRiga = {1}", IDDocTrasfMerciTestata, NumRiga)
         Dim ItemReader As SqlDataReader = _MSSqlServer.ExecuteReader(SQLQuery, _DBConn, CommandBehavior.SingleResult, 360)
 
         Dim ItemData As New DocTrasfMerciRiga

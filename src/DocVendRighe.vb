@@ -339,7 +339,7 @@ Public Class DocVendRighe
         Dim sSQL As String
 
         ' Both key values are numbers, so they are formatted into the query without quotes.
-        sSQL = String.Format("SELECT * FROM {0} WHERE {1} = {2} AND {3} = {4}", "viewDocVendRighe", "IDDocVendTestata", IDDocVendTestata, "NumRiga", NumRiga)
+        sSQL = String.Format("SELECT * FROM viewDocVendRighe WHERE IDDocVendTestata = {0} AND NumRiga = {1}", IDDocVendTestata, NumRiga)
 
         DBR = _MSSqlServer.ExecuteReader(sSQL, _DBConn, CommandBehavior.SingleResult, 360)
 

@@ -30,14 +30,12 @@ Public Class DocVendTestate
                    ' per type. Only rows with the same CodTipo count.
                    Case Enumerati.DocVendTestata_Tipo.PreConto, Enumerati.DocVendTestata_Tipo.DDT, Enumerati.DocVendTestata_Tipo.Preventivo,
                         Enumerati.DocVendTestata_Tipo.NoteCredito, Enumerati.DocVendTestata_Tipo.NoteDiReso
-                       sSQL = String.Format("SELECT COUNT(*) FROM {0} WHERE {1} = {2} AND {3} = {4:D} AND {5} = {6} AND {7} >= '{8:yyyy}0101'", "DocVendTestata",
-                                            "IDPV", IDPV, "CodTipo", CodTipo, "Numero", Numero, "Data", Now)
+                       sSQL = String.Format("SELECT COUNT(*) FROM DocVendTestata WHERE IDPV = {0} AND CodTipo = {1:D} AND Numero = {2} AND Data >= '{3:yyyy}0101'", IDPV, CodTipo, Numero, Now)
                    ' The two invoice types share one numbering. A number used by either type
                    ' counts as taken for both.
                    Case Enumerati.DocVendTestata_Tipo.FatturaAccompagnatoria, Enumerati.DocVendTestata_Tipo.FatturaImmediata
-                       sSQL = String.Format("Select COUNT(*) FROM {0} ", "DocVendTestata") &
-                              String.Format("WHERE {0} = {1} AND {2} In ({3:D}, {4:D}) AND {5} = {6} And Data >= '{7:yyyy}0101'",
-                                            "IDPV", IDPV, "CodTipo", Enumerati.DocVendTestata_Tipo.FatturaAccompagnatoria, Enumerati.DocVendTestata_Tipo.FatturaImmediata, "Numero", Numero, Now)
+                       sSQL = "Select COUNT(*) FROM DocVendTestata " &
+                              String.Format("WHERE IDPV = {0} AND CodTipo In ({1:D}, {2:D}) AND Numero = {3} And Data >= '{4:yyyy}0101'", IDPV, Enumerati.DocVendTestata_Tipo.FatturaAccompagnatoria, Enumerati.DocVendTestata_Tipo.FatturaImmediata, Numero, Now)
                End Select
            End With
            ' A count of 0 means the number is free.
@@ -52,12 +50,11 @@ Public Class DocVendTestate
        ''' invoice. Returns 0 when nothing comes back, while the overloads below return -1.
        ''' </summary>
        Public Overloads Function GetItemID(ByVal PartitaIVA As String, ByVal CodiceFiscale As String, ByVal Numero As Long, ByVal Suffisso As String, ByVal Data As Date) As Long
-           Dim sSQL As String = String.Format("SELECT {0} FROM {1} ", "IDDocVendTestata", "viewDocVendTestata") &
-                                String.Format("WHERE (({0} < 0 AND {1} = {2:D}) OR ",
-                                              "IDDocVendTestata", "CodTipo", DocRifatTestate.Tipo.FatturaDiff) &
-                                String.Format("({0} > 0 AND {1} in ({2:D},{3:D}))) AND ", "IDDocVendTestata", "CodTipo", Enumerati.DocVendTestata_Tipo.FatturaAccompagnatoria, Enumerati.DocVendTestata_Tipo.FatturaImmediata) &
-                                String.Format("{0} = '{1}' AND {2} = '{3}' AND ", "PartitaIVAPV", SqlText(PartitaIVA), "CodiceFiscalePV", SqlText(CodiceFiscale)) &
-                                String.Format("{0} = {1} AND {2} = '{3}' AND {4} = '{5:yyyyMMdd}'", "Numero", Numero, "Suffisso", SqlText(Suffisso), "Data", Data)
+           Dim sSQL As String = "SELECT IDDocVendTestata FROM viewDocVendTestata " &
+                                String.Format("WHERE ((IDDocVendTestata < 0 AND CodTipo = {0:D}) OR ", DocRifatTestate.Tipo.FatturaDiff) &
+                                String.Format("(IDDocVendTestata > 0 AND CodTipo in ({0:D},{1:D}))) AND ", Enumerati.DocVendTestata_Tipo.FatturaAccompagnatoria, Enumerati.DocVendTestata_Tipo.FatturaImmediata) &
+                                String.Format("PartitaIVAPV = '{0}' AND CodiceFiscalePV = '{1}' AND ", SqlText(PartitaIVA), SqlText(CodiceFiscale)) &
+                                String.Format("Numero = {0} AND Suffisso = '{1}' AND Data = '{2:yyyyMMdd}'", Numero, SqlText(Suffisso), Data)
 
            Dim oVal As Object = _MSSqlServer.ExecuteScalar(sSQL, _DBConn)
            If Not oVal Is Nothing Then
@@ -71,9 +68,9 @@ Public Class DocVendTestate
        ''' Returns -1 when nothing comes back. Suffisso must match exactly.
        ''' </summary>
        Public Overloads Function GetItemID(ByVal IDPV As Integer, ByVal CodTipo As Enumerati.DocVendTestata_Tipo, ByVal Numero As Long, ByVal Suffisso As String, ByVal Data As Date) As Long
-           Dim sSQL As String = String.Format("SELECT {0} FROM {1} ", "IDDocVendTestata", "DocVendTestata") &
-                                String.Format("WHERE {0} = {1} AND {2} = {3:D} AND ", "IDPV", IDPV, "CodTipo", CodTipo) &
-                                String.Format("{0} = {1} AND {2} = '{3}' AND {4} = '{5:yyyyMMdd}'", "Numero", Numero, "Suffisso", SqlText(Suffisso), "Data", Data)
+           Dim sSQL As String = "SELECT IDDocVendTestata FROM DocVendTestata " &
+                                String.Format("WHERE IDPV = {0} AND CodTipo = {1:D} AND ", IDPV, CodTipo) &
+                                String.Format("Numero = {0} AND Suffisso = '{1}' AND Data = '{2:yyyyMMdd}'", Numero, SqlText(Suffisso), Data)
 
            Dim oVal As Object = _MSSqlServer.ExecuteScalar(sSQL, _DBConn)
            If Not oVal Is Nothing Then
@@ -88,8 +85,7 @@ Public Class DocVendTestate
        ''' query has no ORDER BY, so it does not fix which ID comes back.
        ''' </summary>
        Public Overloads Function GetItemID(ByVal IDPV As Integer, ByVal CodTipo As Enumerati.DocVendTestata_Tipo, ByVal Numero As Long, ByVal Data As Date) As Long
-           Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5:D} AND {6} = {7} AND {8} = '{9:yyyyMMdd}'",
-                                              "IDDocVendTestata", "DocVendTestata", "IDPV", IDPV, "CodTipo", CodTipo, "Numero", Numero, "Data", Data)
+           Dim sSQL As String = String.Format("SELECT IDDocVendTestata FROM DocVendTestata WHERE IDPV = {0} AND CodTipo = {1:D} AND Numero = {2} AND Data = '{3:yyyyMMdd}'", IDPV, CodTipo, Numero, Data)
 
            Dim oVal As Object = _MSSqlServer.ExecuteScalar(sSQL, _DBConn)
            If Not oVal Is Nothing Then
@@ -104,8 +100,7 @@ Public Class DocVendTestate
        ''' </summary>
        Public Function GetItemStato(ByVal IDDocVendTestata As Long) As Enumerati.DocVendTestata_Stato
 
-           Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3}",
-                                              "CodStato", "DocVendTestata", "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("SELECT CodStato FROM DocVendTestata WHERE IDDocVendTestata = {0}", IDDocVendTestata)
 
            Dim oVal As Object = _MSSqlServer.ExecuteScalar(sSQL, _DBConn)
            If Not oVal Is Nothing Then
@@ -122,9 +117,9 @@ Public Class DocVendTestate
        ''' </summary>
        Public Function GetItem(ByVal IDDocVendTestata As Long, Optional ByVal CodLingua As Enumerati.Lingua = Enumerati.Lingua.Italiano) As DocVendTestata
 
-           Dim sFields As String = String.Format("dbo.ufnGetLocDescrInfoComune({0:D}, 55, {1}) As {2}",
-                                                 CodLingua, "CodStato", "DescrStato")
-           Dim sSQL As String = String.Format("SELECT *, {0} FROM {1} WHERE IDDocVendTestata = {2}", sFields, "viewDocVendTestata", IDDocVendTestata)
+           Dim sFields As String = String.Format("dbo.ufnGetLocDescrInfoComune({0:D}, 55, CodStato) As DescrStato",
+                                                 CodLingua)
+           Dim sSQL As String = String.Format("SELECT *, {0} FROM viewDocVendTestata WHERE IDDocVendTestata = {1}", sFields, IDDocVendTestata)
            Dim oReader As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(sSQL,
                                                                                _DBConn,
                                                                                CommandBehavior.SingleResult Or CommandBehavior.SingleRow,
@@ -480,7 +475,7 @@ Public Class DocVendTestate
        ''' </summary>
        Public Function ItemList(Optional ByVal Fields() As String = Nothing, Optional ByVal Filter As String = Nothing, Optional ByVal Sort As String = Nothing, Optional ByVal CodLingua As Enumerati.Lingua = Enumerati.Lingua.Italiano, Optional ByVal DataTableName As String = Nothing) As DataTable
 
-           Dim sFields As String = String.Format("dbo.ufnGetLocDescrInfoComune({0:D}, 55, {1}) As {2}", CodLingua, "CodStato", "DescrStato")
+           Dim sFields As String = String.Format("dbo.ufnGetLocDescrInfoComune({0:D}, 55, CodStato) As DescrStato", CodLingua)
            If Fields Is Nothing OrElse Fields.Length = 0 Then
                Fields = New String() {"*", sFields}
            Else
@@ -492,7 +487,7 @@ Public Class DocVendTestate
            ' Totale is an expression column recomputed by the DataTable, for example 100 + 22 =
            ' 122. It is added only when both source columns were selected.
            If oDT.Columns.Contains("Imponibile") AndAlso oDT.Columns.Contains("Imposta") Then
-               oDT.Columns.Add(New DataColumn("Totale", GetType(Decimal), String.Format("{0} + {1}", "Imponibile", "Imposta")))
+               oDT.Columns.Add(New DataColumn("Totale", GetType(Decimal), "Imponibile + Imposta"))
            End If
            Return oDT
 
@@ -605,10 +600,9 @@ Public Class DocVendTestate
 
            ' Sets FLIsDocRif only while it is still 0. The same statement moves a pre-bill in
            ' PreOrdine or Ordine to OrdineEvaso, and every other type keeps its CodStato.
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = 1, ", "DocVendTestata", "FLIsDocRif") &
-                                String.Format("{0} = (CASE WHEN {1} = {2:D} AND {3} IN ({4:D},{5:D}) THEN {6:D} ELSE {7} END) ",
-                                              "CodStato", "CodTipo", Enumerati.DocVendTestata_Tipo.PreConto, "CodStato", Enumerati.DocVendTestata_Stato.PreOrdine, Enumerati.DocVendTestata_Stato.Ordine, Enumerati.DocVendTestata_Stato.OrdineEvaso, "CodStato") &
-                                      String.Format("WHERE {0} = {1} AND {2} = 0", "IDDocVendTestata", IDDocVendTestata, "FLIsDocRif")
+           Dim sSQL As String = "UPDATE DocVendTestata SET FLIsDocRif = 1, " &
+                                String.Format("CodStato = (CASE WHEN CodTipo = {0:D} AND CodStato IN ({1:D},{2:D}) THEN {3:D} ELSE CodStato END) ", Enumerati.DocVendTestata_Tipo.PreConto, Enumerati.DocVendTestata_Stato.PreOrdine, Enumerati.DocVendTestata_Stato.Ordine, Enumerati.DocVendTestata_Stato.OrdineEvaso) &
+                                      String.Format("WHERE IDDocVendTestata = {0} AND FLIsDocRif = 0", IDDocVendTestata)
 
            ' True only on the call that actually flips the flag. An already flagged or missing ID
            ' gives False.
@@ -650,14 +644,12 @@ Public Class DocVendTestate
 #Region " Update Stato Item "
 
        Public Sub SetFlagEsportato(ByVal IDDocVendTestata As Long)
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}",
-                                              "DocVendTestata", "FLEsportato", "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("UPDATE DocVendTestata SET FLEsportato = 1 WHERE IDDocVendTestata = {0}", IDDocVendTestata)
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
        End Sub
 
        Public Sub SetFlagExpClienteFatt(ByVal IDDocVendTestata As Long)
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}",
-                                              "DocVendTestata", "FLExpClienteFatt", "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("UPDATE DocVendTestata SET FLExpClienteFatt = 1 WHERE IDDocVendTestata = {0}", IDDocVendTestata)
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
        End Sub
 
@@ -668,8 +660,7 @@ Public Class DocVendTestate
        Public Sub SetItemStato(ByVal IDDocVendTestate() As Long, ByVal CodStato As Enumerati.DocVendTestata_Stato)
            For iPos As Integer = 0 To IDDocVendTestate.GetUpperBound(0)
                Dim iIDDocVendTestata As Long = IDDocVendTestate(iPos)
-               Dim sSQL As String = String.Format("UPDATE {0} SET {1} = {2:D} WHERE {3} = {4}",
-                                                  "DocVendTestata", "CodStato", CodStato, "IDDocVendTestata", iIDDocVendTestata)
+               Dim sSQL As String = String.Format("UPDATE DocVendTestata SET CodStato = {0:D} WHERE IDDocVendTestata = {1}", CodStato, iIDDocVendTestata)
                _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
 
                Log.WriteLog(Log.LevelType.Info, Log.LoggerType.DB, String.Format("SetStato IDDocVendTestata:{0} CodStato:{1:D}", iIDDocVendTestata, CodStato), Nothing, Nothing)
@@ -684,13 +675,11 @@ Public Class DocVendTestate
        ''' Clears the flag that SetErroreSDI, SetWarningSDI and SetTrasmOK set to 1.
        ''' </summary>
        Public Sub SetEsportaInfoFatturaPAFlag(ByVal IDDocVendTestata As Long)
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = 0 WHERE {2} = {3}",
-                                              "DocVendTestata", "FLEsportaInfoFatturaPA", "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("UPDATE DocVendTestata SET FLEsportaInfoFatturaPA = 0 WHERE IDDocVendTestata = {0}", IDDocVendTestata)
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
        End Sub
        Public Sub SetECommExportFlag(ByVal IDDocVendTestata As Long)
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}",
-                                              "DocVendTestata", "ECommEsportato", "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("UPDATE DocVendTestata SET ECommEsportato = 1 WHERE IDDocVendTestata = {0}", IDDocVendTestata)
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
        End Sub
 #End Region
@@ -698,7 +687,7 @@ Public Class DocVendTestate
 #Region " Proprietà Item "
 
        Public Function GetIDDocImport(ByVal IDDocVendTestata As Long) As Long
-           Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} ", "IDDocVendTestataImport", "viewDocVendTestata", "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("SELECT IDDocVendTestataImport FROM viewDocVendTestata WHERE IDDocVendTestata = {0} ", IDDocVendTestata)
            Return CLng(_MSSqlServer.ExecuteScalar(sSQL, _DBConn))
        End Function
 
@@ -707,8 +696,7 @@ Public Class DocVendTestate
        ''' invoices.
        ''' </summary>
        Public Function ScontrinoGiaFatturato(ByVal IDScontrino As Long) As Boolean
-           Dim sSQL As String = String.Format("SELECT COUNT(*) FROM {0} WHERE {1} = {2}",
-                                              "DocVendRighe", "IDScontrino", IDScontrino)
+           Dim sSQL As String = String.Format("SELECT COUNT(*) FROM DocVendRighe WHERE IDScontrino = {0}", IDScontrino)
            Return CInt(_MSSqlServer.ExecuteScalar(sSQL, _DBConn)) > 0
        End Function
 
@@ -822,12 +810,9 @@ Public Class DocVendTestate
        ''' </summary>
        Public Sub FatturaPA_ImpostaDaTrasmettere(ByVal IDDocVendTestata As Long)
 
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = {2:D}, ",
-                                              "DocVendTestata", "FatturaPA_CodStatoTrasm", Enumerati.FatturaPA_StatoTrasm.DaTrasmettere) &
-                                String.Format("{0} = '', {1} = '', {2} = '', {3} = '', {4} = 0 ",
-                                              "FatturaPA_NoteTrasm", "FatturaPA_ProgressivoInvio", "FatturaPA_ProgressivoPortale", "FatturaPA_IdentificativoSDI", "FLEsportato") &
-                                String.Format("WHERE {0} = {1}",
-                                              "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("UPDATE DocVendTestata SET FatturaPA_CodStatoTrasm = {0:D}, ", Enumerati.FatturaPA_StatoTrasm.DaTrasmettere) &
+                                "FatturaPA_NoteTrasm = '', FatturaPA_ProgressivoInvio = '', FatturaPA_ProgressivoPortale = '', FatturaPA_IdentificativoSDI = '', FLEsportato = 0 " &
+                                String.Format("WHERE IDDocVendTestata = {0}", IDDocVendTestata)
 
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
 
@@ -841,8 +826,7 @@ Public Class DocVendTestate
                                                  ByVal CodStatoTrasm As Enumerati.FatturaPA_StatoTrasm,
                                                  ByVal ProgressivoInvio As String)
 
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = {2:D}, {3} = '{4}', {5} = '' WHERE {6} = {7}",
-                                              "DocVendTestata", "FatturaPA_CodStatoTrasm", CodStatoTrasm, "FatturaPA_ProgressivoInvio", SqlText(ProgressivoInvio), "FatturaPA_NoteTrasm", "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("UPDATE DocVendTestata SET FatturaPA_CodStatoTrasm = {0:D}, FatturaPA_ProgressivoInvio = '{1}', FatturaPA_NoteTrasm = '' WHERE IDDocVendTestata = {2}", CodStatoTrasm, SqlText(ProgressivoInvio), IDDocVendTestata)
 
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
 
@@ -858,8 +842,7 @@ Public Class DocVendTestate
                DescrErrore = "Errore Validazione File XML"
            End If
 
-           Dim sSQL As String = String.Format("UPDATE {0} SET {1} = {2:D}, {3} = '{4}' WHERE {5} = {6}",
-                                              "DocVendTestata", "FatturaPA_CodStatoTrasm", Enumerati.FatturaPA_StatoTrasm.ErroreSDI, "FatturaPA_NoteTrasm", DescrErrore.Replace("'", "''"), "IDDocVendTestata", IDDocVendTestata)
+           Dim sSQL As String = String.Format("UPDATE DocVendTestata SET FatturaPA_CodStatoTrasm = {0:D}, FatturaPA_NoteTrasm = '{1}' WHERE IDDocVendTestata = {2}", Enumerati.FatturaPA_StatoTrasm.ErroreSDI, DescrErrore.Replace("'", "''"), IDDocVendTestata)
 
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
 
@@ -871,8 +854,7 @@ Public Class DocVendTestate
        ''' </summary>
        Public Function FatturaPA_GetItemID(ByVal ProgressivoPortale As String) As Long
 
-           Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = '{3}'",
-                                              "IDDocVendTestata", "viewDocVendTestata", "FatturaPA_ProgressivoPortale", SqlText(ProgressivoPortale))
+           Dim sSQL As String = String.Format("SELECT IDDocVendTestata FROM viewDocVendTestata WHERE FatturaPA_ProgressivoPortale = '{0}'", SqlText(ProgressivoPortale))
 
            Dim oVal As Object = _MSSqlServer.ExecuteScalar(sSQL, _DBConn)
            If Not oVal Is Nothing AndAlso Not IsDBNull(oVal) Then
@@ -1024,7 +1006,7 @@ Public Class DocVendTestate
                    ' Righe must have the AliquotaIVA, NumRiga and FatturaPA_CodNatura columns.
                    ' The 0% rows are taken in NumRiga order, and the first one with a listed
                    ' Natura fails. Any other Natura value passes.
-                   Dim RowsCastIVA0() As DataRow = Righe.Select(String.Format("{0} = 0", "AliquotaIVA"), "NumRiga")
+                   Dim RowsCastIVA0() As DataRow = Righe.Select("AliquotaIVA = 0", "NumRiga")
                    If RowsCastIVA0.Length > 0 Then
                        For Each RowCastIVA0 As DataRow In RowsCastIVA0
                            Dim CodNatura As Enumerati.AliquoteIVA_FatturaPA_Natura = CType(CShort(RowCastIVA0.Item("FatturaPA_CodNatura")), Enumerati.AliquoteIVA_FatturaPA_Natura)

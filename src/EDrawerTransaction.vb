@@ -110,8 +110,7 @@ Public Class EDrawerTransactions
   ''' is ignored, because both bounds are formatted from the date alone: midnight to 23:59:59.
   ''' </summary>
   Public Sub Clear(ByVal IDEDrawer As Integer, ByVal Data As Date)
-    Dim Query As String = String.Format("DELETE FROM {0} WHERE {1} = {2} AND {3} BETWEEN '{4:yyyyMMdd}' AND '{5:yyyyMMdd 23:59:59}'",
-                                        "EDrawerTrans", "IDEDrawer", IDEDrawer, "Inizio", Data, Data)
+    Dim Query As String = String.Format("DELETE FROM EDrawerTrans WHERE IDEDrawer = {0} AND Inizio BETWEEN '{1:yyyyMMdd}' AND '{2:yyyyMMdd 23:59:59}'", IDEDrawer, Data, Data)
 
     _MSSqlServer.ExecuteNonQuery(Query, _DBConn, 30)
   End Sub

@@ -82,7 +82,7 @@ Public Class EDrawerTransactionDetails
   ''' Deletes every detail row of one transaction.
   ''' </summary>
   Public Sub Clear(ByVal IDEDrawerTrans As Int64)
-    Dim Query As String = String.Format("DELETE FROM {0} WHERE {1} = {2}", "EDrawerTransDet", "IDEDrawerTrans", IDEDrawerTrans)
+    Dim Query As String = String.Format("DELETE FROM EDrawerTransDet WHERE IDEDrawerTrans = {0}", IDEDrawerTrans)
 
     _MSSqlServer.ExecuteNonQuery(Query, _DBConn, 30)
   End Sub

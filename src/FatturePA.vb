@@ -131,7 +131,7 @@ Public Class FatturePA
         ' {3:D} writes the type as its number. Quotes in Numero are doubled, so 12'A becomes
         ' '12''A'. The date is written as yyyyMMdd, which SQL Server reads the same whatever the
         ' session language. The time part of Data is dropped.
-        Dim SQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3:D} AND {4} = '{5}' AND {6} = '{7:yyyyMMdd}'", "IDFatturaPA", "FatturaPA_Testata", "CodTipo", CodTipo, "Numero", Replace(Numero, "'", "''"), "Data", Data)
+        Dim SQL As String = String.Format("SELECT IDFatturaPA FROM FatturaPA_Testata WHERE CodTipo = {0:D} AND Numero = '{1}' AND Data = '{2:yyyyMMdd}'", CodTipo, Replace(Numero, "'", "''"), Data)
         Dim Result As Object = _MSSqlServer.ExecuteScalar(SQL, _DBConn)
         If Result IsNot Nothing AndAlso Not IsDBNull(Result) Then Return CLng(Result)
         Return Nothing_ID
@@ -141,7 +141,7 @@ Public Class FatturePA
     ''' Reads one header by its ID in a single-row, single-result reader.
     ''' </summary>
     Function GetItem(ByVal IDFatturaPA As Long) As FatturaPA
-        Dim SQL As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", "viewFatturaPA_Testata", "IDFatturaPA", IDFatturaPA)
+        Dim SQL As String = String.Format("SELECT * FROM viewFatturaPA_Testata WHERE IDFatturaPA = {0}", IDFatturaPA)
         Dim DR As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(SQL, _DBConn, CommandBehavior.SingleRow Or CommandBehavior.SingleResult, 360)
         Dim Items As New FatturaPA
         ' Defaults are set before reading, so an ID with no row returns the defaults, ID =
@@ -261,7 +261,7 @@ Public Class FatturePA
     Public Sub UpdInfoGestionale(ByVal IDFatturaPA As Long, ByVal IDPV As Int32, ByVal IDFornitore As Int32, ByVal IDSchemaPagForn As Int32, ByVal CodStato As Sydadex.Base.Enumerati.FatturePA_Stato, ByVal Nota As String)
         ' CodStato is written as its number through {8:D}. Quotes in the note are doubled, so
         ' l'ordine becomes 'l''ordine'. The three IDs go in as bare integers.
-        Dim SQL As String = String.Format("UPDATE {0} SET {1} = {2}, {3} = {4}, {5} = {6}, {7} = {8:D}, {9} = '{10}' WHERE {11} = {12}", "FatturaPA_Testata", "IDPV", IDPV, "IDFornitore", IDFornitore, "IDSchemaPagForn", IDSchemaPagForn, "CodStato", CodStato, "Nota", Nota.Replace("'", "''"), "IDFatturaPA", IDFatturaPA)
+        Dim SQL As String = String.Format("UPDATE FatturaPA_Testata SET IDPV = {0}, IDFornitore = {1}, IDSchemaPagForn = {2}, CodStato = {3:D}, Nota = '{4}' WHERE IDFatturaPA = {5}", IDPV, IDFornitore, IDSchemaPagForn, CodStato, Nota.Replace("'", "''"), IDFatturaPA)
         _MSSqlServer.ExecuteNonQuery(SQL, _DBConn, 30)
     End Sub
 

@@ -77,9 +77,9 @@ Public Class Inventari
 
         Dim Condizione As String
 
-        Condizione = String.Format("{0}{1} = {2} AND {3} = {4} AND {5} = '{6:yyyyMMdd}'",
-                            If(ItemID = -1, String.Empty, String.Format("{0} <> {1} AND ", "IDInventario", ItemID)),
-                            "IDPV", IDPV, "Numero", Numero, "Data", Data)
+        Condizione = String.Format("{0}IDPV = {1} AND Numero = {2} AND Data = '{3:yyyyMMdd}'",
+                            If(ItemID = -1, String.Empty, String.Format("IDInventario <> {0} AND ", ItemID)),
+                            IDPV, Numero, Data)
 
         Return Me.Count(Condizione) = 0
 
@@ -89,7 +89,7 @@ Public Class Inventari
 
         Dim SQL As String
 
-        SQL = String.Format("SELECT {0} FROM {1} WHERE {2} = {3}", "Numero", "Inventario", "IDInventario", IDInventario)
+        SQL = String.Format("SELECT Numero FROM Inventario WHERE IDInventario = {0}", IDInventario)
 
         Return CInt(_MSSqlServer.ExecuteScalar(SQL, _DBConn))
 
@@ -104,8 +104,8 @@ Public Class Inventari
         Dim SQL As String
         Dim Obj As Object
 
-        SQL = String.Format("SELECT {0} FROM {1} WHERE IDPV = {2} AND Numero = '{3}' AND Data = '{4:yyyyMMdd}'",
-                                "IDInventario", "Inventario", IDPV, Numero, Data)
+        SQL = String.Format("SELECT IDInventario FROM Inventario WHERE IDPV = {0} AND Numero = '{1}' AND Data = '{2:yyyyMMdd}'",
+                                IDPV, Numero, Data)
 
         Obj = _MSSqlServer.ExecuteScalar(SQL, _DBConn)
 
@@ -129,7 +129,7 @@ Public Class Inventari
         Dim Riga As SqlDataReader
         Dim Item As Inventario
 
-        SQL = String.Format("SELECT * FROM {0} WHERE {1} = {2}", "viewInventario", "IDInventario", IDInventario)
+        SQL = String.Format("SELECT * FROM viewInventario WHERE IDInventario = {0}", IDInventario)
 
         Riga = _MSSqlServer.ExecuteReader(SQL, _DBConn, CommandBehavior.SingleResult)
 
@@ -290,9 +290,9 @@ Public Class Inventari
         Dim Condizione As String
 
         'Se esiste un inventario Totale Attivo con data successiva blocco
-        Condizione = String.Format("{0} = {1} And {2} = {3:D} AND {4} = {5:D} AND {6} > '{7:yyyyMMdd}'",
-                                    "IDPV", IDPV, "CodTipo", Inventario_Tipo.Totalinv,
-                                    "CodStato", Inventario_Stato.Attivo, "Data", Data)
+        Condizione = String.Format("IDPV = {0} And CodTipo = {1:D} AND CodStato = {2:D} AND Data > '{3:yyyyMMdd}'",
+                                    IDPV, Inventario_Tipo.Totalinv,
+                                    Inventario_Stato.Attivo, Data)
 
         If Me.Count(Condizione) > 0 Then
 
@@ -304,9 +304,9 @@ Public Class Inventari
 
             'Se esiste un inventario Totale "attualizzato" con data + o - 14 gg rispetto a quello in oggetto, emetto warning
 
-            Condizione = String.Format("{0} = {1} AND {2} = {3:D} AND {4} = {5:D} AND {6} >= '{7:yyyyMMdd}' AND {6} <= '{8:yyyyMMdd}'",
-                                       "IDPV", IDPV, "CodTipo", Inventario_Tipo.Totalinv,
-                                       "CodStato", Inventario_Stato.Elaborazione, "Data", Data.AddDays(-14), Data.AddDays(14))
+            Condizione = String.Format("IDPV = {0} AND CodTipo = {1:D} AND CodStato = {2:D} AND Data >= '{3:yyyyMMdd}' AND Data <= '{4:yyyyMMdd}'",
+                                       IDPV, Inventario_Tipo.Totalinv,
+                                       Inventario_Stato.Elaborazione, Data.AddDays(-14), Data.AddDays(14))
 
             ' The filter matches any total in Elaborazione state dated from 14 days before Data
             ' to 14 days after. With Data on 20 March, dates from 6 March to 3 April count.
@@ -330,7 +330,7 @@ Public Class Inventari
 
         Dim SQL As String
 
-        SQL = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}", "Inventario", "FLEsportato", "IDInventario", IDInventario)
+        SQL = String.Format("UPDATE Inventario SET FLEsportato = 1 WHERE IDInventario = {0}", IDInventario)
 
         _MSSqlServer.ExecuteNonQuery(SQL, _DBConn)
 

@@ -95,8 +95,8 @@ Public Class InventarioListaArticoli
         Dim r As SqlDataReader
         Dim item As InventarioListaArticolo
 
-        sql = String.Format("SELECT * FROM {0} WHERE {1} = {2}",
-                             "viewInventario_Lista_Articoli", "IDArtListaInv", IDArtListaInv)
+        sql = String.Format("SELECT * FROM viewInventario_Lista_Articoli WHERE IDArtListaInv = {0}",
+                             IDArtListaInv)
 
         r = _MSSqlServer.ExecuteReader(sql, _DBConn, CommandBehavior.SingleResult)
 
@@ -226,7 +226,7 @@ Public Class InventarioListaArticoli
 
         t = MyBase.ItemList(Fields, Filter, Sort, PrimayKey, DataTableName)
 
-        t.Columns.Add(New DataColumn("ImportoRiga", GetType(Decimal), String.Format("{0} * {1}", "Quantita", "PrezzoAcq")))
+        t.Columns.Add(New DataColumn("ImportoRiga", GetType(Decimal), "Quantita * PrezzoAcq"))
 
         Return t
 
@@ -306,8 +306,8 @@ Public Class InventarioListaArticoli
 
         Dim SQL As String
 
-        SQL = String.Format("DELETE FROM {0} WHERE {1} = {2}",
-                            "Inventario_Lista_Articoli", "IDListaInv", IDListaInv)
+        SQL = String.Format("DELETE FROM Inventario_Lista_Articoli WHERE IDListaInv = {0}",
+                            IDListaInv)
 
         _MSSqlServer.ExecuteNonQuery(SQL, _DBConn)
 

@@ -10,7 +10,7 @@ Public Class InventarioListe
 
         ' Doubling single quotes keeps Codice inside the SQL string literal, and a Nothing code is
         ' matched as an empty string.
-        Dim sSQL As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND Codice = '{4}'", "IDListaInv", "Inventario_Liste", "IDInventario", IDInventario, If(Codice, String.Empty).Replace("'", "''"))
+        Dim sSQL As String = String.Format("SELECT IDListaInv FROM Inventario_Liste WHERE IDInventario = {0} AND Codice = '{1}'", IDInventario, If(Codice, String.Empty).Replace("'", "''"))
         Dim oVal As Object = Me._MSSqlServer.ExecuteScalar(sSQL, Me._DBConn)
 
         If (oVal IsNot Nothing AndAlso Not IsDBNull(oVal)) Then
@@ -25,7 +25,7 @@ Public Class InventarioListe
 
     Public Function GetItem(ByVal IDListaInv As Long) As InventarioLista
 
-        Dim sSQL As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", "Inventario_Liste", "IDListaInv", IDListaInv)
+        Dim sSQL As String = String.Format("SELECT * FROM Inventario_Liste WHERE IDListaInv = {0}", IDListaInv)
         Dim dr As SqlClient.SqlDataReader = Me._MSSqlServer.ExecuteReader(sSQL, Me._DBConn, CommandBehavior.SingleResult, 360)
         Dim Item As New InventarioLista
 
@@ -153,7 +153,7 @@ Public Class InventarioListe
     ''' </summary>
     Public Sub ClearAllRows(ByVal IDInventario As Long)
 
-        Dim sSQL = String.Format("DELETE FROM {0} WHERE {1} = {2}", "Inventario_Liste", "IDInventario", IDInventario)
+        Dim sSQL = String.Format("DELETE FROM Inventario_Liste WHERE IDInventario = {0}", IDInventario)
         Me._MSSqlServer.ExecuteNonQuery(sSQL, Me._DBConn, 30)
 
     End Sub

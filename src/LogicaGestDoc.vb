@@ -1271,7 +1271,7 @@ Public Class LogicaGestDoc
         ' Rows that refer to a composed article are excluded, so a composed article counts once
         ' through its own row.
         Dim Expression As String = String.Format("{0} IN ({1:D}, {2:D}, {3:D}) AND ", MSSqlServer.FieldName_CodTipo, DocVendRiga_Tipo.Articolo, DocVendRiga_Tipo.ArtComposto, DocVendRiga_Tipo.RigaAgg) &
-                                   String.Format("{0} <> {1:D} AND ", "ArtCompostoRigaRifCodTipo", DocVendRiga_Tipo.ArtComposto) &
+                                   String.Format("ArtCompostoRigaRifCodTipo <> {0:D} AND ", DocVendRiga_Tipo.ArtComposto) &
                                    String.Format("{0} = {1:D}", MSSqlServer.FieldName_CodOmaggio, DocVendRiga_TipoOmaggio.Normale)
         Dim Quantita As Integer
         Dim QtaMisura As Decimal

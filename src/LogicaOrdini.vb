@@ -25,7 +25,7 @@ Public Class LogicaOrdini
 		' Sorting by CodArt puts equal codes next to each other, so a row is a duplicate when it
 		' matches either neighbour, and every row of a group is kept: A,B,B,B,C gives the three B
 		' rows. Empty codes are left out here and collected by CheckArtNonTrovati.
-		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} <> ''", "CodArt"), "CodArt")
+		Dim WorkRows() As DataRow = Items.Select("CodArt <> ''", "CodArt")
 		Dim CurrentRow, NextRow, PreviousRow As String
 
 		For ii As Integer = 0 To WorkRows.GetUpperBound(0)
@@ -44,7 +44,7 @@ Public Class LogicaOrdini
 		_ArtNonTrovati = New DataTable
 		_ArtNonTrovati = Items.Clone
 
-		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} = ''", "CodArt"))
+		Dim WorkRows() As DataRow = Items.Select("CodArt = ''")
 
 		If WorkRows.Length Then
 			For ii As Integer = 0 To WorkRows.GetUpperBound(0)
@@ -56,7 +56,7 @@ Public Class LogicaOrdini
 		_ArtSenzaCosto = New DataTable
 		_ArtSenzaCosto = Items.Clone()
 
-		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} = 0", "Costo"))
+		Dim WorkRows() As DataRow = Items.Select("Costo = 0")
 
 		If WorkRows.Length Then
 			For ii As Integer = 0 To WorkRows.GetUpperBound(0)
@@ -68,7 +68,7 @@ Public Class LogicaOrdini
 		_ArtNonOrdinabili = New DataTable
 		_ArtNonOrdinabili = Items.Clone()
 
-		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} = FALSE", "FLOrdinabile"))
+		Dim WorkRows() As DataRow = Items.Select("FLOrdinabile = FALSE")
 
 		If WorkRows.Length Then
 			For ii As Integer = 0 To WorkRows.GetUpperBound(0)
@@ -80,7 +80,7 @@ Public Class LogicaOrdini
 		_ArtNonAttivi = New DataTable
 		_ArtNonAttivi = Items.Clone()
 
-		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} <> {1}", "CodStatoArt", CShort(Sydadex.Base.Enumerati.Articolo_CodStato.Attivo)))
+		Dim WorkRows() As DataRow = Items.Select(String.Format("CodStatoArt <> {0}", CShort(Sydadex.Base.Enumerati.Articolo_CodStato.Attivo)))
 
 		If WorkRows.Length Then
 			For ii As Integer = 0 To WorkRows.GetUpperBound(0)
@@ -92,7 +92,7 @@ Public Class LogicaOrdini
 		_ArtQtaOrdZero = New DataTable
 		_ArtQtaOrdZero = Items.Clone()
 
-		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} = 0", "Quantita"))
+		Dim WorkRows() As DataRow = Items.Select("Quantita = 0")
 
 		If WorkRows.Length Then
 			For ii As Integer = 0 To WorkRows.GetUpperBound(0)
@@ -140,7 +140,7 @@ Public Class LogicaOrdini
 		_ArtNonInArchivio = Items.Clone()
 
 		' Rows are taken as missing from the archive when IDArt is -1.
-		Dim WorkRows() As DataRow = Items.Select(String.Format("{0} = -1", "IDArt"))
+		Dim WorkRows() As DataRow = Items.Select("IDArt = -1")
 
 		If WorkRows.Length Then
 			For ii As Integer = 0 To WorkRows.GetUpperBound(0)

@@ -38,11 +38,8 @@ Public Class OrdiniClienteEvasioneArt
 
   Public Sub ResetInfo(ByVal IDDocVendTestata As Long, ByVal NumRiga As Integer)
     'Update Effettuato
-    Dim strSQL As String = String.Format("UPDATE {0} SET {1} = 0, {2} = 0, {3} = 0 ",
-                                         "DocVendRighe", "QuantitaEvasa", "QtaMisuraEvasa", "FLEvaso")
-    strSQL &= String.Format("WHERE {0} = {1} AND {2} = {3}",
-                            "IDDocVendTestata", IDDocVendTestata,
-                            "NumRiga", NumRiga)
+    Dim strSQL As String = "UPDATE DocVendRighe SET QuantitaEvasa = 0, QtaMisuraEvasa = 0, FLEvaso = 0 "
+    strSQL &= String.Format("WHERE IDDocVendTestata = {0} AND NumRiga = {1}", IDDocVendTestata, NumRiga)
     _MSSqlServer.ExecuteNonQuery(strSQL, _DBConn, 30)
   End Sub
 

@@ -28,7 +28,7 @@ Public Class Scontrini
     End Function
 
     Public Function GetItem(ByVal IDScontrino As Long) As Scontrino
-        Dim SQLText As String = String.Format("SELECT * FROM {0} WHERE {1} = {2}", "viewScontrino", "IDScontrino", IDScontrino)
+        Dim SQLText As String = String.Format("SELECT * FROM viewScontrino WHERE IDScontrino = {0}", IDScontrino)
         Dim objReader As SqlDataReader = _MSSqlServer.ExecuteReader(SQLText, _DBConn, CommandBehavior.SingleResult, 360)
 
         Dim Item As Scontrino = Nothing
@@ -67,19 +67,19 @@ Public Class Scontrini
     End Function
 
     Public Function TPTouch_GetItemID(ByVal IDPV As Integer, ByVal IDRegCassa As Integer, ByVal NumTransazione As Integer, ByVal Data As DateTime) As Long
-        Dim SQLText As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = {7} AND {8} BETWEEN '{9:yyyyMMdd}' AND '{10:yyyyMMdd} 23:59:59.997'", "IDScontrino", "Scontrino", "IDPV", IDPV, "IDRegCassa", IDRegCassa, "NumTransazione", NumTransazione, "Inizio", Data, Data)
+        Dim SQLText As String = String.Format("SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio BETWEEN '{3:yyyyMMdd}' AND '{4:yyyyMMdd} 23:59:59.997'", IDPV, IDRegCassa, NumTransazione, Data, Data)
         Dim lastValue As Object = _MSSqlServer.ExecuteScalar(SQLText, _DBConn)
         Return If(lastValue Is Nothing OrElse IsDBNull(lastValue), -1, CLng(lastValue))
     End Function
 
     Public Function GetItemID(ByVal IDPV As Integer, ByVal IDRegCassa As Integer, ByVal NumTransazione As Integer) As Long
-        Dim SQLText As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = {7} AND {8} >= '{9:yyyyMMdd}'", "IDScontrino", "Scontrino", "IDPV", IDPV, "IDRegCassa", IDRegCassa, "NumTransazione", NumTransazione, "Inizio", Now)
+        Dim SQLText As String = String.Format("SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio >= '{3:yyyyMMdd}'", IDPV, IDRegCassa, NumTransazione, Now)
         Dim lastValue As Object = _MSSqlServer.ExecuteScalar(SQLText, _DBConn)
         Return If(lastValue Is Nothing OrElse IsDBNull(lastValue), -1, CLng(lastValue))
     End Function
 
     Public Function GetItemID(ByVal IDPV As Integer, ByVal IDRegCassa As Integer, ByVal NumTransazione As Integer, ByVal DataOraInizio As Date) As Long
-        Dim SQLText As String = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = {7} AND {8} = '{9:yyyyMMdd HH:mm:ss.fff}'", "IDScontrino", "Scontrino", "IDPV", IDPV, "IDRegCassa", IDRegCassa, "NumTransazione", NumTransazione, "Inizio", DataOraInizio)
+        Dim SQLText As String = String.Format("SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumTransazione = {2} AND Inizio = '{3:yyyyMMdd HH:mm:ss.fff}'", IDPV, IDRegCassa, NumTransazione, DataOraInizio)
         Dim lastValue As Object = _MSSqlServer.ExecuteScalar(SQLText, _DBConn)
         Return If(lastValue Is Nothing OrElse IsDBNull(lastValue), -1, CLng(lastValue))
     End Function
@@ -88,9 +88,9 @@ Public Class Scontrini
         Dim SQLText As String
 
         If NumTransazione = -1 Then
-            SQLText = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = {7} AND {8} = '{9:yyyyMMdd HH:mm:ss}'", "IDScontrino", "Scontrino", "IDPV", IDPV, "IDRegCassa", IDRegCassa, "NumFiscale", NumFiscale, "Inizio", DataOraInizio)
+            SQLText = String.Format("SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumFiscale = {2} AND Inizio = '{3:yyyyMMdd HH:mm:ss}'", IDPV, IDRegCassa, NumFiscale, DataOraInizio)
         Else
-            SQLText = String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = {7} AND {8} = {9} AND {10} = '{11:yyyyMMdd HH:mm:ss}'", "IDScontrino", "Scontrino", "IDPV", IDPV, "IDRegCassa", IDRegCassa, "NumFiscale", NumFiscale, "NumTransazione", NumTransazione, "Inizio", DataOraInizio)
+            SQLText = String.Format("SELECT IDScontrino FROM Scontrino WHERE IDPV = {0} AND IDRegCassa = {1} AND NumFiscale = {2} AND NumTransazione = {3} AND Inizio = '{4:yyyyMMdd HH:mm:ss}'", IDPV, IDRegCassa, NumFiscale, NumTransazione, DataOraInizio)
         End If
 
         Dim lastValue As Object = _MSSqlServer.ExecuteScalar(SQLText, _DBConn)
@@ -98,7 +98,7 @@ Public Class Scontrini
     End Function
 
     Public Function GetItemTimeStamp(ByVal IDScontrino As Long) As Object
-        Return _MSSqlServer.ExecuteScalar(String.Format("SELECT {0} FROM {1} WHERE {2} = {3}", "TimeStampCol", "Scontrino", "IDScontrino", IDScontrino), _DBConn)
+        Return _MSSqlServer.ExecuteScalar(String.Format("SELECT TimeStampCol FROM Scontrino WHERE IDScontrino = {0}", IDScontrino), _DBConn)
     End Function
 
     Public Sub AddItem(ByRef Item As Scontrino)
@@ -135,7 +135,7 @@ Public Class Scontrini
     End Function
 
     Public Function ComputeTotal(ByVal Filter As String) As Decimal
-        Dim Sql As String = String.Format("SELECT ISNULL(SUM({0}), 0) FROM {1} WHERE {2} = {3:D} AND {4} = {5:D}", "Totale", "viewScontrino", "CodTipo", Enumerati.Scontrini_Tipo.Definitivo, "CodStato", Enumerati.Scontrini_Stato.Valido)
+        Dim Sql As String = String.Format("SELECT ISNULL(SUM(Totale), 0) FROM viewScontrino WHERE CodTipo = {0:D} AND CodStato = {1:D}", Enumerati.Scontrini_Tipo.Definitivo, Enumerati.Scontrini_Stato.Valido)
         If Not String.IsNullOrEmpty(Filter) Then Sql = Sql & " AND " & Filter
         Return _MSSqlServer.ExecuteScalar(Sql, _DBConn)
     End Function
@@ -152,28 +152,28 @@ Public Class Scontrini
     End Function
 
     Public Sub SetExportFlag(ByVal IDScontrino As Long)
-        _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}", "Scontrino", "FLEsportato", "IDScontrino", IDScontrino), _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE Scontrino SET FLEsportato = 1 WHERE IDScontrino = {0}", IDScontrino), _DBConn, 30)
     End Sub
 
     Public Sub SetExportFlag(ByVal Data As Date)
-        Dim CmdSql As String = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} BETWEEN '{3:yyyyMMdd}' AND '{4:yyyyMMdd} 23:59:59'", "Scontrino", "FLEsportato", "Inizio", Data, Data)
+        Dim CmdSql As String = String.Format("UPDATE Scontrino SET FLEsportato = 1 WHERE Inizio BETWEEN '{0:yyyyMMdd}' AND '{1:yyyyMMdd} 23:59:59'", Data, Data)
         _MSSqlServer.ExecuteNonQuery(CmdSql, _DBConn, 30)
     End Sub
 
     Public Sub SetExportFlagContabilita(ByVal Data As Date)
-        Dim CmdSql As String = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} BETWEEN '{3:yyyyMMdd}' AND '{4:yyyyMMdd} 23:59:59'", "Scontrino", "FLEsportatoC", "Inizio", Data, Data)
+        Dim CmdSql As String = String.Format("UPDATE Scontrino SET FLEsportatoC = 1 WHERE Inizio BETWEEN '{0:yyyyMMdd}' AND '{1:yyyyMMdd} 23:59:59'", Data, Data)
         _MSSqlServer.ExecuteNonQuery(CmdSql, _DBConn, 30)
     End Sub
 
     Public Sub SetExportFlagContabilita(ByVal IDPV As Integer, ByVal Data As Date)
-        Dim CmdSql As String = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3} AND {4} BETWEEN '{5:yyyyMMdd}' AND '{6:yyyyMMdd} 23:59:59'", "Scontrino", "FLEsportatoC", "IDPV", IDPV, "Inizio", Data, Data)
+        Dim CmdSql As String = String.Format("UPDATE Scontrino SET FLEsportatoC = 1 WHERE IDPV = {0} AND Inizio BETWEEN '{1:yyyyMMdd}' AND '{2:yyyyMMdd} 23:59:59'", IDPV, Data, Data)
         _MSSqlServer.ExecuteNonQuery(CmdSql, _DBConn, 30)
     End Sub
 
     Public Function DateToExport(ByVal IDPV As Integer) As String()
         Dim newArray = New String() {}
 
-        Dim SQLText As String = String.Format("WITH tmp AS (SELECT DISTINCT CONVERT(CHAR(8), {0}, 112) AS Data FROM {1} WHERE {2} = {3} AND {4} = 0) SELECT Data FROM tmp ORDER BY Data", "Inizio", "Scontrino", "IDPV", IDPV, "FLEsportato")
+        Dim SQLText As String = String.Format("WITH tmp AS (SELECT DISTINCT CONVERT(CHAR(8), Inizio, 112) AS Data FROM Scontrino WHERE IDPV = {0} AND FLEsportato = 0) SELECT Data FROM tmp ORDER BY Data", IDPV)
         Using objReader As SqlDataReader = _MSSqlServer.ExecuteReader(SQLText, _DBConn, CommandBehavior.SingleResult, 360)
             Do While objReader.Read
 
@@ -188,7 +188,7 @@ Public Class Scontrini
 
     Public Function DateToExportContabilita(ByVal IDPV As Integer) As Collection(Of Date)
         Dim retValue As Collection(Of Date) = New Collection(Of Date)
-        Dim SQLText As String = String.Format("WITH tmp AS (SELECT DISTINCT CONVERT(CHAR(8), {0}, 112) AS Data FROM {1} WHERE {2} = {3} AND {4} = 0) SELECT CAST([Data] AS smalldatetime) AS [Data] FROM tmp ORDER BY Data", "Inizio", "Scontrino", "IDPV", IDPV, "FLEsportatoC")
+        Dim SQLText As String = String.Format("WITH tmp AS (SELECT DISTINCT CONVERT(CHAR(8), Inizio, 112) AS Data FROM Scontrino WHERE IDPV = {0} AND FLEsportatoC = 0) SELECT CAST([Data] AS smalldatetime) AS [Data] FROM tmp ORDER BY Data", IDPV)
         Using objReader As SqlDataReader = _MSSqlServer.ExecuteReader(SQLText, _DBConn, CommandBehavior.SingleResult, 360)
             Do While objReader.Read
                 retValue.Add(CDate(objReader("Data")))
@@ -199,12 +199,12 @@ Public Class Scontrini
 
     Public Sub SetStatoAnullato(ByVal IDScontrino As Long, Optional AnnullaTelematico As Boolean = False)
         If AnnullaTelematico Then
-            _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE {0} SET CodTipo = 6, CodStato = 2, Elaborato = 0 WHERE IDScontrino = {1}", "Scontrino", IDScontrino), _DBConn, 30)
-            _MSSqlServer.ExecuteNonQuery(String.Format("DELETE FROM {0} WHERE IDScontrino = {1} AND CodStato = 2", "ScontrinoDettaglio", IDScontrino), _DBConn, 30)
+            _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE Scontrino SET CodTipo = 6, CodStato = 2, Elaborato = 0 WHERE IDScontrino = {0}", IDScontrino), _DBConn, 30)
+            _MSSqlServer.ExecuteNonQuery(String.Format("DELETE FROM ScontrinoDettaglio WHERE IDScontrino = {0} AND CodStato = 2", IDScontrino), _DBConn, 30)
         Else
-            _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE {0} SET CodStato = 2, Elaborato = 0 WHERE IDScontrino = {1}", "Scontrino", IDScontrino), _DBConn, 30)
+            _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE Scontrino SET CodStato = 2, Elaborato = 0 WHERE IDScontrino = {0}", IDScontrino), _DBConn, 30)
         End If
-        _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE {0} SET CodStato = 2 WHERE IDScontrino = {1}", "ScontrinoDettaglio", IDScontrino), _DBConn, 30)
+        _MSSqlServer.ExecuteNonQuery(String.Format("UPDATE ScontrinoDettaglio SET CodStato = 2 WHERE IDScontrino = {0}", IDScontrino), _DBConn, 30)
     End Sub
 
     Public Sub New(ByVal DBParams As MSSqlServer.DBParams)

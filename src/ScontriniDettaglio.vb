@@ -81,7 +81,7 @@ Public Class ScontriniDettaglio
        ''' found.
        ''' </summary>
        Public Function GetItem(IDScontrino As Long, NumRiga As Integer) As ScontrinoDettaglio
-           Dim strSQL As String = String.Format("SELECT * FROM {0} WHERE {1} = {2} AND {3} = {4}", "viewScontrinoDettaglio", "IDScontrino", IDScontrino, "NumRiga", NumRiga)
+           Dim strSQL As String = String.Format("SELECT * FROM viewScontrinoDettaglio WHERE IDScontrino = {0} AND NumRiga = {1}", IDScontrino, NumRiga)
            Dim rd As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(strSQL, _DBConn, CommandBehavior.SingleResult, 360)
 
            Dim retItem As ScontrinoDettaglio

@@ -22,12 +22,11 @@ Public Class DocTrasfMerciTestate
         ' The date is sent as an unseparated yyyyMMdd literal, which SQL Server reads the same
         ' under any language setting, so only the calendar day of Data is used.
         Dim SQL As String = _
-            String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = '{7}' AND {8} = '{9:yyyyMMdd}'", _
-                          "IDDocTrasfMerciTestata", "DocTrasfMerciTestata", _
-                          "IDPVSorg", IDPVSorg, _
-                          "Numero", Numero, _
-                          "Suffisso", Replace(Suffisso, "'", "''"), _
-                          "Data", Data)
+            String.Format("SELECT IDDocTrasfMerciTestata FROM DocTrasfMerciTestata WHERE IDPVSorg = {0} AND Numero = {1} AND Suffisso = '{2}' AND Data = '{3:yyyyMMdd}'", _
+                          IDPVSorg, _
+                          Numero, _
+                          Replace(Suffisso, "'", "''"), _
+                          Data)
         Res = _MSSqlServer.ExecuteScalar(SQL, _DBConn)
 
         ' ExecuteScalar gives Nothing when no row is found and DBNull when the value is NULL, and
@@ -47,11 +46,10 @@ Public Class DocTrasfMerciTestate
         Dim Res As Object
 
         Dim SQL As String = _
-            String.Format("SELECT {0} FROM {1} WHERE {2} = {3} AND {4} = {5} AND {6} = '{7:yyyyMMdd}'", _
-                          "IDDocTrasfMerciTestata", "DocTrasfMerciTestata", _
-                          "IDPVSorg", IDPVSorg, _
-                          "Numero", Numero, _
-                          "Data", Data)
+            String.Format("SELECT IDDocTrasfMerciTestata FROM DocTrasfMerciTestata WHERE IDPVSorg = {0} AND Numero = {1} AND Data = '{2:yyyyMMdd}'", _
+                          IDPVSorg, _
+                          Numero, _
+                          Data)
         Res = _MSSqlServer.ExecuteScalar(SQL, _DBConn)
 
         If (Res IsNot Nothing) AndAlso (Not IsDBNull(Res)) Then
@@ -113,9 +111,8 @@ Public Class DocTrasfMerciTestate
         Dim Res As DocTrasfMerciTestata
 
         Dim SQL As String = _
-            String.Format("SELECT * FROM {0} WHERE {1} = {2}", _
-                            "viewDocTrasfMerciTestata", _
-                            "IDDocTrasfMerciTestata", IDDocTrasfMerciTestata)
+            String.Format("SELECT * FROM viewDocTrasfMerciTestata WHERE IDDocTrasfMerciTestata = {0}", _
+                            IDDocTrasfMerciTestata)
         ' When no row matches, Res keeps its SetDefault values, so ID = -1 signals "not found".
         DR = _MSSqlServer.ExecuteReader(SQL, _DBConn, CommandBehavior.SingleRow Or CommandBehavior.SingleResult, 360)
 
@@ -325,11 +322,8 @@ Public Class DocTrasfMerciTestate
     Public Function CheckDocRif(ByVal IDDocTrasfMerciTestata As Long) As Boolean
         Dim SQL As String
 
-        SQL = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3} AND {4} = 0", _
-                            "DocTrasfMerciTestata", _
-                            "FLIsDocRif", _
-                            "IDDocTrasfMerciTestata", IDDocTrasfMerciTestata, _
-                            "FLIsDocRif")
+        SQL = String.Format("UPDATE DocTrasfMerciTestata SET FLIsDocRif = 1 WHERE IDDocTrasfMerciTestata = {0} AND FLIsDocRif = 0", _
+                            IDDocTrasfMerciTestata)
         Return _MSSqlServer.ExecuteNonQuery(SQL, _DBConn, 30) > 0
     End Function
 
@@ -339,9 +333,8 @@ Public Class DocTrasfMerciTestate
         ' A null or empty array does nothing.
         If (IDsDocTrasfMerciTestata Is Nothing) OrElse (IDsDocTrasfMerciTestata.Length = 0) Then Exit Sub
 
-        ' The doubled braces survive this format as {0}, which each loop pass fills with one ID.
-        SQL = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {{0}}", _
-                            "DocTrasfMerciTestata", "FLEsportato", "IDDocTrasfMerciTestata")
+        ' Each loop pass fills {0} with one ID.
+        SQL = "UPDATE DocTrasfMerciTestata SET FLEsportato = 1 WHERE IDDocTrasfMerciTestata = {0}"
         ' One statement per ID. If one fails midway, the IDs already processed stay flagged.
         For I As Integer = 0 To IDsDocTrasfMerciTestata.GetUpperBound(0)
             _MSSqlServer.ExecuteNonQuery(String.Format(SQL, IDsDocTrasfMerciTestata(I)), _DBConn, 30)
@@ -351,8 +344,8 @@ Public Class DocTrasfMerciTestate
     Public Overloads Sub SetExportFlag(ByVal IDDocTrasfMerciTestata As Long)
         Dim SQL As String
 
-        SQL = String.Format("UPDATE {0} SET {1} = 1 WHERE {2} = {3}", _
-                            "DocTrasfMerciTestata", "FLEsportato", "IDDocTrasfMerciTestata", IDDocTrasfMerciTestata)
+        SQL = String.Format("UPDATE DocTrasfMerciTestata SET FLEsportato = 1 WHERE IDDocTrasfMerciTestata = {0}", _
+                            IDDocTrasfMerciTestata)
         _MSSqlServer.ExecuteNonQuery(SQL, _DBConn, 30)
     End Sub
 
