@@ -333,25 +333,25 @@ Public Class DocVendTestate
                                               "@FLRichiestaFattura", "@WSID", "@Nota", "@TimeStampCol", "@IDDocVendTestata"
                                       },
                    .ParamValues = New Object() {
-                                              Item.IDPV, Item.IDClienteFatt, CType(Item.FatturaPA_CodStatoTrasm, Enumerati.FatturaPA_StatoTrasm).ToString("D"), Item.FatturaPA_Causale, Item.Cliente_Nominativo,
+                                              Item.IDPV, Item.IDClienteFatt, Item.FatturaPA_CodStatoTrasm.ToString("D"), Item.FatturaPA_Causale, Item.Cliente_Nominativo,
                                               Item.Cliente_Cognome, Item.Cliente_PartitaIVA, Item.Cliente_CodiceFiscale, Item.Cliente_Indirizzo,
                                               Item.Cliente_Citta, Item.Cliente_Provincia, Item.Cliente_CAP, Item.Cliente_IDNazione,
                                               Item.Cliente_IndirizzoEMail, Item.Cliente_Telefono, Item.Cliente_NotaAllergie, Item.Cliente_Nota,
-                                              CType(Item.Cliente_FatturaPA_CodTipo, Enumerati.ClienteFatt_FatturaPA_Tipo).ToString("D"), Item.Cliente_FatturaPA_IDNazione,
-                                              Item.Cliente_FatturaPA_Codice, CType(Item.Cliente_FatturaPA_CodEsigibilitaIVA, Enumerati.ClienteFatt_FatturaPA_EsigibilitaIVA).ToString("D"), Item.Cliente_FatturaPA_IndirizzoPEC,
+                                              Item.Cliente_FatturaPA_CodTipo.ToString("D"), Item.Cliente_FatturaPA_IDNazione,
+                                              Item.Cliente_FatturaPA_Codice, Item.Cliente_FatturaPA_CodEsigibilitaIVA.ToString("D"), Item.Cliente_FatturaPA_IndirizzoPEC,
                                               Item.ClienteDest_Nominativo, Item.ClienteDest_Indirizzo,
                                               Item.ClienteDest_Citta, Item.ClienteDest_Provincia, Item.ClienteDest_CAP, Item.ClienteDest_IDNazione,
                                               Item.ClienteDest_IndirizzoEMail, Item.ClienteDest_Telefono, Item.IDVettore,
                                               Item.IDClienteFattDest, Item.IDSchemaPagClienteFatt, Item.IDPVRitiro,
-                                              CType(Item.CodTipo, Enumerati.DocVendTestata_Tipo).ToString("D"), CType(Item.CodStato, Enumerati.DocVendTestata_Stato).ToString("D"),
-                                              CType(Item.CodAspettoBeni, Enumerati.DocVendTestata_AspettoBeni).ToString("D"), CType(Item.CodTipoPorto, Enumerati.DocVendTestata_Porto).ToString("D"),
-                                              CType(Item.CodTipoTrasporto, Enumerati.DocVendTestata_TipoTrasporto).ToString("D"),
+                                              Item.CodTipo.ToString("D"), Item.CodStato.ToString("D"),
+                                              Item.CodAspettoBeni.ToString("D"), Item.CodTipoPorto.ToString("D"),
+                                              Item.CodTipoTrasporto.ToString("D"),
                                               Item.DataTrasporto, Item.CausaleTrasporto, Item.Numero, Item.Suffisso, Item.Data, Item.DataCons,
                                               Item.SubTotCostoAggVal, Item.SubTotCostoAggPerc,
                                               Item.SubTotScontoVal, Item.SubTotScontoPerc, Item.ValCostiScontiSubTot, Item.SpeseTrasportoVal,
                                               Item.SpeseTrasportoPerc, Item.SpeseTrasportoIVA, Item.SpeseTrasportoCodIVA, Item.Imponibile, Item.Imposta,
                                               Item.Acconto, Item.Peso, Item.NumColli, Item.IsDocRif, Item.Esportato, Item.ECommEsportato,
-                                              Item.ECommIDOrdine, Item.ECommIDCarrello, Item.ECommTrackingCode, Item.IDPrioritaOrdini, CType(Item.CodTipoRitiroOrdine, Enumerati.DocVendTestata_TipoRitiroOrdine).ToString("D"),
+                                              Item.ECommIDOrdine, Item.ECommIDCarrello, Item.ECommTrackingCode, Item.IDPrioritaOrdini, Item.CodTipoRitiroOrdine.ToString("D"),
                                               Item.RichiestaFattura, Item.WSID, Item.Nota, Nothing, -1
                                       }
                                      }
@@ -409,25 +409,25 @@ Public Class DocVendTestate
                                               "@FLRichiestaFattura", "@Nota", "@OriginalTimeStampCol", "@TimeStampCol"
                                       },
                    .ParamValues = New Object() {
-                                              Item.ID, Item.IDPV, Item.IDClienteFatt, CType(Item.FatturaPA_CodStatoTrasm, Enumerati.FatturaPA_StatoTrasm).ToString("D"), Item.FatturaPA_Causale, Item.Cliente_Nominativo,
+                                              Item.ID, Item.IDPV, Item.IDClienteFatt, Item.FatturaPA_CodStatoTrasm.ToString("D"), Item.FatturaPA_Causale, Item.Cliente_Nominativo,
                                               Item.Cliente_Cognome, Item.Cliente_PartitaIVA, Item.Cliente_CodiceFiscale, Item.Cliente_Indirizzo,
                                               Item.Cliente_Citta, Item.Cliente_Provincia, Item.Cliente_CAP, Item.Cliente_IDNazione,
                                               Item.Cliente_IndirizzoEMail, Item.Cliente_Telefono, Item.Cliente_NotaAllergie, Item.Cliente_Nota,
-                                              CType(Item.Cliente_FatturaPA_CodTipo, Enumerati.ClienteFatt_FatturaPA_Tipo).ToString("D"), Item.Cliente_FatturaPA_IDNazione, Item.Cliente_FatturaPA_Codice, CType(Item.Cliente_FatturaPA_CodEsigibilitaIVA, Enumerati.ClienteFatt_FatturaPA_EsigibilitaIVA).ToString("D"), Item.Cliente_FatturaPA_IndirizzoPEC,
+                                              Item.Cliente_FatturaPA_CodTipo.ToString("D"), Item.Cliente_FatturaPA_IDNazione, Item.Cliente_FatturaPA_Codice, Item.Cliente_FatturaPA_CodEsigibilitaIVA.ToString("D"), Item.Cliente_FatturaPA_IndirizzoPEC,
                                               Item.ClienteDest_Nominativo, Item.ClienteDest_Indirizzo,
                                               Item.ClienteDest_Citta, Item.ClienteDest_Provincia, Item.ClienteDest_CAP, Item.ClienteDest_IDNazione,
                                               Item.ClienteDest_IndirizzoEMail, Item.ClienteDest_Telefono,
                                               Item.IDVettore, Item.IDClienteFattDest, Item.IDSchemaPagClienteFatt,
-                                              Item.IDPVRitiro, CType(Item.CodTipo, Enumerati.DocVendTestata_Tipo).ToString("D"),
-                                              CType(Item.CodStato, Enumerati.DocVendTestata_Stato).ToString("D"), CType(Item.CodAspettoBeni, Enumerati.DocVendTestata_AspettoBeni).ToString("D"),
-                                              CType(Item.CodTipoPorto, Enumerati.DocVendTestata_Porto).ToString("D"), CType(Item.CodTipoTrasporto, Enumerati.DocVendTestata_TipoTrasporto).ToString("D"),
+                                              Item.IDPVRitiro, Item.CodTipo.ToString("D"),
+                                              Item.CodStato.ToString("D"), Item.CodAspettoBeni.ToString("D"),
+                                              Item.CodTipoPorto.ToString("D"), Item.CodTipoTrasporto.ToString("D"),
                                               Item.DataTrasporto, Item.CausaleTrasporto,
                                               Item.Numero, Item.Suffisso, Item.Data, Item.DataCons, Item.SubTotCostoAggVal, Item.SubTotCostoAggPerc,
                                               Item.SubTotScontoVal, Item.SubTotScontoPerc,
                                               Item.ValCostiScontiSubTot, Item.SpeseTrasportoVal, Item.SpeseTrasportoPerc, Item.SpeseTrasportoIVA,
                                               Item.SpeseTrasportoCodIVA, Item.Imponibile,
                                               Item.Imposta, Item.Acconto, Item.Peso, Item.NumColli, Item.IsDocRif, Item.Esportato, Item.ECommEsportato,
-                                              Item.ECommIDOrdine, Item.ECommIDCarrello, Item.ECommTrackingCode, Item.IDPrioritaOrdini, CType(Item.CodTipoRitiroOrdine, Enumerati.DocVendTestata_TipoRitiroOrdine).ToString("D"),
+                                              Item.ECommIDOrdine, Item.ECommIDCarrello, Item.ECommTrackingCode, Item.IDPrioritaOrdini, Item.CodTipoRitiroOrdine.ToString("D"),
                                               Item.RichiestaFattura, Item.Nota, Item.TimeStamp, Nothing
                                       }
                                      }
@@ -920,7 +920,7 @@ Public Class DocVendTestate
            Dim sSQL As String = "UPDATE DocVendTestata SET FatturaPA_CodStatoTrasm = {1}, FatturaPA_ProgressivoPortale = '{2}', FatturaPA_IdentificativoSDI = '{3}', FatturaPA_NoteTrasm = '{4}', Cliente_Nominativo = '{5}', Cliente_Cognome = '{6}', Cliente_Indirizzo = '{7}', Cliente_Citta = '{8}', Cliente_Provincia = '{9}', Cliente_CAP = '{10}', Cliente_IDNazione = {11}, Cliente_IndirizzoEMail = '{12}', Cliente_Telefono = '{13}', Cliente_FatturaPA_CodTipo = {14}, Cliente_FatturaPA_IDNazione = {15}, Cliente_FatturaPA_Codice = '{16}', Cliente_FatturaPA_CodEsigibilitaIVA = {17}, Cliente_FatturaPA_IndirizzoPEC = '{18}' WHERE IDDocVendTestata = {0}"
            ' Quotes are doubled before Trim, so the trimmed value is what gets stored.
            sSQL = String.Format(sSQL, IDDocVendTestata, FatturaPA_CodStatoTrasm.ToString("D"), FatturaPA_ProgressivoPortale.Replace("'", "''").Trim, FatturaPA_IdentificativoSDI.Replace("'", "''").Trim, FatturaPA_NoteTrasm.Replace("'", "''").Trim,
-                                Cliente_Nominativo.Replace("'", "''").Trim, Cliente_Cognome.Replace("'", "''").Trim, Cliente_Indirizzo.Replace("'", "''").Trim, Cliente_Citta.Replace("'", "''").Trim, Cliente_Provincia.Replace("'", "''").Trim, Cliente_CAP.Replace("'", "''").Trim, Cliente_IDNazione, Cliente_IndirizzoEMail.Replace("'", "''").Trim, Cliente_Telefono.Replace("'", "''").Trim, Cliente_FatturaPA_CodTipo.ToString("D"), Cliente_FatturaPA_IDNazione, Cliente_FatturaPA_Codice.Replace("'", "''").Trim, CType(Cliente_FatturaPA_CodEsigibilitaIVA, Enumerati.ClienteFatt_FatturaPA_EsigibilitaIVA).ToString("D"), Cliente_FatturaPA_IndirizzoPEC.Replace("'", "''").Trim)
+                                Cliente_Nominativo.Replace("'", "''").Trim, Cliente_Cognome.Replace("'", "''").Trim, Cliente_Indirizzo.Replace("'", "''").Trim, Cliente_Citta.Replace("'", "''").Trim, Cliente_Provincia.Replace("'", "''").Trim, Cliente_CAP.Replace("'", "''").Trim, Cliente_IDNazione, Cliente_IndirizzoEMail.Replace("'", "''").Trim, Cliente_Telefono.Replace("'", "''").Trim, Cliente_FatturaPA_CodTipo.ToString("D"), Cliente_FatturaPA_IDNazione, Cliente_FatturaPA_Codice.Replace("'", "''").Trim, Cliente_FatturaPA_CodEsigibilitaIVA.ToString("D"), Cliente_FatturaPA_IndirizzoPEC.Replace("'", "''").Trim)
 
            _MSSqlServer.ExecuteNonQuery(sSQL, _DBConn, 30)
 

@@ -167,10 +167,9 @@ Public Class LogicaGestDoc
         If IDDocAcqTestata <> -1 Then
             Expression &= String.Format(" AND {0} = {1}", MSSqlServer.FieldName_IDDocAcqTestata, IDDocAcqTestata)
         End If
-        Dim SumExpr As String = MSSqlServer.FieldName_ImportoRiga
 
         ' SUM over no matching rows returns DBNull, which the next line turns into 0.
-        Dim Totale As Object = RigheDoc.Compute(String.Format("SUM({0})", SumExpr), Expression)
+        Dim Totale As Object = RigheDoc.Compute(String.Format("SUM({0})", MSSqlServer.FieldName_ImportoRiga), Expression)
 
         If Totale Is Nothing OrElse IsDBNull(Totale) Then Return Decimal.Zero
 
@@ -316,7 +315,7 @@ Public Class LogicaGestDoc
 
         '-----------------------------------
         '4) Imponibile = TotaleMerce + SpeseTrasporto + CostiAggSubTot - ScontiSubToto
-        Dim Imponibile As Decimal = CDec(TotaleMerce + ValoreSpeseTrasp + CostoAggVal - ScontoVal)
+        Dim Imponibile As Decimal = TotaleMerce + ValoreSpeseTrasp + CostoAggVal - ScontoVal
 
         '------------------------------
         '5) Imposta
