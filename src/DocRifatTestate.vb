@@ -417,7 +417,7 @@ Public Class DocRifatTestate
 
     Public Function CheckItem(ByRef Item As DocRifatTestata, NumDocRequired As Boolean, Optional IDClienteFattGenerico As Integer = -1, Optional IDClienteFattEComm As Integer = -1) As CheckItemResult
         If NumDocRequired AndAlso String.IsNullOrEmpty(Item.Numero) Then Return CheckItemResult.NumeroDocumentoObbligatorio
-        If Item.CodTipo = 0 Then Return CheckItemResult.TipoObbligatorio
+        If Item.CodTipo = Tipo.Nessuno Then Return CheckItemResult.TipoObbligatorio
 
         If Item.Data = (New DateTime(1900, 1, 1)) Then Return CheckItemResult.DataObbligatoria
         If Item.IDPV = -1 Then Return CheckItemResult.PuntoVenditaObbligatorio

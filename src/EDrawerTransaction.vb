@@ -17,7 +17,7 @@ Public Class EDrawerTransactions
 
     Public Property Codice() As Integer = -1
 
-    Public Property Tipo As EDrawerTransaction_Tipo = 0
+    Public Property Tipo As EDrawerTransaction_Tipo = EDrawerTransaction_Tipo.Nessuno
 
     Public Property IDEDrawer As Integer = -1
 

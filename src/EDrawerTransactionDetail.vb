@@ -26,7 +26,7 @@ Public Class EDrawerTransactionDetails
       End Set
     End Property
 
-    Public Tipo As EDrawerTransactionDetails_Tipo = 0
+    Public Tipo As EDrawerTransactionDetails_Tipo = EDrawerTransactionDetails_Tipo.Nessuno
     Public Qta00001 As Integer = 0
     Public Qta00002 As Integer = 0
     Public Qta00005 As Integer = 0

@@ -347,9 +347,9 @@ Public Class LogicaGestDoc
         _dtDocAcqTotali.Rows.Find(3)("Valore") = ValoreSpeseTrasp
 
         'Imponibile
-        _dtDocAcqTotali.Rows.Find(4)("Valore") = Imponibile
+        _dtDocAcqTotali.Rows.Find(CInt(TotDocAcq.Imponibile))("Valore") = Imponibile
         'IVA
-        _dtDocAcqTotali.Rows.Find(5)("Valore") = Imposta
+        _dtDocAcqTotali.Rows.Find(CInt(TotDocAcq.Imposta))("Valore") = Imposta
 
         'Totale
         _dtDocAcqTotali.Rows.Find(6)("Valore") = Imponibile + Imposta
@@ -458,7 +458,7 @@ Public Class LogicaGestDoc
                 If FLImballo_VAL Then
                     QtaRiga_VAL = CDec(DRArt(MSSqlServer.FieldName_Quantita))
                 Else
-                    If CShort(DRArt(MSSqlServer.FieldName_CodTipoVendArt)) = 1 Then
+                    If CShort(DRArt(MSSqlServer.FieldName_CodTipoVendArt)) = Articolo_TipoVend.Pezzo Then
                         QtaRiga_VAL = CDec(DRArt(MSSqlServer.FieldName_Quantita))
                     Else
                         ' Measured sale: the quantity is converted to the reference unit, and both
@@ -1235,7 +1235,7 @@ Public Class LogicaGestDoc
             If ValoreCostoAggSconto <> 0 Then CoeffRipartizCostoSconto = ValoreCostoAggSconto * PercRipartiz
             Totale_VAL = Totale_VAL + CoeffRipartizCostoSconto
 
-            If CShort(DRigaDoc(MSSqlServer.FieldName_CodTipoVendArt)) = 1 Then
+            If CShort(DRigaDoc(MSSqlServer.FieldName_CodTipoVendArt)) = Articolo_TipoVend.Pezzo Then
                 Quantita = CInt(DRigaDoc(MSSqlServer.FieldName_Quantita))
                 ' A zero quantity is taken as 1, so the unit division below has a divisor.
                 If Quantita = 0 Then Quantita = 1

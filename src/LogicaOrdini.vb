@@ -121,7 +121,7 @@ Public Class LogicaOrdini
 				' CodTipoVendArt is 1 it is Quantita, and otherwise it is QtaMisura.
 				If CurrentRow.Item("UnitaMisuraAcqFLImballo") Then
 					QtaOrd = CType(CurrentRow.Item("Quantita"), Decimal) * CInt(CurrentRow.Item("PezziCartone"))
-				ElseIf CType(CurrentRow.Item("CodTipoVendArt"), Short) = 1 Then
+				ElseIf CType(CurrentRow.Item("CodTipoVendArt"), Short) = Sydadex.Base.Enumerati.Articolo_TipoVend.Pezzo Then
 					QtaOrd = CType(CurrentRow.Item("Quantita"), Decimal)
 				Else
 					QtaOrd = CType(CurrentRow.Item("QtaMisura"), Decimal)

@@ -53,9 +53,7 @@ Public Class ScontriniDettaglio
                IDRepStatPV = -1
                CodTipoInput = ScontrinoDettaglio_TipoInput.Tastiera
                CodTipoPrezzo = ScontrinoDettaglio_TipoPrezzo.APeso
-               ' This -1 may not be a named member of the enum; ToString("D") still sends it as
-               ' "-1".
-               CodTipoOfferta = -1
+               CodTipoOfferta = OffertaDettaglio_Tipo.Nessuna
                IsOffertaFid = False
                Punti = 0
                IDRaccoltaFid = -1
