@@ -466,9 +466,9 @@ Public Class DocRifatRighe
     Public Sub New(ByVal DBParams As MSSqlServer.DBParams)
         _DBParams = DBParams
 
-        Dim MSSSQL As New MSSqlServer
+        Dim MSSQLServer As New MSSqlServer
 
-        _DBConn = MSSSQL.OpenDBConn(DBParams)
+        _DBConn = MSSQLServer.OpenDBConn(DBParams)
     End Sub
 
     ' IDisposable

@@ -143,73 +143,73 @@ Public Class FatturePA
     Function GetItem(ByVal IDFatturaPA As Long) As FatturaPA
         Dim SQL As String = String.Format("SELECT * FROM viewFatturaPA_Testata WHERE IDFatturaPA = {0}", IDFatturaPA)
         Dim DR As SqlClient.SqlDataReader = _MSSqlServer.ExecuteReader(SQL, _DBConn, CommandBehavior.SingleRow Or CommandBehavior.SingleResult, 360)
-        Dim Items As New FatturaPA
+        Dim Item As New FatturaPA
         ' Defaults are set before reading, so an ID with no row returns the defaults, ID =
         ' Nothing_ID included, rather than failing.
-        Items.SetDefault()
+        Item.SetDefault()
         If DR.Read Then
             ' Text columns go through ToString, so NULL becomes an empty string. The other columns
             ' are assigned directly, so the view must never return NULL for them or the conversion
             ' throws.
-            Items.ID = DR.Item("IDFatturaPA")
-            Items.CodStato = DR.Item("CodStato")
-            Items.CodTipo = DR.Item("CodTipo")
-            Items.Data = DR.Item("Data")
-            Items.Numero = DR.Item("Numero").ToString
-            Items.Divisa = DR.Item("Divisa").ToString
-            Items.MaggiorazioneVal = DR.Item("MaggiorazioneVal")
-            Items.MaggiorazionePerc = DR.Item("MaggiorazionePerc")
-            Items.ScontoVal = DR.Item("ScontoVal")
-            Items.ScontoPerc = DR.Item("ScontoPerc").ToString
-            Items.ImponibileTotale = DR.Item("ImponibileTotale")
-            Items.ImpostaTotale = DR.Item("ImpostaTotale")
-            Items.ImportoTotale = DR.Item("ImportoTotale")
-            Items.Arrotondamento = DR.Item("Arrotondamento")
-            Items.Causale = DR.Item("Causale").ToString
-            Items.FLArt73 = DR.Item("FLArt73")
-            Items.Trasmittente_IDPaese = DR.Item("Trasmittente_IDPaese")
-            Items.Trasmittente_IDCodice = DR.Item("Trasmittente_IDCodice").ToString
-            Items.Trasmittente_Telefono = DR.Item("Trasmittente_Telefono").ToString
-            Items.Trasmittente_EMail = DR.Item("Trasmittente_EMail").ToString
-            Items.ProgressivoInvio = DR.Item("ProgressivoInvio").ToString
-            Items.Destinatario_Codice = DR.Item("Destinatario_Codice").ToString
-            Items.Destinatario_IndirizzoPEC = DR.Item("Destinatario_IndirizzoPEC").ToString
-            Items.IDFornitore = DR.Item("IDFornitore")
-            Items.IDSchemaPagForn = DR.Item("IDSchemaPagForn")
-            Items.Cedente_IDPaese = DR.Item("Cedente_IDPaese")
-            Items.Cedente_IDCodice = DR.Item("Cedente_IDCodice").ToString
-            Items.Cedente_CodiceFiscale = DR.Item("Cedente_CodiceFiscale").ToString
-            Items.Cedente_Denominazione = DR.Item("Cedente_Denominazione").ToString
-            Items.Cedente_Nome = DR.Item("Cedente_Nome").ToString
-            Items.Cedente_Cognome = DR.Item("Cedente_Cognome").ToString
-            Items.Cedente_Titolo = DR.Item("Cedente_Titolo").ToString
-            Items.Cedente_SedeIndirizzo = DR.Item("Cedente_SedeIndirizzo").ToString
-            Items.Cedente_SedeCAP = DR.Item("Cedente_SedeCAP").ToString
-            Items.Cedente_SedeComune = DR.Item("Cedente_SedeComune").ToString
-            Items.Cedente_SedeProvincia = DR.Item("Cedente_SedeProvincia").ToString
-            Items.Cedente_SedeIDNazione = DR.Item("Cedente_SedeIDNazione")
-            Items.IDPV = DR.Item("IDPV")
-            Items.Committente_IDPaese = DR.Item("Committente_IDPaese")
-            Items.Committente_IDCodice = DR.Item("Committente_IDCodice").ToString
-            Items.Committente_CodiceFiscale = DR.Item("Committente_CodiceFiscale").ToString
-            Items.Committente_Denominazione = DR.Item("Committente_Denominazione").ToString
-            Items.Committente_Nome = DR.Item("Committente_Nome").ToString
-            Items.Committente_Cognome = DR.Item("Committente_Cognome").ToString
-            Items.Committente_Titolo = DR.Item("Committente_Titolo").ToString
-            Items.Committente_SedeIndirizzo = DR.Item("Committente_SedeIndirizzo").ToString
-            Items.Committente_SedeCAP = DR.Item("Committente_SedeCAP").ToString
-            Items.Committente_SedeComune = DR.Item("Committente_SedeComune").ToString
-            Items.Committente_SedeProvincia = DR.Item("Committente_SedeProvincia").ToString
-            Items.Committente_SedeIDNazione = DR.Item("Committente_SedeIDNazione")
-            Items.Nota = DR.Item("Nota").ToString
+            Item.ID = DR.Item("IDFatturaPA")
+            Item.CodStato = DR.Item("CodStato")
+            Item.CodTipo = DR.Item("CodTipo")
+            Item.Data = DR.Item("Data")
+            Item.Numero = DR.Item("Numero").ToString
+            Item.Divisa = DR.Item("Divisa").ToString
+            Item.MaggiorazioneVal = DR.Item("MaggiorazioneVal")
+            Item.MaggiorazionePerc = DR.Item("MaggiorazionePerc")
+            Item.ScontoVal = DR.Item("ScontoVal")
+            Item.ScontoPerc = DR.Item("ScontoPerc").ToString
+            Item.ImponibileTotale = DR.Item("ImponibileTotale")
+            Item.ImpostaTotale = DR.Item("ImpostaTotale")
+            Item.ImportoTotale = DR.Item("ImportoTotale")
+            Item.Arrotondamento = DR.Item("Arrotondamento")
+            Item.Causale = DR.Item("Causale").ToString
+            Item.FLArt73 = DR.Item("FLArt73")
+            Item.Trasmittente_IDPaese = DR.Item("Trasmittente_IDPaese")
+            Item.Trasmittente_IDCodice = DR.Item("Trasmittente_IDCodice").ToString
+            Item.Trasmittente_Telefono = DR.Item("Trasmittente_Telefono").ToString
+            Item.Trasmittente_EMail = DR.Item("Trasmittente_EMail").ToString
+            Item.ProgressivoInvio = DR.Item("ProgressivoInvio").ToString
+            Item.Destinatario_Codice = DR.Item("Destinatario_Codice").ToString
+            Item.Destinatario_IndirizzoPEC = DR.Item("Destinatario_IndirizzoPEC").ToString
+            Item.IDFornitore = DR.Item("IDFornitore")
+            Item.IDSchemaPagForn = DR.Item("IDSchemaPagForn")
+            Item.Cedente_IDPaese = DR.Item("Cedente_IDPaese")
+            Item.Cedente_IDCodice = DR.Item("Cedente_IDCodice").ToString
+            Item.Cedente_CodiceFiscale = DR.Item("Cedente_CodiceFiscale").ToString
+            Item.Cedente_Denominazione = DR.Item("Cedente_Denominazione").ToString
+            Item.Cedente_Nome = DR.Item("Cedente_Nome").ToString
+            Item.Cedente_Cognome = DR.Item("Cedente_Cognome").ToString
+            Item.Cedente_Titolo = DR.Item("Cedente_Titolo").ToString
+            Item.Cedente_SedeIndirizzo = DR.Item("Cedente_SedeIndirizzo").ToString
+            Item.Cedente_SedeCAP = DR.Item("Cedente_SedeCAP").ToString
+            Item.Cedente_SedeComune = DR.Item("Cedente_SedeComune").ToString
+            Item.Cedente_SedeProvincia = DR.Item("Cedente_SedeProvincia").ToString
+            Item.Cedente_SedeIDNazione = DR.Item("Cedente_SedeIDNazione")
+            Item.IDPV = DR.Item("IDPV")
+            Item.Committente_IDPaese = DR.Item("Committente_IDPaese")
+            Item.Committente_IDCodice = DR.Item("Committente_IDCodice").ToString
+            Item.Committente_CodiceFiscale = DR.Item("Committente_CodiceFiscale").ToString
+            Item.Committente_Denominazione = DR.Item("Committente_Denominazione").ToString
+            Item.Committente_Nome = DR.Item("Committente_Nome").ToString
+            Item.Committente_Cognome = DR.Item("Committente_Cognome").ToString
+            Item.Committente_Titolo = DR.Item("Committente_Titolo").ToString
+            Item.Committente_SedeIndirizzo = DR.Item("Committente_SedeIndirizzo").ToString
+            Item.Committente_SedeCAP = DR.Item("Committente_SedeCAP").ToString
+            Item.Committente_SedeComune = DR.Item("Committente_SedeComune").ToString
+            Item.Committente_SedeProvincia = DR.Item("Committente_SedeProvincia").ToString
+            Item.Committente_SedeIDNazione = DR.Item("Committente_SedeIDNazione")
+            Item.Nota = DR.Item("Nota").ToString
             ' The timestamp must stay on the item, because UpdItem sends it back as the original
             ' value.
-            Items.TimeStamp = DR.Item("TimeStampCol")
+            Item.TimeStamp = DR.Item("TimeStampCol")
             ' The view names this column CodPagato; SetDefault leaves it at NonPagata.
-            Items.Pagato = DR.Item("CodPagato")
+            Item.Pagato = DR.Item("CodPagato")
         End If
         DR.Close()
-        Return Items
+        Return Item
     End Function
 
     ''' <summary>

@@ -1065,8 +1065,8 @@ Public Class LogicaGestDoc
         Dim AliquotaIVA As Decimal
         Dim QtaMisura As Decimal
         Dim IDAliquotaIVA As Integer
-        Dim Imponibile As Decimal
-        Dim Totale As Decimal
+        Dim ImportoRiga As Decimal
+        Dim ImponibileRiga As Decimal
         Dim ValoreCostoAgg As Decimal
 
         Dim Filter As String
@@ -1105,12 +1105,12 @@ Public Class LogicaGestDoc
                 'ovvero 29.54500000000000005 - 29.5549999999999999999
                 'per non perdere 0.01 rispetto al totale documento,
                 'confronti vengono eseguiti sempre a 2 cifre decimali
-                Imponibile = Math.Round(CDec(DRDoc("Imponibile")) + CDec(DRDoc("Imposta")), 2, MidpointRounding.AwayFromZero)
+                ImportoRiga = Math.Round(CDec(DRDoc("Imponibile")) + CDec(DRDoc("Imposta")), 2, MidpointRounding.AwayFromZero)
 
-                If Imponibile <> Decimal.Zero AndAlso totMerce <> Decimal.Zero Then
+                If ImportoRiga <> Decimal.Zero AndAlso totMerce <> Decimal.Zero Then
                     ' Example: a line of 29.55 with totMerce 100.00 and a net value of -10.00
                     ' gives 29.55 - 2.955 = 26.595, left unrounded.
-                    ValoreCostoAgg = Imponibile + ValCostiScontiSubTot * (Imponibile / totMerce)
+                    ValoreCostoAgg = ImportoRiga + ValCostiScontiSubTot * (ImportoRiga / totMerce)
                 Else
                     ValoreCostoAgg = 0
                 End If
@@ -1124,9 +1124,9 @@ Public Class LogicaGestDoc
                         ' The net amount is derived on the unit value and multiplied back by the
                         ' quantity, so any per-unit rounding in MenoIVA is multiplied by the
                         ' quantity as well.
-                        Totale = (MenoIVA(ValoreCostoAgg / Quantita, AliquotaIVA, 0) * Quantita)
+                        ImponibileRiga = (MenoIVA(ValoreCostoAgg / Quantita, AliquotaIVA, 0) * Quantita)
                     Else
-                        Totale = 0
+                        ImponibileRiga = 0
                     End If
 
                 Else
@@ -1134,9 +1134,9 @@ Public Class LogicaGestDoc
                     QtaMisura = CDec(DRDoc("QtaMisura"))
 
                     If QtaMisura <> Decimal.Zero AndAlso ValoreCostoAgg <> 0 Then
-                        Totale = MenoIVA(ValoreCostoAgg / QtaMisura, AliquotaIVA, 0) * QtaMisura
+                        ImponibileRiga = MenoIVA(ValoreCostoAgg / QtaMisura, AliquotaIVA, 0) * QtaMisura
                     Else
-                        Totale = 0
+                        ImponibileRiga = 0
                     End If
 
                 End If
@@ -1148,11 +1148,11 @@ Public Class LogicaGestDoc
                     DvRigaIVA = dt.NewRow
                     DvRigaIVA(MSSqlServer.FieldName_IDAliquotaIVA) = IDAliquotaIVA
                     DvRigaIVA(MSSqlServer.FieldName_AliquotaIVA) = AliquotaIVA
-                    DvRigaIVA(MSSqlServer.FieldName_Imponibile) = Totale
+                    DvRigaIVA(MSSqlServer.FieldName_Imponibile) = ImponibileRiga
                     DvRigaIVA(MSSqlServer.FieldName_Totale) = ValoreCostoAgg
                     dt.Rows.Add(DvRigaIVA)
                 Else
-                    DvRigaIVA(MSSqlServer.FieldName_Imponibile) = CDec(DvRigaIVA(MSSqlServer.FieldName_Imponibile)) + Totale
+                    DvRigaIVA(MSSqlServer.FieldName_Imponibile) = CDec(DvRigaIVA(MSSqlServer.FieldName_Imponibile)) + ImponibileRiga
                     DvRigaIVA(MSSqlServer.FieldName_Totale) = CDec(DvRigaIVA(MSSqlServer.FieldName_Totale)) + ValoreCostoAgg
                 End If
 

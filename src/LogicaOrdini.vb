@@ -100,9 +100,9 @@ Public Class LogicaOrdini
 			Next
 		End If
 	End Sub
-	Private Sub CheckArtQtaOrdMaxMonoForn(ByRef Itmes As DataTable, QtaMax As Decimal)
+	Private Sub CheckArtQtaOrdMaxMonoForn(ByRef Items As DataTable, QtaMax As Decimal)
 		_ArtQtaOrdMax = New DataTable
-		_ArtQtaOrdMax = Itmes.Clone()
+		_ArtQtaOrdMax = Items.Clone()
 
 		' A QtaMax of 0 means no limit, and the table stays an empty clone.
 		If QtaMax <> 0 Then
@@ -113,8 +113,8 @@ Public Class LogicaOrdini
 			' restored by EndLoadData.
 			_ArtQtaOrdMax.BeginLoadData()
 
-			For ii As Integer = 0 To Itmes.Rows.Count - 1
-				CurrentRow = Itmes.Rows(ii)
+			For ii As Integer = 0 To Items.Rows.Count - 1
+				CurrentRow = Items.Rows(ii)
 
 				' The quantity compared depends on the unit. For a packaging unit it is Quantita
 				' times PezziCartone, so 3 cartons of 12 count as 36 against QtaMax. When
