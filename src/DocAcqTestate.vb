@@ -170,9 +170,8 @@ Public Class DocAcqTestate : Implements IDisposable
   ''' Finanziario Emesso &lt;--&gt; Documento Acquisto
   ''' </summary>
   Public Function CheckDocRif(ByVal IDDocAcqTestata As Long) As Boolean
-    Const Fields As String = "FLIsDocRif"
     Dim sSQL As String = String.Format(
-      "UPDATE DocAcqTestata SET {0} = 1 WHERE IDDocAcqTestata = {1} AND FLIsDocRif = 0", Fields, IDDocAcqTestata)
+      "UPDATE DocAcqTestata SET FLIsDocRif = 1 WHERE IDDocAcqTestata = {0} AND FLIsDocRif = 0", IDDocAcqTestata)
     Dim MSSQLServer As New MSSqlServer
     Dim Rows As Long = MSSQLServer.ExecuteNonQuery(sSQL, _DBConn)
     Return (Rows > 0)

@@ -19,8 +19,8 @@ Public Class Scontrini
     End Function
 
     Public Function GetNumTransazione(ByVal CodPV As String, ByVal CodRegCassa As String) As Integer
-        Dim SQLText As String = "SELECT TOP 1 {0} FROM {1} WHERE {2} = '{3}' AND {4} = '{5}' ORDER BY Inizio DESC"
-        SQLText = String.Format(SQLText, "NumTransazione", "viewScontrino", "CodPV", Replace(CodPV, "'", "''"), "CodRegCassa", Replace(CodRegCassa, "'", "''"))
+        Dim SQLText As String = "SELECT TOP 1 NumTransazione FROM viewScontrino WHERE CodPV = '{0}' AND CodRegCassa = '{1}' ORDER BY Inizio DESC"
+        SQLText = String.Format(SQLText, Replace(CodPV, "'", "''"), Replace(CodRegCassa, "'", "''"))
         Dim lastValue As Object = _MSSqlServer.ExecuteScalar(SQLText, _DBConn)
         Dim retValue As Integer = If(lastValue Is Nothing OrElse IsDBNull(lastValue), 1, CInt(lastValue) + 1)
         If retValue > 999999 Then retValue = 1
@@ -129,8 +129,8 @@ Public Class Scontrini
     End Sub
 
     Public Function ComputeTotal(ByVal Inizio As DateTime, ByVal Fine As DateTime, ByVal CodTipo As Enumerati.Scontrini_Tipo, ByVal CodStato As Enumerati.Scontrini_Stato) As Decimal
-        Dim Sql As String = "SELECT ISNULL(SUM(Totale), 0) FROM {0} WHERE Inizio BETWEEN '{1}' AND '{2}' AND CodTipo = {3} AND CodStato = {4}"
-        Sql = String.Format(Sql, "Scontrino", Inizio.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture).Replace(".", ":"), Fine.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture).Replace(".", ":"), CodTipo.ToString("D"), CodStato.ToString("D"))
+        Dim Sql As String = "SELECT ISNULL(SUM(Totale), 0) FROM Scontrino WHERE Inizio BETWEEN '{0}' AND '{1}' AND CodTipo = {2} AND CodStato = {3}"
+        Sql = String.Format(Sql, Inizio.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture).Replace(".", ":"), Fine.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture).Replace(".", ":"), CodTipo.ToString("D"), CodStato.ToString("D"))
         Return _MSSqlServer.ExecuteScalar(Sql, _DBConn)
     End Function
 
